@@ -1,0 +1,5 @@
+Imports Microsoft.Office.Interop
+
+Public Class CCategory
+
+End Class

@@ -1,0 +1,5 @@
+Imports Microsoft.Office.Interop
+
+Partial Public Class COutlookFolder
+
+End Class

@@ -1,0 +1,6 @@
+Imports Microsoft.Office.Interop
+Imports Redemption
+
+Public Class CRDOEmailStore
+
+End Class

@@ -1,0 +1,2 @@
+Public Module DateTimeHelper
+End Module

@@ -1,0 +1,3 @@
+Public Interface IEMail
+
+End Interface

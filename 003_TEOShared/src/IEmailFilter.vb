@@ -1,0 +1,4 @@
+Imports Microsoft.Office.Interop
+Interface IEmailFilter
+
+End Interface

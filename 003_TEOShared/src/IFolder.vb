@@ -1,0 +1,3 @@
+Interface IFolder
+
+End Interface

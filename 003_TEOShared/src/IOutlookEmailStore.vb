@@ -1,0 +1,4 @@
+Imports Microsoft.Office.Interop
+Interface IOutlookEmailStore
+	Inherits IEmailFilter
+End Interface

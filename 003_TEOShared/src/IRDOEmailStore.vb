@@ -1,0 +1,5 @@
+Imports Microsoft.Office.Interop
+Imports Redemption
+Interface IRDOEmailStore
+
+End Interface
