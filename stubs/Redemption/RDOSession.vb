@@ -1,0 +1,4 @@
+Namespace Redemption
+    Public Class RDOSession
+    End Class
+End Namespace
