@@ -53,7 +53,7 @@ ErrorHandler:
         Dim cutPos As Integer
         Dim startPos As Integer
         logFileName = "ElnetoSoftwareLog.txt"
-        logFilePathName = GetSetting(YSUtil_GetAppTitle(), "ElnetoSoftware", "LogFilePathName", My.Computer.FileSystem.SpecialDirectories.MyDocuments & "\" & logFileName)
+        logFilePathName = GetSetting(YSUtil_GetAppTitle(), "ElnetoSoftware", "LogFilePathName", YSUtil_GetAppDataFolder(False) & logFileName)
         fileName = logFilePathName
         logFileInfo = New FileInfo(fileName)
         fileLength = logFileInfo.Length
@@ -67,9 +67,9 @@ ErrorHandler:
             reader = Nothing
             fileLength = contents.Length
             startPos = CInt(fileLength - keepLength)
-            cutPos = contents.IndexOf(vbCrLf, startPos)
+            cutPos = contents.IndexOf(vbLf, startPos)
             If cutPos > 0 Then
-                cutPos = cutPos + Len(vbCrLf)
+                cutPos = cutPos + Len(vbLf)
                 contents = contents.Substring(cutPos, CInt(fileLength - cutPos))
                 writer = New StreamWriter(fileName)
                 writer.Write(contents)

@@ -209,7 +209,7 @@ Public Class CTimedRule
         Return myReturnValue
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.MonitoredFolderListAsText")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.MonitoredFolderListAsText")
     End Function
 
     Public Function ConditionsAsText() As String
@@ -228,16 +228,16 @@ ErrorHandler:
         Exit Function
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.ConditionsAsText")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.ConditionsAsText")
     End Function
     
     Public Function ActionsAsText(Optional ByVal fullPathNamesWanted As Boolean = False) As String
         On Error GoTo ErrorHandler
 
-        Return m_action.AsText(True)
+        Return m_action.AsText(fullPathNamesWanted)
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.ActionsAsText")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.ActionsAsText")
     End Function
 
     Public Function ExceptionsAsText() As String
@@ -255,7 +255,7 @@ ErrorHandler:
         Return myReturnValue
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.ExceptionsAsText")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.ExceptionsAsText")
     End Function
 
 
@@ -274,7 +274,10 @@ ErrorHandler:
         If m_exception.AsText() = "" Then
             Filter = result
         Else
+            Dim conditionPostProcessingWanted As Boolean = m_postProcessingWanted
             Dim exceptResult As String = FilterBy(m_exception, Nothing, Nothing)
+            ' FilterBy resets the flag, so a re-check the conditions asked for is kept.
+            m_postProcessingWanted = m_postProcessingWanted Or conditionPostProcessingWanted
             Filter = result & " AND NOT (" & exceptResult & ")"
         End If
 
@@ -282,7 +285,7 @@ ErrorHandler:
         Exit Function
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.Filter")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.Filter")
     End Function
     
     ''' <summary>
@@ -582,7 +585,7 @@ ErrorHandler:
             Return conditionString
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred at line number " & lineNumber & ".  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.FilterBy")
+        YSUtil_MsgBox(("Error occurred at line number " & lineNumber & ".  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.FilterBy")
         Return myReturnValue
 
     End Function
@@ -694,8 +697,8 @@ ErrorHandler:
         Return rawPattern
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.PrepareSQLMatch")
-        PriteTec_MsgBox("More Information: ConditionElement: " + conditionElement + "; condition: " + rawCondition, MsgBoxResult.Ok, "TimedEmailOrganizer.PrepareSQLMatch")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.PrepareSQLMatch")
+        YSUtil_MsgBox("More Information: ConditionElement: " + conditionElement + "; condition: " + rawCondition, MsgBoxResult.Ok, "TimedEmailOrganizer.PrepareSQLMatch")
         Return result
     End Function
 
@@ -901,9 +904,9 @@ ErrorHandler:
         Return myReturnValue
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.MeetsConditions")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.MeetsConditions")
         If myRDOMail IsNot Nothing Then
-            PriteTec_MsgBox(("More Information: Working on email with subject '" + myRDOMail.Subject + "'"), MsgBoxResult.Ok, "TimedEmailOrganizer.MeetsConditions")
+            YSUtil_MsgBox(("More Information: Working on email with subject '" + myRDOMail.Subject + "'"), MsgBoxResult.Ok, "TimedEmailOrganizer.MeetsConditions")
         End If
         ' Returns whatever myReturnValue held when the error occurred: False unless the conditions
         ' had already matched.
@@ -941,7 +944,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchAge")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchAge")
         Return result
 
     End Function
@@ -972,7 +975,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchSubject")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchSubject")
         Return result
 
     End Function
@@ -1018,7 +1021,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred at line " & lineNumber & ". Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchBody")
+        YSUtil_MsgBox(("Error occurred at line " & lineNumber & ". Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchBody")
         Return result
 
     End Function
@@ -1053,8 +1056,8 @@ ErrorHandler:
                 tempAddress = myRDOMail.SenderName()
                 State.WriteToLog("MatchFrom", "A) Now examining " & tempAddress & " vs " & tempString)
 
-                stringCompareResult = PriteTec_Compare(tempAddress, tempString)
-                ' A nonzero PriteTec_Compare result is treated as a match throughout this class.
+                stringCompareResult = YSUtil_Compare(tempAddress, tempString)
+                ' A nonzero YSUtil_Compare result is treated as a match throughout this class.
                 If stringCompareResult <> 0 Then
                     result = True
                     Exit For
@@ -1063,7 +1066,7 @@ ErrorHandler:
                 tempAddress = myRDOMail.SenderEmailAddress()
                 State.WriteToLog("MatchFrom", "B) Now examining " & tempAddress & " vs " & tempString)
                 result = Match(tempAddress, tempString)
-                stringCompareResult = PriteTec_Compare(tempAddress, tempString)
+                stringCompareResult = YSUtil_Compare(tempAddress, tempString)
                 If stringCompareResult <> 0 Then
                     result = True
                     Exit For
@@ -1076,7 +1079,7 @@ ErrorHandler:
                     tempAddress = myAddressEntry.SMTPAddress
                     State.WriteToLog("MatchFrom", "C) Now examining " & tempAddress & " vs " & tempString)
                     result = Match(tempAddress, tempString)
-                    stringCompareResult = PriteTec_Compare(tempAddress, tempString)
+                    stringCompareResult = YSUtil_Compare(tempAddress, tempString)
                     If stringCompareResult <> 0 Then
                         result = True
                         Exit For
@@ -1089,7 +1092,7 @@ ErrorHandler:
                     tempAddress = myRDOMail.SenderEmailAddress()
                     State.WriteToLog("MatchFrom", "D) Now examining " & tempAddress & " vs " & tempString)
                     result = Match(tempAddress, tempString)
-                    stringCompareResult = PriteTec_Compare(tempAddress, tempString)
+                    stringCompareResult = YSUtil_Compare(tempAddress, tempString)
                     If stringCompareResult <> 0 Then
                         result = True
                         Exit For
@@ -1101,7 +1104,7 @@ ErrorHandler:
                         tempAddress = myAddressEntry.SMTPAddress
                         State.WriteToLog("MatchFrom", "E) Now examining " & tempAddress & " vs " & tempString)
                         result = Match(tempAddress, tempString)
-                        stringCompareResult = PriteTec_Compare(tempAddress, tempString)
+                        stringCompareResult = YSUtil_Compare(tempAddress, tempString)
                         If stringCompareResult <> 0 Then
                             result = True
                             Exit For
@@ -1119,7 +1122,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchFrom")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchFrom")
         Return result
 
     End Function
@@ -1180,7 +1183,7 @@ ErrorHandler:
                     'See if this email recipeint matches this element of the rule; on a match
                     '   check if the kind type we are examining issupposed to match
                     '   and exit this program if appropriate
-                    stringCompareResult = PriteTec_Compare(recipientToCheck, storedRecipientName)
+                    stringCompareResult = YSUtil_Compare(recipientToCheck, storedRecipientName)
                     If stringCompareResult <> 0 Then
                         If myCondition.EmailToOrCCType = EmailToCCConditionType.All Then
                             result = True
@@ -1209,7 +1212,7 @@ CHECK_ADDRESS:
                     'See if this email recipeint matches this element of the rule; on a match
                     '   check if the kind type we are examining issupposed to match
                     '   and exit this program if appropriate
-                    stringCompareResult = PriteTec_Compare(recipientToCheck, storedRecipientAddress)
+                    stringCompareResult = YSUtil_Compare(recipientToCheck, storedRecipientAddress)
                     If stringCompareResult <> 0 Then
                         If myCondition.EmailToOrCCType = EmailToCCConditionType.All Then
                             result = True
@@ -1250,7 +1253,7 @@ NEXT_COUNTER:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchToOrCC")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchToOrCC")
         Return result
 
     End Function
@@ -1298,7 +1301,7 @@ ErrorHandler:
                 recipientToCheck = myRDOMail.SentOnBehalfOfName
 
                 'See if we have ourselves a match for the name
-                stringCompareResult = PriteTec_Compare(recipientToCheck, tempString)
+                stringCompareResult = YSUtil_Compare(recipientToCheck, tempString)
                 If stringCompareResult <> 0 Then
                     result = True
                     Exit For
@@ -1309,7 +1312,7 @@ ErrorHandler:
                     recipientToCheck = myRDOMail.SentOnBehalfOfEmailAddress
 
                     'See if we have ourselves a match for the email address
-                    stringCompareResult = PriteTec_Compare(recipientToCheck, tempAddress)
+                    stringCompareResult = YSUtil_Compare(recipientToCheck, tempAddress)
                     If stringCompareResult <> 0 Then
                         result = True
                         Exit For
@@ -1327,7 +1330,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchSentOnBehalfOf")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchSentOnBehalfOf")
         Return result
 
     End Function
@@ -1386,7 +1389,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchAttachmentNameContains")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchAttachmentNameContains")
         Return result
     End Function
 
@@ -1417,7 +1420,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchHasAttachments")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchHasAttachments")
         Return result
 
     End Function
@@ -1439,7 +1442,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchUnread")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchUnread")
         Return result
 
     End Function
@@ -1476,7 +1479,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchRepliedTo")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchRepliedTo")
         Return result
 
     End Function
@@ -1506,7 +1509,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchLastModificationTimes")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchLastModificationTimes")
         Return result
 
     End Function
@@ -1530,7 +1533,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchFlagStatus")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchFlagStatus")
         Return result
     End Function
 
@@ -1556,7 +1559,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchFlagDueDateOver")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchFlagDueDateOver")
         Return result
     End Function
 
@@ -1581,7 +1584,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchFlagDueDateUnder")
+        YSUtil_MsgBox(("Error occurred. Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MatchFlagDueDateUnder")
         Return result
     End Function
 
@@ -1858,7 +1861,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.OldMatch")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.OldMatch")
         Return result
     End Function
 
@@ -1896,7 +1899,7 @@ ErrorHandler:
         Return workingString
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.ReplaceAndOrs")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.ReplaceAndOrs")
         Return result
 
     End Function
@@ -1944,9 +1947,9 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientSMTPAddress")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientSMTPAddress")
         If myAddressEntry IsNot Nothing Then
-            PriteTec_MsgBox(("More information: AddressEntryType: " & CObj(myAddressEntry).AddressEntryUserType.ToString() & "; Address: " & myAddressEntry.Address), MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientInformation")
+            YSUtil_MsgBox(("More information: AddressEntryType: " & CObj(myAddressEntry).AddressEntryUserType.ToString() & "; Address: " & myAddressEntry.Address), MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientInformation")
         End If
         Err.Clear()
 
@@ -1976,7 +1979,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.MeetsMonitoredFolder")
+        YSUtil_MsgBox(("Error occurred.  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRule.MeetsMonitoredFolder")
         Return result
 
     End Function
@@ -2144,7 +2147,7 @@ ErrorHandler:
         Return result
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred at line " & lineNumber & ".  Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.PerformActions")
+        YSUtil_MsgBox(("Error occurred at line " & lineNumber & ".  Reason: " + Err.Description), MsgBoxStyle.OkOnly, "TimedEmailOrganizer.PerformActions")
     End Function
 
     ''' <summary>
@@ -2227,7 +2230,7 @@ ErrorHandler:
         anRDORecipients = Nothing
         result = result + vbTab + vbTab + "</ConditionEmailSentOnBehalfOf>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionAttachmentNameWanted>" + m_condition.AttachmentNameWanted.ToString() + "</ConditionAttachmentNameWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ConditionAttachmentName>" + m_condition.AttachmentName + "</ConditionAttachmentName>" + vbNewLine
+        result = result + vbTab + vbTab + "<ConditionAttachmentName>" + State.XMLEncode(m_condition.AttachmentName) + "</ConditionAttachmentName>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionHasAttachmentsWanted>" + m_condition.HasAttachmentsWanted.ToString() + "</ConditionHasAttachmentsWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionUnreadWanted>" + m_condition.UnreadWanted.ToString() + "</ConditionUnreadWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionUnread>" + m_condition.Unread.ToString() + "</ConditionUnread>" + vbNewLine
@@ -2398,7 +2401,7 @@ ErrorHandler:
         anRDORecipients = Nothing
         result = result + vbTab + vbTab + "</ExceptionEmailSentOnBehalfOf>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionAttachmentNameWanted>" + m_exception.AttachmentNameWanted.ToString() + "</ExceptionAttachmentNameWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ExceptionAttachmentName>" + m_exception.AttachmentName + "</ExceptionAttachmentName>" + vbNewLine
+        result = result + vbTab + vbTab + "<ExceptionAttachmentName>" + State.XMLEncode(m_exception.AttachmentName) + "</ExceptionAttachmentName>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionHasAttachmentsWanted>" + m_exception.HasAttachmentsWanted.ToString() + "</ExceptionHasAttachmentsWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionUnreadWanted>" + m_exception.UnreadWanted.ToString() + "</ExceptionUnreadWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionUnread>" + m_exception.Unread.ToString() + "</ExceptionUnread>" + vbNewLine
@@ -2497,7 +2500,7 @@ ErrorHandler:
                 ' When ExecSQL returns Nothing, the query is shown to the user and this folder's
                 ' rows are skipped.
                 If myRecordset Is Nothing Then
-                    PriteTec_MsgBox("Error occurred. The recordset is nothing for query: " & sqlStatement, MsgBoxResult.Ok, "Execute")
+                    YSUtil_MsgBox("Error occurred. The recordset is nothing for query: " & sqlStatement, MsgBoxResult.Ok, "Execute")
                 ElseIf myRecordset.RecordCount = 0 Then
                     State.WriteToDebugLog("Execute", "Folder: " & anRDOFolder.FullPathName + "; Filter: " & sqlStatement)
                     State.WriteToDebugLog("Execute", "Rule '" + m_name + "' found " + myRecordset.RecordCount.ToString() + " emails in folder " + anRDOFolder.FullPathName)
@@ -2602,7 +2605,7 @@ ErrorHandler:
         Exit Function
 
 ErrorHandler:
-        PriteTec_MsgBox(("Error occurred at line " + lineNumber.ToString() + ".  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.Execute")
+        YSUtil_MsgBox(("Error occurred at line " + lineNumber.ToString() + ".  Reason: " + Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.Execute")
         Return result
 
     End Function

@@ -28,7 +28,7 @@ Public Class CTimedRules
             Return m_timedRules.Count
 
 hell:
-            PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Count")
+            YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Count")
             Return Nothing
         End Get
     End Property
@@ -42,7 +42,7 @@ hell:
             Return m_timedRules(index)
 
 hell:
-            PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Item")
+            YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Item")
             Return Nothing
         End Get
     End Property
@@ -60,7 +60,7 @@ hell:
         Return True
 
 hell:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Add")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Add")
         Return success
     End Function
 
@@ -84,7 +84,7 @@ hell:
         Return result
 
 hell:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Find")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Find")
         Return result
     End Function
 
@@ -114,7 +114,7 @@ hell:
         Return success
 
 hell:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Remove")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Remove")
         Return success
     End Function
 
@@ -127,8 +127,8 @@ hell:
     Public Function Load(Optional ByVal fullPath As String = "") As Boolean
         Dim path As String
         If fullPath = "" Then
-            Dim profileName As String = GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "RDOChosenProfile", "Default")
-            path = PriteTec_GetAppDataFolder(False) & "TimedEmailOrganizerRules - " & profileName & ".xml"
+            Dim profileName As String = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "RDOChosenProfile", "Default")
+            path = YSUtil_GetAppDataFolder(False) & "TimedEmailOrganizerRules - " & profileName & ".xml"
         Else
             path = fullPath
         End If
@@ -165,7 +165,7 @@ hell:
         Return success
 
 hell:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.LoadXMLFile")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.LoadXMLFile")
         Return LoadXMLFile
     End Function
 
@@ -1287,7 +1287,7 @@ hell:
 
         Return True
 hell:
-        PriteTec_MsgBox("Error occurred at line " & line & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ReadFromXML")
+        YSUtil_MsgBox("Error occurred at line " & line & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ReadFromXML")
         Return success
     End Function
 
@@ -1330,8 +1330,8 @@ hell:
         ' on the next load. With no stored profile the file is "TimedEmailOrganizerRules -
         ' Default.xml", appended directly to the string returned for the app data folder.
         If saveToPath = "" Then
-            Dim profileName As String = GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "RDOChosenProfile", "Default")
-            path = PriteTec_GetAppDataFolder(False) & "TimedEmailOrganizerRules - " & profileName & ".xml"
+            Dim profileName As String = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "RDOChosenProfile", "Default")
+            path = YSUtil_GetAppDataFolder(False) & "TimedEmailOrganizerRules - " & profileName & ".xml"
         Else
             path = saveToPath
         End If
@@ -1343,7 +1343,7 @@ hell:
         Return True
 
 hell:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Save")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Save")
         Return Nothing
     End Function
 
@@ -1383,7 +1383,7 @@ hell:
         Return True
 
 hell:
-        PriteTec_MsgBox("Warning: Could not write to file '" & filePath & "'.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.WriteToXMLFile")
+        YSUtil_MsgBox("Warning: Could not write to file '" & filePath & "'.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.WriteToXMLFile")
         Err.Clear()
         Return success
     End Function
@@ -1417,7 +1417,7 @@ hell:
                 ' TimerCanSaveRules is a string setting converted to Boolean here, and a missing
                 ' setting counts as True. A timer run saves only if something has set the setting
                 ' back to True since the last run that needed a save.
-                If GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "TimerCanSaveRules", "True") Then
+                If GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "TimerCanSaveRules", "True") Then
                     Save()
                 Else
                     WriteToLog("ExecuteAllRules", "Warning: Timer is skipping saving rules because they were overwritten by user while the timer was running")
@@ -1428,13 +1428,13 @@ hell:
             ' The setting is cleared after every run that needed saving, whether or not that run
             ' saved. Changes from the next timer run stay unsaved unless the setting is set True
             ' again in between.
-            SaveSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "TimerCanSaveRules", "False")
+            SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "TimerCanSaveRules", "False")
         End If
 
         Return True
 
 hell:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ExecuteAllRules")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ExecuteAllRules")
         Return success
     End Function
 #End Region
@@ -1458,7 +1458,7 @@ hell:
             End If
 
 hell:
-            PriteTec_MsgBox("Error occurred. Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.CSortComparer.Compare")
+            YSUtil_MsgBox("Error occurred. Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.CSortComparer.Compare")
             Return Nothing
         End Function
 

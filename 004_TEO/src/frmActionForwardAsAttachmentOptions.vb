@@ -74,13 +74,13 @@ Public Class frmActionForwardAsAttachmentOptions
             ' A recipient type with no picked entries keeps the rule's existing list for that type
             ' rather than clearing it.
             If rdoToRecips.Count > 0 Then _
-              m_timedRule.Action.ForwardTo = rdoToRecips
+              m_timedRule.Action.ForwardAsAttachmentTo = rdoToRecips
 
             If rdoCCRecips.Count > 0 Then _
-              m_timedRule.Action.ForwardCC = rdoCCRecips
+              m_timedRule.Action.ForwardAsAttachmentCC = rdoCCRecips
 
             If rdoBCCRecips.Count > 0 Then _
-              m_timedRule.Action.ForwardBCC = rdoBCCRecips
+              m_timedRule.Action.ForwardAsAttachmentBCC = rdoBCCRecips
 
         End If
         rdoToRecips = Nothing
@@ -116,9 +116,9 @@ ProcError:
 
         action = m_timedRule.Action
 
-        ' get the ForwardTo recipients
+        ' get the ForwardAsAttachmentTo recipients
         s = ""
-        recipients = action.ForwardTo
+        recipients = action.ForwardAsAttachmentTo
         For iRecip = 1 To recipients.Count
             ' ps marks how far Load got for the error message: 2, 4 or 6 for the To, CC or BCC
             ' list plus 10 per recipient read, so failing on the third To recipient reports 32.
@@ -133,11 +133,11 @@ ProcError:
 
         recipients = Nothing
 
-        ' get the ForwardCC recipients
+        ' get the ForwardAsAttachmentCC recipients
         ps = 4
         s = ""
 
-        recipients = action.ForwardCC
+        recipients = action.ForwardAsAttachmentCC
         For iRecip = 1 To recipients.Count
             ps = ps + 10
             oRecip = recipients(iRecip)
@@ -150,10 +150,10 @@ ProcError:
 
         recipients = Nothing
 
-        ' get the ForwardBCC recipients
+        ' get the ForwardAsAttachmentBCC recipients
         ps = 6
         s = ""
-        recipients = action.ForwardBCC
+        recipients = action.ForwardAsAttachmentBCC
         For iRecip = 1 To recipients.Count
             ps = ps + 10
             oRecip = recipients(iRecip)
@@ -219,7 +219,7 @@ ProcError:
 
         rdoRecips = rdoSelDlg.Recipients
 
-        recipients = action.ForwardTo
+        recipients = action.ForwardAsAttachmentTo
         For iRecip = 1 To recipients.Count
             rdoRecip = Nothing
             oRecipOut = recipients(iRecip)
@@ -250,7 +250,7 @@ ProcError:
 
         ' get the recipients for the CCing to
 
-        recipients = action.ForwardCC
+        recipients = action.ForwardAsAttachmentCC
         For iRecip = 1 To recipients.Count
             rdoRecip = Nothing
             oRecipOut = recipients(iRecip)
@@ -279,7 +279,7 @@ ProcError:
 
         ' get the recipients for the BCCing to
 
-        recipients = action.ForwardBCC
+        recipients = action.ForwardAsAttachmentBCC
         For iRecip = 1 To recipients.Count
             rdoRecip = Nothing
             oRecipOut = recipients(iRecip)

@@ -50,6 +50,9 @@ ErrHandler:
             ' Item is zero-based while the loop counts from 1, so rule 1 is item 0.
             m_timedRule = m_timedRules.Item(index - 1)
             If m_timedRule IsNot Nothing Then
+                ' The rules are run here one by one rather than through ExecuteAllRules, so the
+                ' rule progress is shown from here.
+                m_timedRules_WorkingOnRule(index)
                 m_timedRule.Execute(m_rdoSession)
                 ' DoEvents lets a Cancel click set m_cancelWanted before the next rule starts.
                 Application.DoEvents()

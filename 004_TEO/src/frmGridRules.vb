@@ -35,6 +35,7 @@ Public Class frmGridRules
     '------------------------------------------------
     Private m_rdoSession As Redemption.RDOSession
     Private m_timedRules As CTimedRules 'Collection of standard rules
+    Private m_timedRule As CTimedRule
     Private m_addingNewTimedRule As Boolean 'True if performing an add
     Private m_preventInlineEditing As Boolean
     Private m_scrollToRow As Integer  'Scroll this row into view
@@ -649,9 +650,20 @@ Error_Handler:
         Me.Close()
     End Sub
 
+    ''' <summary>
+    ''' Writes the grid as shown (header row included) to a human readable file that cannot be
+    ''' restored: comma-separated for a .csv name, tab-separated otherwise.
+    ''' </summary>
     Private Sub RibbonButtonSaveAsText_Click(sender As Object, e As EventArgs) Handles RibbonButtonSaveAsText.Click
         On Error GoTo Error_Handler
-        MsgBox("Not implemented.", vbOKOnly, "Timed Email Organizer")
+        Dim Path As String
+        Path = SaveAs(YSUtil_GetAppDataFolder() & "Rules - " & Date.Today.ToString("yyyy-MM-dd") & ".txt")
+        If Path = "" Then Exit Sub
+        If System.IO.Path.GetExtension(Path).ToLower = ".csv" Then
+            grdRules.SaveGrid(Path, FileFormatEnum.TextComma, FileFlags.IncludeFixedCells)
+        Else
+            grdRules.SaveGrid(Path, FileFormatEnum.TextTab, FileFlags.IncludeFixedCells)
+        End If
 Exit_Handler:
         Exit Sub
 Error_Handler:
@@ -842,12 +854,12 @@ Error_Handler:
     End Sub
 
     ''' <summary>
-    ''' ShellExecute opens the file with its default handler. Failures reported only in its return
-    ''' value do not reach Error_Handler.
+    ''' Process.Start opens the file with its default handler. A missing file or a missing handler
+    ''' raises an error, which reaches Error_Handler.
     ''' </summary>
     Private Sub ShowHelpFile(ByRef pathName As String)
         On Error GoTo Error_Handler
-        ShellExecute(Me.Handle.ToInt32, "OPEN", pathName, "", "", 0)
+        Process.Start(pathName)
         Exit Sub
 
 ' Reached only through Resume from Error_Handler, after the detailed message.

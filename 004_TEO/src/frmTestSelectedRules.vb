@@ -70,11 +70,11 @@ Public Class frmTestSelectedRules
         cmdExecuteActions.Enabled = False
         lblRowCount.Visible = False
         InitializeGrid()
-        PriteTec_RightAlignment(chkOperateOnDates, dtpFrom, Nothing, Nothing)
+        YSUtil_RightAlignment(chkOperateOnDates, dtpFrom, Nothing, Nothing)
 
         ' The Meets Conditions button stays hidden unless the stored setting reads True. The
         ' setting is stored as text and converted with CBool.
-        If CBool(GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "ShowMeetsConditions", CStr(False))) Then
+        If CBool(GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "ShowMeetsConditions", CStr(False))) Then
             cmdMeetsConditions.Visible = True
         Else
             cmdMeetsConditions.Visible = False
@@ -84,7 +84,7 @@ Public Class frmTestSelectedRules
         Exit Sub
 
 HandleError:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmTestSelectedRules.Load")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmTestSelectedRules.Load")
     End Sub
 
     Private Sub frmTestSelectedRules_FormClosing(sender As Object, _
@@ -93,21 +93,21 @@ HandleError:
 
         ' These keys must match the ones InitializeGrid reads, or saved widths fall back to their
         ' defaults.
-        SaveSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsRuleName", CStr(grdEmails.Cols(m_colRuleName).Width))
-        SaveSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsFolderName", CStr(grdEmails.Cols(m_colFolderName).Width))
-        SaveSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsDate", CStr(grdEmails.Cols(m_colDate).Width))
-        SaveSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsFromTo", CStr(grdEmails.Cols(m_colFromTo).Width))
-        SaveSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsSubject", CStr(grdEmails.Cols(m_colSubject).Width))
-        SaveSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsActions", CStr(grdEmails.Cols(m_colActions).Width))
+        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsRuleName", CStr(grdEmails.Cols(m_colRuleName).Width))
+        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsFolderName", CStr(grdEmails.Cols(m_colFolderName).Width))
+        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsDate", CStr(grdEmails.Cols(m_colDate).Width))
+        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsFromTo", CStr(grdEmails.Cols(m_colFromTo).Width))
+        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsSubject", CStr(grdEmails.Cols(m_colSubject).Width))
+        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsActions", CStr(grdEmails.Cols(m_colActions).Width))
         '---save user preferences
-        SaveSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "GridEmailsWindowWidth", Me.Width)
-        SaveSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "GridEmailsWindowHeight", Me.Height)
+        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "GridEmailsWindowWidth", Me.Width)
+        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "GridEmailsWindowHeight", Me.Height)
 
         '---all done
         Exit Sub
 
 HandleError:
-        PriteTec_MsgBox("Error occurred. Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmTestSelectedRules.FormClosing")
+        YSUtil_MsgBox("Error occurred. Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmTestSelectedRules.FormClosing")
 
     End Sub
 
@@ -146,14 +146,14 @@ HandleError:
         grdEmails.Cols(m_colRuleName).DataType = GetType(System.String)
         ' The stored text is converted to a width, and 100 is used when nothing has been saved
         ' yet.
-        grdEmails.Cols(m_colRuleName).Width = GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsRuleName", "100")
+        grdEmails.Cols(m_colRuleName).Width = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsRuleName", "100")
         grdEmails.Cols(m_colRuleName).AllowEditing = False
 
         grdEmails.Cols(m_colFolderName).Caption = "Folder"
         grdEmails.Cols(m_colFolderName).Name = "Folder"
         grdEmails.Cols(m_colFolderName).Visible = True
         grdEmails.Cols(m_colFolderName).DataType = GetType(System.String)
-        grdEmails.Cols(m_colFolderName).Width = GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsFolderName", "100")
+        grdEmails.Cols(m_colFolderName).Width = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsFolderName", "100")
         grdEmails.Cols(m_colFolderName).AllowEditing = False
 
         grdEmails.Cols(m_colDate).Caption = "Date"
@@ -161,28 +161,28 @@ HandleError:
         grdEmails.Cols(m_colDate).Visible = True
         grdEmails.Cols(m_colDate).DataType = GetType(System.DateTime)
         grdEmails.Cols(m_colDate).Format = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern & " " & System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern
-        grdEmails.Cols(m_colDate).Width = GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsDate", "80")
+        grdEmails.Cols(m_colDate).Width = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsDate", "80")
         grdEmails.Cols(m_colDate).AllowEditing = False
 
         grdEmails.Cols(m_colFromTo).Caption = "From/To"
         grdEmails.Cols(m_colFromTo).Name = "FromTo"
         grdEmails.Cols(m_colFromTo).Visible = True
         grdEmails.Cols(m_colFromTo).DataType = GetType(System.String)
-        grdEmails.Cols(m_colFromTo).Width = GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsFromTo", "100")
+        grdEmails.Cols(m_colFromTo).Width = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsFromTo", "100")
         grdEmails.Cols(m_colFromTo).AllowEditing = False
 
         grdEmails.Cols(m_colSubject).Caption = "Subject"
         grdEmails.Cols(m_colSubject).Name = "Subject"
         grdEmails.Cols(m_colSubject).Visible = True
         grdEmails.Cols(m_colSubject).DataType = GetType(System.String)
-        grdEmails.Cols(m_colSubject).Width = GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsSubject", "250")
+        grdEmails.Cols(m_colSubject).Width = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsSubject", "250")
         grdEmails.Cols(m_colSubject).AllowEditing = False
 
         grdEmails.Cols(m_colActions).Caption = "Actions"
         grdEmails.Cols(m_colActions).Name = "Actions"
         grdEmails.Cols(m_colActions).Visible = True
         grdEmails.Cols(m_colActions).DataType = GetType(System.String)
-        grdEmails.Cols(m_colActions).Width = GetSetting(PriteTec_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsActions", "150")
+        grdEmails.Cols(m_colActions).Width = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "WidthGridEmailsActions", "150")
         grdEmails.Cols(m_colActions).AllowEditing = False
 
 
@@ -193,7 +193,7 @@ HandleError:
         Exit Sub
 
 HandleError:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizerfrmGridRules.InitializeGrid")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizerfrmGridRules.InitializeGrid")
 
     End Sub
 
@@ -331,7 +331,7 @@ HandleError:
                     rdoRecords = rdoTable.ExecSQL(lookupFilter)
                     If (Err.Number <> 0) Then
                         MsgBox("Incorrect lookup format: " & lookupFilter, , "Timed Email Organizer Error")
-                        PriteTec_MsgBox("Error occurred processing SQL. Reason: " & Err.Description, MsgBoxStyle.OkOnly, "TimedEmailOrganizer.SQLExecute")
+                        YSUtil_MsgBox("Error occurred processing SQL. Reason: " & Err.Description, MsgBoxStyle.OkOnly, "TimedEmailOrganizer.SQLExecute")
                         Err.Clear()
                         On Error GoTo HandleError
                         GoTo NextRDOFolder
@@ -438,10 +438,8 @@ HandleError:
                             ' cannot start again.
                             Application.DoEvents()
                             m_iStep = 62
-                            ' Exit For leaves only this folder's record loop, and the folder and
-                            ' rule loops keep going. The flag stays set until the next Run, so
-                            ' each later folder still handles its newest record before stopping
-                            ' here.
+                            ' Exit For leaves this folder's record loop; the folder and rule
+                            ' loops below stop on the same flag.
                             If m_cancelWanted = True Then
                                 Exit For
                             End If
@@ -461,10 +459,12 @@ HandleError:
                 '---get rid of the record sets
 NextRDOFolder:
                 theRDOFolder = Nothing
+                If m_cancelWanted = True Then Exit For
             Next
 ' Disabled rules jump here, past all of their folders.
 NextTimedRule:
             theTimedRule = Nothing
+            If m_cancelWanted = True Then Exit For
         Next
 
         ' A count of zero means no rules were passed in, so the loops did nothing.
@@ -487,7 +487,7 @@ NextTimedRule:
         Exit Sub
 
 HandleError:
-        PriteTec_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmTestSelectedRules.Run")
+        YSUtil_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmTestSelectedRules.Run")
 
     End Sub
 
@@ -504,7 +504,7 @@ HandleError:
         Exit Sub
 
 HandleError:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.Cancel.Clicked")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.Cancel.Clicked")
 
     End Sub
 
@@ -520,7 +520,7 @@ HandleError:
         Exit Sub
 
 HandleError:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ProgressChanged")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ProgressChanged")
 
     End Sub
 
@@ -551,7 +551,7 @@ HandleError:
         Exit Sub
 HandleError:
 
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.DoubleClick")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.DoubleClick")
 
     End Sub
 
@@ -570,6 +570,7 @@ HandleError:
         Dim timedRuleAction As CTimedRuleAction
         Dim bMayContainForwards As Boolean = False
         Dim confMsg As MsgBoxResult
+        Dim nChosen As Integer = 0
 
         On Error GoTo HandleError
 
@@ -585,11 +586,16 @@ HandleError:
             theTimedRule = Nothing
         Next i
 
+        ' Only the rows chosen in the grid are acted on.
+        For i = 1 To grdEmails.Rows.Count() - 1
+            If grdEmails.Rows(i).Selected Then nChosen = nChosen + 1
+        Next i
+
         '---warn the user
         If bMayContainForwards = True Then
-            ' The figure quoted here is every listed row, whichever rule listed it.
+            ' The figure quoted here is every chosen row, whichever rule listed it.
             confMsg = MsgBox("At least one rule has a Forward, Forward As Attachment, or Reply action.  This will cause " & _
-                             grdEmails.Rows.Count - 1 & " forwards and/or replies to occur.  Are you sure you want to continue?", _
+                             nChosen & " forwards and/or replies to occur.  Are you sure you want to continue?", _
                             MsgBoxStyle.YesNo, "Timed Email Organizer Warning")
             WriteToLog("frmTestSelectedRules.ExecuteActions", "User warned about Forward, Forward As Attachment, and/or Reply action.  Continue? Response: " & confMsg.ToString)
             If confMsg <> MsgBoxResult.Yes Then
@@ -605,6 +611,7 @@ HandleError:
 
         ' Row 0 is the header, so the data rows are 1 through Count - 1.
         For i = 1 To grdEmails.Rows.Count() - 1
+            If grdEmails.Rows(i).Selected = False Then Continue For
 
             lblStatus.Text = "Working on email " & i & " of " & grdEmails.Rows.Count - 1
             lblStatus.Refresh()
@@ -658,12 +665,12 @@ HandleError:
         Exit Sub
 
 HandleError:
-        PriteTec_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.ExecuteActions")
+        YSUtil_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.ExecuteActions")
 
     End Sub
 
     Private Sub cmdMeetsConditions_Click(sender As Object, e As EventArgs) Handles cmdMeetsConditions.Click
-        '---check whether each email in the grid meets the conditions of its timed rule
+        '---check whether each chosen email in the grid meets the conditions of its timed rule
 
         Dim timedRuleId As Integer
         Dim theRDOMail As Redemption.RDOMail
@@ -682,6 +689,8 @@ HandleError:
         WriteToReport("Begin executing actions after testing selected rules", True)
 
         For i = 1 To grdEmails.Rows.Count() - 1
+            ' Only the rows chosen in the grid are checked.
+            If grdEmails.Rows(i).Selected = False Then Continue For
 
             m_iStep = 4
             timedRuleId = grdEmails(i, m_colTimedRuleId)
@@ -737,7 +746,7 @@ HandleError:
         Exit Sub
 
 HandleError:
-        PriteTec_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.MeetsConditions")
+        YSUtil_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.MeetsConditions")
 
     End Sub
 

@@ -1,0 +1,113 @@
+Imports System.Globalization
+Imports System.Text.RegularExpressions
+Imports TEOShared
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' A tiny mail store (TEO_MAILSTORE) and app data folder (UserProfile) in a temp folder, a unique
+''' app title for the settings, and a session logged on through StartRDOSession.
+''' </summary>
+Public Class TestStore
+    Implements IDisposable
+
+    Public Const Profile As String = "TestProfile"
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "teoshared-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly StorePath As String = Path.Combine(Root, Profile)
+    Public ReadOnly Title As String = "SharedTests " & Guid.NewGuid().ToString("N")
+    Public ReadOnly Session As Redemption.RDOSession
+
+    Public Sub New()
+        For Each f In {"Inbox", "Sent Items", "Deleted Items", "Drafts", "Outbox", "Archive", "Projects"}
+            Directory.CreateDirectory(Path.Combine(StorePath, f))
+        Next
+        Directory.CreateDirectory(Path.Combine(Root, "Documents", "Elneto Software"))
+        Environment.SetEnvironmentVariable("TEO_MAILSTORE", StorePath)
+        Environment.SetEnvironmentVariable("UserProfile", Root)
+        YSUtil_SetAppTitle(Title)
+        SaveSetting(Title, "TimedEmailOrganizer", "RDOChosenProfile", Profile)
+        Session = StartRDOSession("SharedTests")
+    End Sub
+
+    ''' <summary>A file in the app data folder (Documents\Elneto Software under UserProfile).</summary>
+    Public Function AppFile(name As String) As String
+        Return Path.Combine(Root, "Documents", "Elneto Software", name)
+    End Function
+
+    ''' <summary>"{d-2.5}" in a header becomes now plus that many days, as the store writes dates.</summary>
+    Private Shared Function Expand(s As String) As String
+        Return Regex.Replace(s, "\{d([+-][0-9.]+)\}", Function(m) Now.AddDays(Double.Parse(m.Groups(1).Value, CultureInfo.InvariantCulture)).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture))
+    End Function
+
+    ''' <summary>Writes one .eml; headers are "Name: value" ("Body: ..." gives the body, "|" splits several).</summary>
+    Public Sub Mail(folder As String, subject As String, Optional headers As String = "")
+        Dim h As New Dictionary(Of String, String) From {
+            {"From", "Alice <alice@example.com>"}, {"To", "Me <me@example.com>"}, {"Subject", subject},
+            {"Date", "{d-1}"}, {"X-Received-Time", "{d-1}"}, {"X-Unread", "1"}, {"Body", "Hello"}}
+        Dim extra As New List(Of String)
+        For Each line In headers.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim c = line.IndexOf(":"c)
+            Dim name = line.Substring(0, c).Trim()
+            If name = "X-Attachment" Then extra.Add(line.Trim()) Else h(name) = line.Substring(c + 1).Trim()
+        Next
+        Dim text = String.Join(vbCrLf, h.Where(Function(p) p.Key <> "Body").Select(Function(p) p.Key & ": " & p.Value).Concat(extra))
+        File.WriteAllText(Path.Combine(StorePath, folder, Guid.NewGuid().ToString("N") & ".eml"), Expand(text & vbCrLf & vbCrLf & h("Body")))
+    End Sub
+
+    ''' <summary>Headers (and "Body") of every message in the folder with this subject.</summary>
+    Public Function Find(folder As String, subject As String) As List(Of Dictionary(Of String, String))
+        Dim result As New List(Of Dictionary(Of String, String))
+        For Each f In Directory.GetFiles(Path.Combine(StorePath, folder), "*.eml")
+            Dim text = File.ReadAllText(f).Replace(vbCrLf, vbLf)
+            Dim cut = text.IndexOf(vbLf & vbLf)
+            Dim h As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {{"Body", text.Substring(cut + 2)}}
+            For Each line In text.Substring(0, cut).Split(ChrW(10))
+                Dim c = line.IndexOf(":"c)
+                Dim name = line.Substring(0, c)
+                h(name) = If(h.ContainsKey(name), h(name) & "|", "") & line.Substring(c + 1).Trim()
+            Next
+            If h("Subject") = subject Then result.Add(h)
+        Next
+        Return result
+    End Function
+
+    ''' <summary>A folder of this store as the rules keep it.</summary>
+    Public Shared Function Folder(name As String) As CRDOFolders
+        Dim list As New CRDOFolders
+        Dim f As New CRDOFolder
+        f.FullPathName = "\\" & Profile & "\" & name
+        list.Add(f)
+        Return list
+    End Function
+
+    Public Shared Function Recipients(name As String, address As String) As CRDORecipients
+        Dim list As New CRDORecipients
+        Dim r As New CRDORecipient
+        r.DisplayName = name
+        r.EmailAddress = address
+        r.RecipAddressType = "SMTP"
+        r.AddressEntryId = ""
+        list.Add(r)
+        Return list
+    End Function
+
+    ''' <summary>An enabled rule on the Inbox with no condition or action set yet.</summary>
+    Public Shared Function NewRule(Optional name As String = "Test rule") As CTimedRule
+        Dim rule As New CTimedRule
+        rule.Name = name
+        rule.Enabled = True
+        rule.MonitoredFolderList = Folder("Inbox")
+        Return rule
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            DeleteSetting(Title)
+        Catch
+        End Try
+        Try
+            Directory.Delete(Root, True)
+        Catch
+        End Try
+    End Sub
+End Class
