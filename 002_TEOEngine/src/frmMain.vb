@@ -16,8 +16,17 @@ Public Class frmMain
     Private WithEvents m_timer As Timer
     Private WithEvents m_timedRules As CTimedRules
     Private m_addedSystemEventHandlers As Boolean
-    Private Declare Auto Function SetThreadExecutionState Lib "kernel32.dll" (
+    Private Declare Auto Function SetThreadExecutionStateApi Lib "kernel32.dll" Alias "SetThreadExecutionState" (
    ByVal esFlags As EXECUTION_STATE) As EXECUTION_STATE
+
+    ' Where there is no kernel32 (Mono on Linux) the machine is not kept awake and the engine goes on.
+    Private Function SetThreadExecutionState(ByVal esFlags As EXECUTION_STATE) As EXECUTION_STATE
+        Try
+            Return SetThreadExecutionStateApi(esFlags)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            Return 0
+        End Try
+    End Function
 
     ' Bitmasks
     <FlagsAttribute()>

@@ -642,6 +642,15 @@ ErrorHandler:
                     myFound = True
                 End If
                 If myFound Then
+                    ' A phrase after a plain term is joined with AND, as two plain terms are.
+                    If lastText <> "" And lastText <> " OR " And lastText <> " AND " And lastText <> " NOT " Then
+                        rawPattern = rawPattern & " AND "
+                    End If
+                    ' A single quoted word, such as "Urgent", opens and closes the phrase at once.
+                    If workingString.Length > 1 And workingString.StartsWith("""") And workingString.EndsWith("""") Then
+                        workingString = workingString.Substring(0, workingString.Length - 1) & "%'"
+                        myFound = False
+                    End If
                     workingString = conditionElement & " LIKE " & workingString.Replace("""", "'%")
                 Else
                     workingString = " " & workingString.Replace("""", "%'")

@@ -13,6 +13,7 @@ Public Class frmActionForwardAsAttachmentOptions
         End Set
     End Property
 
+    Private m_timedRule As CTimedRule
     Private m_rdoRecipients As CRDORecipients
     Private m_initializing As Boolean
 

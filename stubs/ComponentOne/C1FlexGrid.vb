@@ -64,6 +64,14 @@ Namespace C1.Win.C1FlexGrid
         UserData = 4
         All = 7
     End Enum
+    Public Enum FileFormatEnum
+        TextComma
+        TextTab
+    End Enum
+    <Flags> Public Enum FileFlags
+        None = 0
+        IncludeFixedCells = 1
+    End Enum
     <Flags> Public Enum SortFlags
         None = 0
         Ascending = 1
@@ -502,6 +510,18 @@ Namespace C1.Win.C1FlexGrid
                     c.Value = Nothing
                 Next
             Next
+        End Sub
+        ''' <summary>Writes the visible columns as tab- or comma-separated text (CSV quoting).</summary>
+        Public Sub SaveGrid(fileName As String, format As FileFormatEnum, flags As FileFlags)
+            Dim sep As String = If(format = FileFormatEnum.TextComma, ",", vbTab)
+            Dim cols = Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).Select(Function(c) c.Index).ToList()
+            Dim sb As New System.Text.StringBuilder
+            For r As Integer = If((flags And FileFlags.IncludeFixedCells) <> 0, 0, FixedRows) To Rows.Count - 1
+                Dim cells = cols.Select(Function(c) CStr(If(Me(r, c), "")))
+                If format = FileFormatEnum.TextComma Then cells = cells.Select(Function(v) If(v.IndexOfAny({","c, """"c, vbCr(0), vbLf(0)}) >= 0, """" & v.Replace("""", """""") & """", v))
+                sb.AppendLine(String.Join(sep, cells))
+            Next
+            System.IO.File.WriteAllText(fileName, sb.ToString())
         End Sub
         Public Sub RemoveItem(row As Integer)
             BaseRows.RemoveAt(row - FixedRows)

@@ -54,8 +54,8 @@ Public Class TestStore
         File.WriteAllText(Path.Combine(StorePath, folder, Guid.NewGuid().ToString("N") & ".eml"), Expand(text & vbCrLf & vbCrLf & h("Body")))
     End Sub
 
-    ''' <summary>Headers (and "Body") of every message in the folder with this subject.</summary>
-    Public Function Find(folder As String, subject As String) As List(Of Dictionary(Of String, String))
+    ''' <summary>Headers (and "Body") of every message in the folder whose header (Subject) has this value.</summary>
+    Public Function Find(folder As String, value As String, Optional header As String = "Subject") As List(Of Dictionary(Of String, String))
         Dim result As New List(Of Dictionary(Of String, String))
         For Each f In Directory.GetFiles(Path.Combine(StorePath, folder), "*.eml")
             Dim text = File.ReadAllText(f).Replace(vbCrLf, vbLf)
@@ -66,9 +66,13 @@ Public Class TestStore
                 Dim name = line.Substring(0, c)
                 h(name) = If(h.ContainsKey(name), h(name) & "|", "") & line.Substring(c + 1).Trim()
             Next
-            If h("Subject") = subject Then result.Add(h)
+            If h.ContainsKey(header) AndAlso h(header) = value Then result.Add(h)
         Next
         Return result
+    End Function
+
+    Public Shared Function Value(headers As Dictionary(Of String, String), name As String) As String
+        Return If(headers.ContainsKey(name), headers(name), Nothing)
     End Function
 
     ''' <summary>A folder of this store as the rules keep it.</summary>
