@@ -416,9 +416,9 @@ ErrorHandler:
                     ' OutgoingCopyWanted is false. If no path resolved, the item stays and is only
                     ' marked read.
                     If moveAlsoDone Then
-                        ' The stored string is converted to Boolean in the same way. When the key
+                        ' The stored string is converted to Boolean with CBool. When the key
                         ' is absent, the default False applies, so the item is deleted.
-                        If Not GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "OutgoingCopyWanted", False) Then
+                        If Not CBool(GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "OutgoingCopyWanted", False)) Then
                             rdoItem.Delete()
                             WriteToLog("IModuleAPI_YSItemEvent", "Move wanted, so email deleted out of Sent Items")
                         Else

@@ -101,7 +101,8 @@ eh:
         m_addedSystemEventHandlers = True
 
         Dim bShowEngineWanted As Boolean = CBool(GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "ShowEngineWanted", True))
-        Visible = bShowEngineWanted
+        ' Applied once the start has shown the form: a Visible set during Load is undone by that show.
+        BeginInvoke(New MethodInvoker(Sub() Visible = bShowEngineWanted))
 
         Exit Sub
 eh:
