@@ -102,7 +102,7 @@ eh:
 
         Dim bShowEngineWanted As Boolean = CBool(GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "ShowEngineWanted", True))
         ' Applied once the start has shown the form: a Visible set during Load is undone by that show.
-        BeginInvoke(New MethodInvoker(Sub() Visible = bShowEngineWanted))
+        BeginInvoke(New Action(Of Boolean)(AddressOf SetVisibleCore), bShowEngineWanted)
 
         Exit Sub
 eh:

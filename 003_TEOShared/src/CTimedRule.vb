@@ -1679,6 +1679,11 @@ ErrorHandler:
                 'If this element marks the beginning of a phrase, open a lookahead for it
                 ' Otherise, clean up the the ending " and make sure it's surrounded with spaces
                 If foundQuotes Then
+                    ' A phrase after a plain term first closes that term's lookahead, as a plain
+                    ' term does.
+                    If lastText <> "" And lastText <> " OR " And lastText <> " AND " And lastText <> " NOT " Then
+                        regexString = regexString + ")"
+                    End If
                     ' A token with quotation marks at both ends, such as "urgent", opens and
                     ' closes the phrase at once, so foundQuotes is turned back off.
                     If temporaryString.EndsWith("""") Then

@@ -224,7 +224,7 @@ Error_Handler:
         grdRules.Cols(m_colTimedRuleId).Visible = False
         grdRules.Cols(m_colTimedRuleId).DataType = GetType(Integer)
         grdRules.Cols(m_colTimedRuleId).Width = 0
-        ' Every column starts read-only. DragEnter makes them all editable until the next
+        ' Every column but Enabled starts read-only. DragEnter makes them all editable until the next
         ' InitializeGrid.
         grdRules.Cols(m_colTimedRuleId).AllowEditing = False
 
@@ -246,7 +246,7 @@ Error_Handler:
         grdRules.Cols(m_colEnabled).Visible = True
         grdRules.Cols(m_colEnabled).DataType = GetType(Boolean)
         grdRules.Cols(m_colEnabled).Width = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "WidthGridRulesEnabled", 50)
-        grdRules.Cols(m_colEnabled).AllowEditing = False
+        grdRules.Cols(m_colEnabled).AllowEditing = True
 
         '----------------------------------
         ' Rule name
@@ -1282,8 +1282,9 @@ Error_Handler:
         ' A drop below the last row ends up here. For example, with a header and 5 rules, dragging
         ' 2 rows below the end gives targetRow 6, then 7 after the increment. The grid now has 4
         ' rows, so targetRow becomes 5 and InsertRange(4, 2) appends rows 4 and 5. The Select
-        ' below then covers rows 4 to 5 for the paste.
-        If targetRow >= grdRules.Rows.Count Then
+        ' below then covers rows 4 to 5 for the paste. A drop on the header is never one, even when
+        ' a single row is left after the removal.
+        If Not AddAtEndWanted AndAlso targetRow >= grdRules.Rows.Count Then
             targetRow = grdRules.Rows.Count + 1
             InsertAtEndWanted = True
         End If

@@ -186,6 +186,8 @@ Namespace C1.Win.C1FlexGrid
                 Return m_grid.RowTemplate.Height
             End Get
             Set(value As Integer)
+                ' Not below the DataGridView's own row height: Mono draws no text in lower rows.
+                value = Math.Max(value, m_grid.MinRowHeight)
                 m_grid.RowTemplate.Height = value
                 For Each r As DataGridViewRow In m_grid.BaseRows
                     r.Height = value
@@ -322,6 +324,7 @@ Namespace C1.Win.C1FlexGrid
     Public Class C1FlexGrid
         Inherits DataGridView
         Friend FixedRows As Integer = 1
+        Friend ReadOnly MinRowHeight As Integer = RowTemplate.Height
         Private m_extendLastCol As Boolean
         Private m_selectMode As SelectionModeEnum
         Private m_dropMode As DropModeEnum

@@ -71,7 +71,9 @@ Namespace Redemption
 				If SelectedFolder IsNot Nothing Then
 					tree.SelectedNode = AllNodes(tree.Nodes).FirstOrDefault(Function(n) DirectCast(n.Tag, RDOFolder).EntryID = SelectedFolder.EntryID)
 				End If
+				Dim picked = tree.SelectedNode ' kept here: Mono clears SelectedNode when the form closes
 				AddHandler tree.AfterSelect, Sub(o, e)
+					picked = e.Node
 					Dim enable = True
 					RaiseEvent OnSelectFolder(DirectCast(e.Node.Tag, RDOFolder), enable)
 					ok.Enabled = enable
@@ -98,11 +100,11 @@ Namespace Redemption
 					For Each n In AllNodes(tree.Nodes).Where(Function(x) x.Checked)
 						SelectedEntryIds.Add(DirectCast(n.Tag, RDOFolder).EntryID)
 					Next
-					If SelectedEntryIds.Count = 0 AndAlso tree.SelectedNode IsNot Nothing Then SelectedEntryIds.Add(DirectCast(tree.SelectedNode.Tag, RDOFolder).EntryID)
+					If SelectedEntryIds.Count = 0 AndAlso picked IsNot Nothing Then SelectedEntryIds.Add(DirectCast(picked.Tag, RDOFolder).EntryID)
 					If SelectedEntryIds.Count > 0 Then SelectedFolder = m_session.GetFolderFromID(SelectedEntryIds(1))
 				Else
-					If tree.SelectedNode Is Nothing Then Return False
-					SelectedFolder = DirectCast(tree.SelectedNode.Tag, RDOFolder)
+					If picked Is Nothing Then Return False
+					SelectedFolder = DirectCast(picked.Tag, RDOFolder)
 					SelectedEntryIds.Clear()
 					SelectedEntryIds.Add(SelectedFolder.EntryID)
 				End If

@@ -1,6 +1,7 @@
 ' Stand-in for Redemption's RDOSession (ProgId SSOutlook.SSRDOSession), its stores, folders, item
 ' collections, MAPITable and the Redemption enums, working over the on-disk store described in
-' MailStore.vb.
+' MailStore.vb. There is no Exchange server: LogonExchangeMailbox and LogonHostedExchangeMailbox stand
+' in for the Exchange sign-in by logging on to the same store (see their comments).
 Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 
@@ -120,10 +121,15 @@ Namespace Redemption
 			m_loggedOn = True
 		End Sub
 
-		''' <summary>There is no Exchange server: the session stays logged off.</summary>
+		''' <summary>Stands in for the Exchange sign-in: logs on to the TEO_MAILSTORE store when user and server are given.</summary>
 		Public Sub LogonExchangeMailbox(User As String, ServerName As String)
+			If User <> "" AndAlso ServerName <> "" Then Logon()
 		End Sub
+		''' <summary>Stands in for the hosted Exchange sign-in: logs on to the TEO_MAILSTORE store when an SMTP address is
+		''' given and the password equals TEO_MAILSTORE_PASSWORD (any password when that is unset).</summary>
 		Public Sub LogonHostedExchangeMailbox(SMTPAddress As String, UserName As String, Password As String)
+			Dim wanted = Environment.GetEnvironmentVariable("TEO_MAILSTORE_PASSWORD")
+			If SMTPAddress <> "" AndAlso (String.IsNullOrEmpty(wanted) OrElse Password = wanted) Then Logon()
 		End Sub
 
 		Public Sub Logoff()

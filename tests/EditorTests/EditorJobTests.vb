@@ -1,3 +1,4 @@
+Imports C1.Win.C1FlexGrid
 Imports TEOShared
 
 ''' <summary>One test per rules-editor job (J9-J16, J19, J21), each through the forms' own handlers.</summary>
@@ -14,37 +15,200 @@ Public Class EditorJobTests
         Directory.Delete(h.Root, True)
     End Sub
 
+    Private Function Grid() As C1FlexGrid
+        Return DirectCast(Harness.Ctl(h.Grid, "grdRules"), C1FlexGrid)
+    End Function
+
+    ''' <summary>Makes grid row r the current, selected row, as a click on it does.</summary>
+    Private Sub SelectRow(r As Integer)
+        Dim view As DataGridView = Grid()
+        view.CurrentCell = view.Rows(r - 1).Cells(3)
+    End Sub
+
+    ''' <summary>Opens the edit form (Edit button or double-click) and waits until it has loaded.</summary>
+    Private Function OpenEditForm(handler As String) As Form
+        Harness.Invoke(h.Grid, handler)
+        Dim edit As Form = Harness.Ctl(h.Grid, "m_frmEditTimedRule")
+        Harness.WaitFor(Function() edit.Visible AndAlso Not CBool(Harness.Ctl(edit, "m_initializing")))
+        Return edit
+    End Function
+
     <Fact>
-    Public Sub J21_ChooseFolderButtonsSetMonitoredMoveAndCopyFolders()
-        Directory.CreateDirectory(Path.Combine(h.Root, "My Documents", "Elneto Software"))
-        h.SeedRules("Invoice")
+    Public Sub J09_GridShowsTheProfilesRulesAsText()
+        h.SeedRules("Alpha", "Beta")
         Harness.RunUI(Sub()
                           h.OpenGrid()
-                          Harness.Invoke(h.Grid, "RibbonButtonEdit_Click")
-                          Dim edit = Harness.Ctl(h.Grid, "m_frmEditTimedRule")
-                          Harness.WaitFor(Function() edit.Visible)
-                          h.Answer(Function(f) PickFolder(f, "Archive"))
-                          Harness.Invoke(edit, "cmdChooseFolderMove_Click")
-                          Dim mf = Harness.Ctl(edit, "m_timedRuleMoveToFolders")
-                          Console.WriteLine("DBG count=" & mf.Count & " ok=" & Harness.Ctl(edit, "cmdOk").Enabled & " init=" & Harness.Ctl(edit, "m_initializing"))
-                          If mf.Count > 0 Then Console.WriteLine("DBG " & mf.Item(1).FullPathName & "|" & mf.Item(1).Name)
-                          For Each fl In Directory.GetFiles(Path.Combine(h.Root, "My Documents", "Elneto Software")) : Console.WriteLine("DBG " & fl & vbLf & File.ReadAllText(fl)) : Next
-                          Assert.Equal("\\Personal\Inbox\Archive", Harness.Ctl(edit, "txtActionMoveFolderPath").Text)
+                          Assert.Equal(3, Grid.Rows.Count)
+                          Assert.Equal("Beta", Grid()(2, 3))
+                          Assert.Equal("Inbox", Grid()(2, 5))
+                          Assert.Contains("Beta", CStr(Grid()(2, 6)))
+                          Assert.NotEqual("", CStr(Grid()(2, 7)))
                       End Sub)
     End Sub
 
-    ''' <summary>Selects (and ticks) the named folder in RDOSelectFoldersDialog's tree, then OK.</summary>
+    <Fact>
+    Public Sub J10_AddRuleWithSubjectConditionAndMoveAction()
+        Harness.RunUI(Sub()
+                          h.AnswerClick("OK")       ' no rules file yet: "Could not load the rules."
+                          h.OpenGrid()
+                          h.AnswerClick("Incoming") ' the new-rule prompt: monitor the Inbox
+                          Dim edit = OpenEditForm("RibbonButtonAdd_Click")
+                          Harness.Ctl(edit, "chkConditionSubjectWanted").Checked = True
+                          Harness.Ctl(edit, "txtConditionSubject").Text = "Invoice"
+                          Harness.Ctl(edit, "chkActionMoveWanted").Checked = True
+                          h.Answer(Function(f) PickFolder(f, "Archive"))
+                          Harness.Invoke(edit, "cmdChooseFolderMove_Click")
+                          Harness.Invoke(edit, "cmdOk_Click")
+                          Assert.Equal(2, Grid.Rows.Count)
+                      End Sub)
+        Dim xml = h.RulesXml()
+        Assert.Contains("<ConditionSubject>Invoice</ConditionSubject>", xml)
+        Assert.Contains(">\\Personal\Inbox</MonitoredFolder1>", xml)
+        Assert.Contains("\\Personal\Inbox\Archive", xml)
+    End Sub
+
+    <Fact>
+    Public Sub J11_EditRuleByDoubleClickChangesItsFields()
+        h.SeedRules("Alpha")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          SelectRow(1)
+                          Dim edit = OpenEditForm("grdRules_DoubleClick")
+                          Harness.Ctl(edit, "txtName").Text = "Renamed"
+                          Harness.Ctl(edit, "txtTag").Text = "Bills"
+                          Harness.Ctl(edit, "chkActionSetImportance").Checked = True
+                          Harness.Invoke(edit, "cmdOk_Click")
+                          Assert.Equal("Renamed", Grid()(1, 3))
+                      End Sub)
+        Dim xml = h.RulesXml()
+        Assert.Contains("<Name>Renamed</Name>", xml)
+        Assert.Contains("<Tag>Bills</Tag>", xml)
+        Assert.Contains("<ActionSetImportanceWanted>True</ActionSetImportanceWanted>", xml)
+    End Sub
+
+    <Fact>
+    Public Sub J12_DeleteRemovesTheSelectedRule()
+        h.SeedRules("Alpha", "Beta")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          SelectRow(1)
+                          h.AnswerClick("Yes")
+                          Harness.Invoke(h.Grid, "RibbonButtonDelete_Click")
+                          Assert.Equal(2, Grid.Rows.Count)
+                      End Sub)
+        Assert.DoesNotContain("<Name>Alpha</Name>", h.RulesXml())
+        Assert.Contains("<Name>Beta</Name>", h.RulesXml())
+    End Sub
+
+    <Fact>
+    Public Sub J13_InGridEditsTakeWhenAllRulesAreSaved()
+        h.SeedRules("Alpha")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          Grid()(1, 3) = "Gamma"
+                          Harness.Invoke(h.Grid, "grdRules_ValidateEdit", Grid(), New ValidateEditEventArgs(1, 3, CheckEnum.None))
+                          Grid()(1, 4) = "Work"
+                          Harness.Invoke(h.Grid, "grdRules_ValidateEdit", Grid(), New ValidateEditEventArgs(1, 4, CheckEnum.None))
+                          Harness.Invoke(h.Grid, "grdRules_ValidateEdit", Grid(), New ValidateEditEventArgs(1, 2, CheckEnum.Unchecked))
+                          Assert.DoesNotContain("Gamma", h.RulesXml())
+                          Harness.Invoke(h.Grid, "RibbonButtonSaveAllRules_Click")
+                      End Sub)
+        Dim xml = h.RulesXml()
+        Assert.Contains("<Name>Gamma</Name>", xml)
+        Assert.Contains("<Tag>Work</Tag>", xml)
+        Assert.Contains("<Enabled>False</Enabled>", xml)
+    End Sub
+
+    <Fact>
+    Public Sub J14_SaveAsTextWritesTheGridAsText()
+        h.SeedRules("Alpha")
+        Dim target = Path.Combine(h.Root, "rules.csv")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          h.Answer(Function(f) ChooseFile(f, target, "Save"))
+                          Harness.Invoke(h.Grid, "RibbonButtonSaveAsText_Click")
+                      End Sub)
+        Dim lines = File.ReadAllLines(target)
+        Assert.StartsWith("Order,Enabled,Name,Tag,Folder", lines(0))
+        Assert.StartsWith("1,True,Alpha,,Inbox,", lines(1))
+    End Sub
+
+    <Fact>
+    Public Sub J15_MoveUpChangesTheExecutionOrder()
+        h.SeedRules("Alpha", "Beta")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          SelectRow(2)
+                          Harness.Invoke(h.Grid, "RibbonButtonMoveUp_Click")
+                          Assert.Equal("Beta", Grid()(1, 3))
+                          Harness.Invoke(h.Grid, "RibbonButtonSaveAllRules_Click")
+                      End Sub)
+        Dim xml = h.RulesXml()
+        Assert.True(xml.IndexOf("<Name>Beta</Name>") < xml.IndexOf("<Name>Alpha</Name>"))
+        Assert.Contains("<Name>Beta</Name>" & vbNewLine & vbTab & "<Enabled>True</Enabled>" & vbNewLine & vbTab & "<ExecutionOrder>1</ExecutionOrder>", xml)
+    End Sub
+
+    <Fact>
+    Public Sub J16_BackupThenRestoreBringsTheRulesBack()
+        h.SeedRules("Alpha")
+        Dim backup = Path.Combine(h.Root, "backup.xml")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          h.Answer(Function(f) ChooseFile(f, backup, "Save"))
+                          Harness.Invoke(h.Grid, "RibbonButtonBackup_Click")
+                          SelectRow(1)
+                          h.AnswerClick("Yes")
+                          Harness.Invoke(h.Grid, "RibbonButtonDelete_Click")
+                          Assert.DoesNotContain("Alpha", h.RulesXml())
+                          h.Answer(Function(f) ChooseFile(f, backup, "Open"))
+                          Harness.Invoke(h.Grid, "RibbonButtonRestore_Click")
+                          Assert.Equal("Alpha", Grid()(1, 3))
+                      End Sub)
+        Assert.Contains("<Name>Alpha</Name>", File.ReadAllText(backup))
+        Assert.Contains("<Name>Alpha</Name>", h.RulesXml())
+    End Sub
+
+    <Fact>
+    Public Sub J19_HelpWithoutAHelpFileSaysSo()
+        Dim seen As New List(Of String)
+        h.SeedRules("Alpha")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          h.AnswerClick("OK", seen)
+                          Harness.Invoke(h.Grid, "RibbonButtonHelp_Click")
+                      End Sub)
+        Assert.Contains("help file", Assert.Single(seen))
+    End Sub
+
+    <Fact>
+    Public Sub J21_ChooseFolderButtonsSetMonitoredMoveAndCopyFolders()
+        h.SeedRules("Alpha")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          SelectRow(1)
+                          Dim edit = OpenEditForm("RibbonButtonEdit_Click")
+                          h.Answer(Function(f) PickFolder(f, "Drafts"))
+                          Harness.Invoke(edit, "cmdMultiFolders_Click")
+                          h.Answer(Function(f) PickFolder(f, "Archive"))
+                          Harness.Invoke(edit, "cmdChooseFolderMove_Click")
+                          h.Answer(Function(f) PickFolder(f, "Sent Items"))
+                          Harness.Invoke(edit, "cmdChooseFolderCopy_Click")
+                          Dim monitored As CRDOFolders = Harness.Ctl(edit, "m_timedRuleMonitoredFoldersList")
+                          Assert.Equal(1, monitored.Count)
+                          Assert.Equal("\\Personal\Drafts", monitored.Item(1).FullPathName)
+                          Assert.Equal("\\Personal\Inbox\Archive", Harness.Ctl(edit, "txtActionMoveFolderPath").Text)
+                          Assert.Equal("Sent Items", Harness.Ctl(edit, "txtActionCopyFolderPath").Text)
+                      End Sub)
+    End Sub
+
+    ''' <summary>Selects (and ticks, alone) the named folder in RDOSelectFoldersDialog's tree, then OK.</summary>
     Private Shared Function PickFolder(f As Form, name As String) As Boolean
-        Console.WriteLine("DBG pick " & f.Text & " " & f.GetType().Name)
         Dim tree = f.Controls.OfType(Of TreeView).First()
         For Each n In AllNodes(tree.Nodes)
             n.Checked = (n.Text = name)
             If n.Text = name Then tree.SelectedNode = n
         Next
-        Console.WriteLine("DBG sel " & tree.SelectedNode.Text)
-        Dim r = Harness.ClickButton(f, "Ok")
-        Console.WriteLine("DBG clicked " & r & " " & f.DialogResult.ToString() & " vis=" & f.Visible)
-        Return r
+        Return Harness.ClickButton(f, "Ok")
     End Function
 
     Private Shared Iterator Function AllNodes(nodes As TreeNodeCollection) As IEnumerable(Of TreeNode)
@@ -54,5 +218,11 @@ Public Class EditorJobTests
                 Yield c
             Next
         Next
+    End Function
+
+    ''' <summary>Types a full path into the file dialog's file name box and confirms.</summary>
+    Private Shared Function ChooseFile(f As Form, fileName As String, button As String) As Boolean
+        f.Controls.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+        Return Harness.ClickButton(f, button)
     End Function
 End Class
