@@ -10,8 +10,17 @@ Public Class frmTimer
 		ES_SYSTEM_REQUIRED = &H1
 	End Enum
 
-	<System.Runtime.InteropServices.DllImport("kernel32.dll", CharSet:=System.Runtime.InteropServices.CharSet.Auto, SetLastError:=True)>
+	<System.Runtime.InteropServices.DllImport("kernel32.dll", CharSet:=System.Runtime.InteropServices.CharSet.Auto, SetLastError:=True, EntryPoint:="SetThreadExecutionState")>
+	Private Shared Function SetThreadExecutionStateApi(ByVal esFlags As EXECUTION_STATE) As EXECUTION_STATE
+	End Function
+
+	' Where there is no kernel32 (Mono on Linux) the machine is not kept awake and the timer goes on.
 	Private Shared Function SetThreadExecutionState(ByVal esFlags As EXECUTION_STATE) As EXECUTION_STATE
+		Try
+			Return SetThreadExecutionStateApi(esFlags)
+		Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+			Return 0
+		End Try
 	End Function
 
 	Private m_rdoSession As Redemption.RDOSession

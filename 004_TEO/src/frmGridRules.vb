@@ -1282,9 +1282,9 @@ Error_Handler:
         ' A drop below the last row ends up here. For example, with a header and 5 rules, dragging
         ' 2 rows below the end gives targetRow 6, then 7 after the increment. The grid now has 4
         ' rows, so targetRow becomes 5 and InsertRange(4, 2) appends rows 4 and 5. The Select
-        ' below then covers rows 4 to 5 for the paste. A drop on the header is never one, even when
-        ' a single row is left after the removal.
-        If Not AddAtEndWanted AndAlso targetRow >= grdRules.Rows.Count Then
+        ' below then covers rows 4 to 5 for the paste. A drop on the last row left is not one: the
+        ' row is inserted under the pointer like any other.
+        If targetRow > grdRules.Rows.Count Then
             targetRow = grdRules.Rows.Count + 1
             InsertAtEndWanted = True
         End If

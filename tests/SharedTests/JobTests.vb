@@ -160,9 +160,13 @@ Public Class JobTests
         Using s As New TestStore
             Assert.True(s.Session.LoggedOn)
             Assert.Equal(TestStore.Profile, s.Session.ProfileName)
-            ' The chosen profile is missing: Exchange server 15 skips the mailbox logon, and the
-            ' hosted logon gets the stored password decrypted.
+            ' The chosen profile is missing: an Exchange server below 15 gets the mailbox logon.
             SaveSetting(s.Title, "TimedEmailOrganizer", "RDOChosenProfile", "Missing")
+            SaveSetting(s.Title, "TimedEmailOrganizer", "RDOExchangeUserName", "me")
+            SaveSetting(s.Title, "TimedEmailOrganizer", "RDOExchangeMailboxServerName", "mail01")
+            SaveSetting(s.Title, "TimedEmailOrganizer", "RDOExchangeMailboxServerVersion", "14.03.0123")
+            Assert.True(StartRDOSession("J7").LoggedOn)
+            ' Server 15 skips it; the hosted logon gets the stored password decrypted.
             SaveSetting(s.Title, "TimedEmailOrganizer", "RDOExchangeMailboxServerVersion", "15.0.1")
             SaveSetting(s.Title, "TimedEmailOrganizer", "ROHExchangeSMTPAddress", "me@example.com")
             SaveSetting(s.Title, "TimedEmailOrganizer", "ROHExchangeUserName", "me")

@@ -70,6 +70,7 @@ Public Class RuleTests
     <InlineData("clear")>
     <InlineData("move")>
     <InlineData("copy")>
+    <InlineData("prompt")>
     <InlineData("delete")>
     <InlineData("permanentdelete")>
     <InlineData("forward")>
@@ -91,6 +92,7 @@ Public Class RuleTests
                 Case "clear" : a.ClearAllCategoriesWanted = True
                 Case "move" : a.MoveToFoldersWanted = True : a.MoveToFolders = TestStore.Folder("Archive")
                 Case "copy" : a.CopyToFoldersWanted = True : a.CopyToFolders = TestStore.Folder("Archive")
+                Case "prompt" : a.PromptForFolderWanted = True : TestStore.AnswerFolderDialog("Projects")
                 Case "delete" : a.DeleteWanted = True
                 Case "permanentdelete" : a.PermanentlyDeleteWanted = True
                 Case "forward" : a.ForwardWanted = True : a.ForwardTo = TestStore.Recipients("Dan", "dan@x.com")
@@ -111,6 +113,7 @@ Public Class RuleTests
                 Case "clear" : Assert.Equal("", If(TestStore.Value(inbox(0), "X-Categories"), ""))
                 Case "move" : Assert.Empty(inbox) : Assert.Single(s.Find("Archive", "Task"))
                 Case "copy" : Assert.Single(inbox) : Assert.Single(s.Find("Archive", "Task"))
+                Case "prompt" : Assert.Empty(inbox) : Assert.Single(s.Find("Projects", "Task"))
                 Case "delete" : Assert.Empty(inbox) : Assert.Single(s.Find("Deleted Items", "Task"))
                 Case "permanentdelete" : Assert.Empty(inbox) : Assert.Empty(s.Find("Deleted Items", "Task"))
                 Case "forward" : Assert.Contains("dan@x.com", s.Find("Sent Items", "FW: Task").Single()("To"))

@@ -1,5 +1,6 @@
 Imports System.Globalization
 Imports System.Text.RegularExpressions
+Imports System.Windows.Forms
 Imports TEOShared
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -103,6 +104,25 @@ Public Class TestStore
         rule.MonitoredFolderList = Folder("Inbox")
         Return rule
     End Function
+
+    ''' <summary>Answers the next folder dialog (Redemption's RDOSelectFoldersDialog) with this folder and OK.</summary>
+    Public Shared Sub AnswerFolderDialog(folderName As String)
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Controls.OfType(Of TreeView)().Any())
+                               If f Is Nothing Then Return
+                               t.Stop()
+                               Dim tree = f.Controls.OfType(Of TreeView)().First()
+                               Dim todo As New Stack(Of TreeNode)(tree.Nodes.Cast(Of TreeNode)())
+                               While todo.Count > 0
+                                   Dim n = todo.Pop()
+                                   If n.Text = folderName Then n.Checked = True : tree.SelectedNode = n
+                                   For Each c As TreeNode In n.Nodes : todo.Push(c) : Next
+                               End While
+                               f.DialogResult = DialogResult.OK
+                           End Sub
+        t.Start()
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
