@@ -593,6 +593,14 @@ Namespace C1.Win.C1FlexGrid
                 If EditValidates(CurrentCell.RowIndex, CurrentCell.ColumnIndex) Then CommitEdit(DataGridViewDataErrorContexts.Commit) Else CancelEdit()
             End If
         End Sub
+        ''' <summary>Mono's DataGridView toggles a clicked check box without marking the cell dirty, so
+        ''' the click is validated and committed here.</summary>
+        Protected Overrides Sub OnCellMouseUp(e As DataGridViewCellMouseEventArgs)
+            MyBase.OnCellMouseUp(e)
+            If IsCurrentCellInEditMode AndAlso TypeOf CurrentCell Is DataGridViewCheckBoxCell AndAlso CBool(CurrentCell.EditedFormattedValue) <> CBool(If(CurrentCell.Value, False)) Then
+                If EditValidates(CurrentCell.RowIndex, CurrentCell.ColumnIndex) Then CommitEdit(DataGridViewDataErrorContexts.Commit) Else CancelEdit()
+            End If
+        End Sub
         Protected Overrides Sub OnCellValidating(e As DataGridViewCellValidatingEventArgs)
             If IsCurrentCellInEditMode AndAlso Not TypeOf CurrentCell Is DataGridViewCheckBoxCell AndAlso Not EditValidates(e.RowIndex, e.ColumnIndex) Then e.Cancel = True
             MyBase.OnCellValidating(e)

@@ -15,6 +15,10 @@ Namespace C1.Win.C1Input
 
     Public Class C1Button
         Inherits Button
+        ''' <summary>Mono draws no text on a button under 22 pixels high, and the forms' are 21.</summary>
+        Public Sub New()
+            MinimumSize = New Size(0, 22)
+        End Sub
         Public Property VisualStyle As Global.C1.Win.C1Input.VisualStyle
         Public Property VisualStyleBaseStyle As Global.C1.Win.C1Input.VisualStyle
     End Class
