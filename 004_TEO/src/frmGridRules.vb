@@ -854,12 +854,12 @@ Error_Handler:
     End Sub
 
     ''' <summary>
-    ''' Process.Start opens the file with its default handler. A missing file or a missing handler
-    ''' raises an error, which reaches Error_Handler.
+    ''' ShellExecute opens the file with its default handler. Failures reported only in its return
+    ''' value do not reach Error_Handler.
     ''' </summary>
     Private Sub ShowHelpFile(ByRef pathName As String)
         On Error GoTo Error_Handler
-        Process.Start(pathName)
+        ShellExecute(Me.Handle.ToInt32, "OPEN", pathName, "", "", 0)
         Exit Sub
 
 ' Reached only through Resume from Error_Handler, after the detailed message.

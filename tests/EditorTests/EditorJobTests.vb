@@ -148,6 +148,30 @@ Public Class EditorJobTests
         Assert.Contains("<Name>Beta</Name>" & vbNewLine & vbTab & "<Enabled>True</Enabled>" & vbNewLine & vbTab & "<ExecutionOrder>1</ExecutionOrder>", xml)
     End Sub
 
+    <Theory>
+    <InlineData(1, 2, "B A C")>
+    <InlineData(3, 0, "C A B")>
+    <InlineData(1, -1, "B C A")>
+    Public Sub J15_DragAndDropPutsTheRowUnderThePointer(dragRow As Integer, dropRow As Integer, expected As String)
+        h.SeedRules("A", "B", "C")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          SelectRow(dragRow)
+                          Dim view As DataGridView = Grid()
+                          Dim y = view.ColumnHeadersHeight \ 2
+                          If dropRow > 0 Then y = view.GetRowDisplayRectangle(dropRow - 1, False).Top + 8
+                          If dropRow < 0 Then y = view.GetRowDisplayRectangle(2, False).Bottom + 20
+                          Dim p = view.PointToScreen(New Drawing.Point(150, y))
+                          Dim data As New DataObject(Grid.Clip)
+                          Harness.Invoke(view, "OnDragEnter", New DragEventArgs(data, 0, p.X, p.Y, DragDropEffects.All, DragDropEffects.Move))
+                          Harness.Invoke(view, "OnDragDrop", New DragEventArgs(data, 0, p.X, p.Y, DragDropEffects.All, DragDropEffects.Move))
+                          Harness.WaitFor(Function() Not CBool(Harness.Ctl(h.Grid, "m_inDragDrop")))
+                          Harness.Invoke(h.Grid, "RibbonButtonSaveAllRules_Click")
+                      End Sub)
+        Dim names = Text.RegularExpressions.Regex.Matches(h.RulesXml(), "<Name>(.*)</Name>").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value)
+        Assert.Equal(expected, String.Join(" ", names))
+    End Sub
+
     <Fact>
     Public Sub J16_BackupThenRestoreBringsTheRulesBack()
         h.SeedRules("Alpha")
