@@ -278,7 +278,8 @@ ErrorHandler:
             Dim exceptResult As String = FilterBy(m_exception, Nothing, Nothing)
             ' FilterBy resets the flag, so a re-check the conditions asked for is kept.
             m_postProcessingWanted = m_postProcessingWanted Or conditionPostProcessingWanted
-            Filter = result & " AND NOT (" & exceptResult & ")"
+            If result <> "" Then result &= " AND "
+            Filter = result & "NOT (" & exceptResult & ")"
         End If
 
         State.WriteToDebugLog("Filter", "Filter: " & Filter)

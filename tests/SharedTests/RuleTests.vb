@@ -32,6 +32,7 @@ Public Class RuleTests
     <InlineData("flag", "0", "X-Flag-Status: 0", "X-Flag-Status: 2")>
     <InlineData("dueover", "2", "X-Flag-Due-By: {d-3}", "X-Flag-Due-By: {d-1}")>
     <InlineData("dueunder", "3", "X-Flag-Due-By: {d+2}", "X-Flag-Due-By: {d+5}")>
+    <InlineData("exceptiononly", "Miss", "", "")>
     Public Sub ConditionSelectsOnlyTheMatchingEmail(kind As String, value As String, hit As String, miss As String)
         Using s As New TestStore
             s.Mail("Inbox", "Hit", "X-Case: hit|" & hit)
@@ -55,6 +56,7 @@ Public Class RuleTests
                 Case "modified" : c.LastModificationTimeWanted = True
                 Case "flag" : c.FlagStatusWanted = True : c.FlagStatus = CInt(value)
                 Case "dueover" : c.FlagDueDateOverWanted = True : c.FlagDueDateOverAge = CInt(value) : c.FlagDueDateOverAgeUnits = DateInterval.Day
+                Case "exceptiononly" : rule.Exception.SubjectWanted = True : rule.Exception.Subject = value
                 Case "dueunder" : c.FlagDueDateUnderWanted = True : c.FlagDueDateUnderAge = CInt(value) : c.FlagDueDateUnderAgeUnits = DateInterval.Day
             End Select
             rule.Action.CategoryChangeWanted = True : rule.Action.CategoryName = "Hit"
