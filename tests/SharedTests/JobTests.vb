@@ -95,33 +95,6 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J3_ConditionSelectsTheMatchingEmail()
-        Using s As New TestStore
-            s.Mail("Inbox", "Old", "X-Received-Time: {d-10}")
-            s.Mail("Inbox", "New", "X-Received-Time: {d-1}")
-            Dim rule = TestStore.NewRule()
-            rule.Condition.AgeWanted = True : rule.Condition.Age = 5 : rule.Condition.AgeUnits = DateInterval.Day
-            rule.Action.CategoryChangeWanted = True : rule.Action.CategoryName = "Old mail"
-            Assert.True(rule.Execute(s.Session))
-            Assert.Equal("Old mail", s.Find("Inbox", "Old")(0)("X-Categories"))
-            Assert.False(s.Find("Inbox", "New")(0).ContainsKey("X-Categories"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub J4_ActionChangesTheMessageFile()
-        Using s As New TestStore
-            s.Mail("Inbox", "Report")
-            Dim rule = TestStore.NewRule()
-            rule.Action.MarkAsUnreadWanted = True : rule.Action.MarkAsUnreadValue = False
-            rule.Action.CopyToFoldersWanted = True : rule.Action.CopyToFolders = TestStore.Folder("Archive")
-            Assert.True(rule.Execute(s.Session))
-            Assert.Equal("0", s.Find("Inbox", "Report")(0)("X-Unread"))
-            Assert.Equal("0", s.Find("Archive", "Report")(0)("X-Unread"))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub J5_RuleReadsAsText()
         Dim rule = TestStore.NewRule()
         rule.MonitoredFolderList.Add(TestStore.Folder("Projects")(1))

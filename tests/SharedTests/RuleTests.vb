@@ -33,7 +33,7 @@ Public Class RuleTests
     <InlineData("dueover", "2", "X-Flag-Due-By: {d-3}", "X-Flag-Due-By: {d-1}")>
     <InlineData("dueunder", "3", "X-Flag-Due-By: {d+2}", "X-Flag-Due-By: {d+5}")>
     <InlineData("exceptiononly", "Miss", "", "")>
-    Public Sub ConditionSelectsOnlyTheMatchingEmail(kind As String, value As String, hit As String, miss As String)
+    Public Sub J3_ConditionSelectsOnlyTheMatchingEmail(kind As String, value As String, hit As String, miss As String)
         Using s As New TestStore
             s.Mail("Inbox", "Hit", "X-Case: hit|" & hit)
             s.Mail("Inbox", "Miss", "X-Case: miss|" & miss)
@@ -83,7 +83,7 @@ Public Class RuleTests
     <InlineData("importance")>
     <InlineData("flagstatus")>
     <InlineData("flagdue")>
-    Public Sub ActionChangesTheMessage(kind As String)
+    Public Sub J4_ActionChangesTheMessage(kind As String)
         Using s As New TestStore
             s.Mail("Inbox", "Task", "X-Categories: Blue|X-Unread: " & If(kind = "unread", "0", "1"))
             Dim rule = TestStore.NewRule()
