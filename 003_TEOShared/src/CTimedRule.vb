@@ -276,10 +276,16 @@ ErrorHandler:
         Else
             Dim conditionPostProcessingWanted As Boolean = m_postProcessingWanted
             Dim exceptResult As String = FilterBy(m_exception, Nothing, Nothing)
-            ' FilterBy resets the flag, so a re-check the conditions asked for is kept.
-            m_postProcessingWanted = m_postProcessingWanted Or conditionPostProcessingWanted
-            If result <> "" Then result &= " AND "
-            Filter = result & "NOT (" & exceptResult & ")"
+            If m_postProcessingWanted Then
+                ' The exception's SQL is wider than the exception, so its NOT would drop too much
+                ' mail: it is left out, and the MeetsConditions re-check applies it exactly.
+                Filter = result
+            Else
+                ' FilterBy resets the flag, so a re-check the conditions asked for is kept.
+                m_postProcessingWanted = conditionPostProcessingWanted
+                If result <> "" Then result &= " AND "
+                Filter = result & "NOT (" & exceptResult & ")"
+            End If
         End If
 
         State.WriteToDebugLog("Filter", "Filter: " & Filter)
@@ -670,6 +676,10 @@ ErrorHandler:
                 lastText = " AND "
                 foundAndOr = True
             ElseIf workingString.Equals("not", StringComparison.CurrentCultureIgnoreCase) Then
+                ' A "not" right after a term is joined with AND, as two plain terms are.
+                If lastText <> "" And lastText <> " OR " And lastText <> " AND " And lastText <> " NOT " Then
+                    rawPattern = rawPattern & " AND"
+                End If
                 rawPattern = rawPattern & " NOT "
                 lastText = " NOT "
             Else
@@ -1774,7 +1784,7 @@ ErrorHandler:
         regexString = regexString + "))"
 
         State.WriteToLog("Match", "FindIn: " & findIn & vbNewLine & "Pattern: " & pattern & vbNewLine & "Regex: " & regexString)
-        myRegex = New Regex(regexString, RegexOptions.IgnoreCase)
+        myRegex = New Regex(regexString, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         result = myRegex.IsMatch(findIn)
         myRegex = Nothing

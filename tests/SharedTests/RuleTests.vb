@@ -14,11 +14,14 @@ Public Class RuleTests
     <InlineData("subject", """Q1 Report""", "Subject: the Q1 Report", "Subject: the q1 report")>
     <InlineData("subject", """Urgent""", "Subject: Urgent call", "Subject: urgent call")>
     <InlineData("subject", "plan ""Q1 Report""", "Subject: plan for Q1 Report", "Subject: plan for q1 report")>
+    <InlineData("subject", "report not draft", "Subject: weekly report", "Subject: report draft")>
     <InlineData("body", "pineapple", "Body: I like pineapple pie", "Body: I like apple pie")>
+    <InlineData("body", """Project Alpha""", "Body: Hello team," & vbCrLf & "The Project Alpha kickoff", "Body: Hello team," & vbCrLf & "The Project Beta kickoff")>
     <InlineData("from", "Boss", "From: Big Boss <boss@corp.com>", "From: Alice <alice@example.com>")>
     <InlineData("to", "Carol", "To: Carol <carol@x.com>", "To: Dave <dave@x.com>")>
     <InlineData("toonly", "Carol", "To: Carol <carol@x.com>", "To: Dave <dave@x.com>|Cc: Carol <carol@x.com>")>
     <InlineData("toonly+exception", "Carol", "To: Carol <carol@x.com>", "To: Dave <dave@x.com>|Cc: Carol <carol@x.com>")>
+    <InlineData("toonlyexception", "Carol", "To: Dave <dave@x.com>|Cc: Carol <carol@x.com>", "To: Carol <carol@x.com>")>
     <InlineData("cconly", "Carol", "To: Dave <dave@x.com>|Cc: Carol <carol@x.com>", "To: Carol <carol@x.com>")>
     <InlineData("onbehalf", "Assistant", "X-Sent-On-Behalf-Of: The Assistant <asst@x.com>", "X-Sent-On-Behalf-Of: Someone <so@x.com>")>
     <InlineData("attachment", "report", "X-Attachment: report.pdf", "X-Attachment: photo.jpg")>
@@ -57,6 +60,9 @@ Public Class RuleTests
                 Case "flag" : c.FlagStatusWanted = True : c.FlagStatus = CInt(value)
                 Case "dueover" : c.FlagDueDateOverWanted = True : c.FlagDueDateOverAge = CInt(value) : c.FlagDueDateOverAgeUnits = DateInterval.Day
                 Case "exceptiononly" : rule.Exception.SubjectWanted = True : rule.Exception.Subject = value
+                Case "toonlyexception"
+                    rule.Exception.EmailToOrCCWanted = True : rule.Exception.EmailToOrCC = TestStore.Recipients(value, "")
+                    rule.Exception.EmailToOrCCType = EmailToCCConditionType.ToOnly
                 Case "dueunder" : c.FlagDueDateUnderWanted = True : c.FlagDueDateUnderAge = CInt(value) : c.FlagDueDateUnderAgeUnits = DateInterval.Day
             End Select
             rule.Action.CategoryChangeWanted = True : rule.Action.CategoryName = "Hit"
