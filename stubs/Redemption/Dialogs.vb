@@ -57,7 +57,9 @@ Namespace Redemption
 				Dim ok As New Button With {.Text = OkCaption, .DialogResult = DialogResult.OK}
 				Dim newButton As New Button With {.Text = NewCaption, .Visible = ShowNewButton}
 				buttons.Controls.AddRange({cancel, ok, newButton})
-				f.Controls.AddRange({tree, New Label With {.Text = LabelCaption, .Dock = DockStyle.Top}, buttons})
+				Dim label As New Label With {.Text = LabelCaption, .Dock = DockStyle.Top}
+				label.Height = label.GetPreferredSize(New Drawing.Size(f.ClientSize.Width, 0)).Height ' every line of the prompt
+				f.Controls.AddRange({tree, label, buttons})
 				f.AcceptButton = ok
 				f.CancelButton = cancel
 
@@ -185,6 +187,7 @@ Namespace Redemption
 			End Using
 			Recipients = New RDORecipients(m_session)
 			For Each r In picked
+				r.Resolve() ' a name handed in without its address is resolved as a typed one is
 				Recipients.AddEx(r.Name, r.Address, "SMTP", r.Type)
 			Next
 			Return True

@@ -119,6 +119,7 @@ Public Class DialogTests
         Dim rule = rules(0)
         rule.Action.CategoryChangeWanted = False
         rule.Action.ForwardWanted = True
+        rule.Action.ForwardTo.Add(New CRDORecipient With {.DisplayName = "Alice", .EmailAddress = "alice@example.com", .RecipAddressType = "SMTP", .AddressEntryId = ""})
         Using f As New frmActionForwardOptions With {.RDOSession = Session, .TimedRule = rule}
             f.Show()
             AnswerNextDialog(Sub(d)
@@ -128,15 +129,15 @@ Public Class DialogTests
                                  d.AcceptButton.PerformClick()
                              End Sub)
             Click(f, "cmdSelectRecipients")
-            Assert.Equal("Bob", Ctl(Of TextBox)(f, "txtActionForwardEmailTo").Text)
+            Assert.Equal("Alice; Bob", Ctl(Of TextBox)(f, "txtActionForwardEmailTo").Text)
             Click(f, "cmdOk")
         End Using
-        Assert.Equal("bob@example.com", rule.Action.ForwardTo(1).EmailAddress)
-        Assert.Contains("emailAddress=""bob@example.com""", rule.ToXML())
+        Assert.Equal({"alice@example.com", "bob@example.com"}, {rule.Action.ForwardTo(1).EmailAddress, rule.Action.ForwardTo(2).EmailAddress})
+        Assert.Contains("emailAddress=""alice@example.com""", rule.ToXML())
 
         rule.Execute(Session)
         Dim sent = Directory.GetFiles(Path.Combine(Store, "Sent Items")).Select(Function(p) File.ReadAllText(p)).ToList()
         Assert.Equal(2, sent.Count)
-        Assert.All(sent, Sub(m) Assert.Contains("To: Bob <bob@example.com>", m))
+        Assert.All(sent, Sub(m) Assert.Contains("To: ""Alice"" <alice@example.com>, ""Bob"" <bob@example.com>", m))
     End Sub
 End Class
