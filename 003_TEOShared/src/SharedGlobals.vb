@@ -283,12 +283,13 @@ ErrorHandler:
 
     ''' <summary>
     ''' Moves each label so that its right edge ends just left of the control that follows it (for
-    ''' example a check box before its date picker). A pair with a Nothing member is left alone.
+    ''' example a check box before its date picker), but never past its container's left edge. A
+    ''' pair with a Nothing member is left alone.
     ''' </summary>
     Public Sub YSUtil_RightAlignment(ByVal label1 As System.Windows.Forms.Control, ByVal control1 As System.Windows.Forms.Control, _
                                      ByVal label2 As System.Windows.Forms.Control, ByVal control2 As System.Windows.Forms.Control)
-        If label1 IsNot Nothing AndAlso control1 IsNot Nothing Then label1.Left = control1.Left - label1.Width - 4
-        If label2 IsNot Nothing AndAlso control2 IsNot Nothing Then label2.Left = control2.Left - label2.Width - 4
+        If label1 IsNot Nothing AndAlso control1 IsNot Nothing Then label1.Left = Math.Max(0, control1.Left - label1.Width - 4)
+        If label2 IsNot Nothing AndAlso control2 IsNot Nothing Then label2.Left = Math.Max(0, control2.Left - label2.Width - 4)
     End Sub
 
     ''' <summary>

@@ -570,7 +570,6 @@ HandleError:
         Dim timedRuleAction As CTimedRuleAction
         Dim bMayContainForwards As Boolean = False
         Dim confMsg As MsgBoxResult
-        Dim nChosen As Integer = 0
 
         On Error GoTo HandleError
 
@@ -586,16 +585,11 @@ HandleError:
             theTimedRule = Nothing
         Next i
 
-        ' Only the rows chosen in the grid are acted on.
-        For i = 1 To grdEmails.Rows.Count() - 1
-            If grdEmails.Rows(i).Selected Then nChosen = nChosen + 1
-        Next i
-
         '---warn the user
         If bMayContainForwards = True Then
-            ' The figure quoted here is every chosen row, whichever rule listed it.
+            ' The figure quoted here is every listed row, whichever rule listed it.
             confMsg = MsgBox("At least one rule has a Forward, Forward As Attachment, or Reply action.  This will cause " & _
-                             nChosen & " forwards and/or replies to occur.  Are you sure you want to continue?", _
+                             grdEmails.Rows.Count - 1 & " forwards and/or replies to occur.  Are you sure you want to continue?", _
                             MsgBoxStyle.YesNo, "Timed Email Organizer Warning")
             WriteToLog("frmTestSelectedRules.ExecuteActions", "User warned about Forward, Forward As Attachment, and/or Reply action.  Continue? Response: " & confMsg.ToString)
             If confMsg <> MsgBoxResult.Yes Then
@@ -611,7 +605,6 @@ HandleError:
 
         ' Row 0 is the header, so the data rows are 1 through Count - 1.
         For i = 1 To grdEmails.Rows.Count() - 1
-            If grdEmails.Rows(i).Selected = False Then Continue For
 
             lblStatus.Text = "Working on email " & i & " of " & grdEmails.Rows.Count - 1
             lblStatus.Refresh()
@@ -670,7 +663,7 @@ HandleError:
     End Sub
 
     Private Sub cmdMeetsConditions_Click(sender As Object, e As EventArgs) Handles cmdMeetsConditions.Click
-        '---check whether each chosen email in the grid meets the conditions of its timed rule
+        '---check whether each email in the grid meets the conditions of its timed rule
 
         Dim timedRuleId As Integer
         Dim theRDOMail As Redemption.RDOMail
@@ -689,8 +682,6 @@ HandleError:
         WriteToReport("Begin executing actions after testing selected rules", True)
 
         For i = 1 To grdEmails.Rows.Count() - 1
-            ' Only the rows chosen in the grid are checked.
-            If grdEmails.Rows(i).Selected = False Then Continue For
 
             m_iStep = 4
             timedRuleId = grdEmails(i, m_colTimedRuleId)

@@ -77,7 +77,7 @@ Public Class DialogTests
     End Sub
 
     <Fact>
-    Public Sub J17_TestListsMatchesAndExecutesActionsOnChosenRowOnly()
+    Public Sub J17_TestListsMatchesAndExecutesActionsOnEveryListedRow()
         Using f As New frmTestSelectedRules With {.RDOSession = Session, .TimedRules = SelectedRules()}
             f.Show()
             Click(f, "cmdRun")
@@ -85,17 +85,14 @@ Public Class DialogTests
             Assert.Equal({"Invoice 1", "Invoice 2"}, {CStr(grid(1, 6)), CStr(grid(2, 6))}.OrderBy(Function(s) s))
             Assert.Equal(3, grid.Rows.Count)
 
-            For r = 1 To 2
-                grid.Rows(r).Selected = (CStr(grid(r, 6)) = "Invoice 2")
-            Next
+            grid.Rows(2).Selected = False
             AnswerNextDialog(Sub(d) d.Close())
             Click(f, "cmdExecuteActions")
+            Assert.Equal("X-Categories: Done", Categories("Invoice 1"))
             Assert.Equal("X-Categories: Done", Categories("Invoice 2"))
-            Assert.Null(Categories("Invoice 1"))
             Assert.Null(Categories("Hello"))
-            ' the rerun after the actions lists only the email still to do
-            Assert.Equal(2, grid.Rows.Count)
-            Assert.Equal("Invoice 1", CStr(grid(1, 6)))
+            ' the rerun after the actions lists no email still to do
+            Assert.Equal(1, grid.Rows.Count)
         End Using
     End Sub
 
