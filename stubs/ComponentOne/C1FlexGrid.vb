@@ -330,6 +330,7 @@ Namespace C1.Win.C1FlexGrid
         Private m_dropMode As DropModeEnum
         Private m_anchorRow As Integer = -1
         Private m_dragFrom As Point = Point.Empty
+        Private m_afterDrag As Boolean
 
         Public Event BeforeEdit As EventHandler(Of RowColEventArgs)
         Public Event ValidateEdit As EventHandler(Of ValidateEditEventArgs)
@@ -607,18 +608,29 @@ Namespace C1.Win.C1FlexGrid
         End Sub
 
         ' Row drag and drop: dragging selected rows carries their Clip text; a drop (after the
-        ' DragDrop handlers) pastes it as edits from the row under the pointer.
+        ' DragDrop handlers) pastes it as edits from the row under the pointer. The drag's mouse-up
+        ' never reaches the grid, so when the drag began on a double click's second press, Mono
+        ' counts the next press as a second click too: that press is taken as a first click.
         Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
-            MyBase.OnMouseDown(e)
+            m_afterDrag = m_afterDrag AndAlso e.Clicks > 1
+            MyBase.OnMouseDown(If(m_afterDrag, New MouseEventArgs(e.Button, 1, e.X, e.Y, e.Delta), e))
             m_dragFrom = If(e.Button = MouseButtons.Left AndAlso DragMode <> DragModeEnum.Manual AndAlso HitTest(e.X, e.Y).Row >= FixedRows, e.Location, Point.Empty)
         End Sub
         Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
             If m_dragFrom <> Point.Empty AndAlso e.Button = MouseButtons.Left AndAlso (Math.Abs(e.X - m_dragFrom.X) > SystemInformation.DragSize.Width OrElse Math.Abs(e.Y - m_dragFrom.Y) > SystemInformation.DragSize.Height) Then
                 m_dragFrom = Point.Empty
+                m_afterDrag = True
                 DoDragDrop(Clip, DragDropEffects.Copy Or DragDropEffects.Move)
                 Exit Sub
             End If
             MyBase.OnMouseMove(e)
+        End Sub
+        Protected Overrides Sub OnDoubleClick(e As EventArgs)
+            If m_afterDrag Then OnClick(e) Else MyBase.OnDoubleClick(e)
+        End Sub
+        Protected Overrides Sub OnMouseDoubleClick(e As MouseEventArgs)
+            If m_afterDrag Then OnMouseClick(e) Else MyBase.OnMouseDoubleClick(e)
+            m_afterDrag = False
         End Sub
         Protected Overrides Sub OnDragDrop(e As DragEventArgs)
             Dim p As Point = PointToClient(New Point(e.X, e.Y))

@@ -156,8 +156,18 @@ Public Class EditorJobTests
         h.SeedRules("A", "B", "C")
         Harness.RunUI(Sub()
                           h.OpenGrid()
-                          SelectRow(dragRow)
                           Dim view As DataGridView = Grid()
+                          ' Mouse messages at a row: a click, then a press Mono takes as a double
+                          ' click's second, whose drag a posted Escape ends and whose mouse-up never comes.
+                          Dim mouse = Sub(row As Integer, msgs As Integer())
+                                          For Each msg In msgs
+                                              Harness.Invoke(view, "WndProc", Message.Create(view.Handle, msg, New IntPtr(1), New IntPtr((view.GetRowDisplayRectangle(row - 1, False).Top + If(msg = &H200, 28, 8)) << 16 Or 150)))
+                                          Next
+                                      End Sub
+                          mouse(dragRow, {&H201, &H202, &H203})
+                          Dim post = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethods(Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).First(Function(mi) mi.Name = "PostMessage" AndAlso mi.GetParameters().Length = 4)
+                          post.Invoke(Nothing, {view.Handle, [Enum].ToObject(post.GetParameters()(1).ParameterType, &H100), New IntPtr(27), IntPtr.Zero})
+                          mouse(dragRow, {&H200})
                           Dim y = view.ColumnHeadersHeight \ 2
                           If dropRow > 0 Then y = view.GetRowDisplayRectangle(dropRow - 1, False).Top + 8
                           If dropRow < 0 Then y = view.GetRowDisplayRectangle(2, False).Bottom + 20
@@ -166,7 +176,11 @@ Public Class EditorJobTests
                           Harness.Invoke(view, "OnDragEnter", New DragEventArgs(data, 0, p.X, p.Y, DragDropEffects.All, DragDropEffects.Move))
                           Harness.Invoke(view, "OnDragDrop", New DragEventArgs(data, 0, p.X, p.Y, DragDropEffects.All, DragDropEffects.Move))
                           Harness.WaitFor(Function() Not CBool(Harness.Ctl(h.Grid, "m_inDragDrop")))
+                          mouse(1, {&H201, &H202})
+                          Assert.Null(Harness.Ctl(h.Grid, "m_frmEditTimedRule"))
                           Harness.Invoke(h.Grid, "RibbonButtonSaveAllRules_Click")
+                          mouse(1, {&H201, &H202, &H203, &H202})
+                          Assert.NotNull(Harness.Ctl(h.Grid, "m_frmEditTimedRule"))
                       End Sub)
         Dim names = Text.RegularExpressions.Regex.Matches(h.RulesXml(), "<Name>(.*)</Name>").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value)
         Assert.Equal(expected, String.Join(" ", names))
