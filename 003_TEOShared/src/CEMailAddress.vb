@@ -12,7 +12,7 @@ Public Class CEMailAddress
             m_rawEMailAddress = Value
             bracketPos = Value.IndexOf("<")
             If bracketPos > 0 Then
-                m_name = Value.Substring(0, bracketPos - 1)
+                m_name = Value.Substring(0, bracketPos).TrimEnd()
                 m_address = Value.Substring(bracketPos + 1)
                 m_address = m_address.Replace(">", "")
             Else

@@ -124,8 +124,7 @@ ErrorHandler:
 ErrorHandler:
         YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, 1, m_section & ".E3DES")
         Err.Clear()
-        WriteToLog(m_section & ".E3DES", "Trying X64")
-        EncryptTripleDES = EncryptBase64(rawkey)
+        EncryptTripleDES = ""
     End Function
 
 

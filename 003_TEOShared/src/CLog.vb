@@ -7,12 +7,12 @@ Public Class CLog
         On Error GoTo ErrorHandler
         Dim logFileName As String
         Dim logFilePathName As String
+        Dim writer As StreamWriter
+        Dim logMutex As Mutex
         Dim logFileWanted As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "ElnetoSoftware", "LogFileWanted", "0"))
         If Not (logFileWanted = 0) Or forceIt Then
             logFileName = "ElnetoSoftwareLog.txt"
             Dim defaultPathName As String
-            Dim writer As StreamWriter
-            Dim logMutex As Mutex
             Dim logLine As String
             defaultPathName = YSUtil_GetAppDataFolder(False) & logFileName
             logFilePathName = GetSetting(YSUtil_GetAppTitle(), "ElnetoSoftware", "LogFilePathName", defaultPathName)
@@ -35,6 +35,12 @@ Public Class CLog
         End If
         Exit Sub
 ErrorHandler:
+        Resume ReleaseLog
+ReleaseLog:
+        ' A failed write still closes the file and lets the other writers have the mutex.
+        On Error Resume Next
+        writer.Close()
+        logMutex.ReleaseMutex()
         Err.Clear()
     End Sub
 

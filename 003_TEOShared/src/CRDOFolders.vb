@@ -22,7 +22,7 @@ Public Class CRDOFolders
         End If
         ' If nothing has been saved yet this gives "0", so the loop never runs and True is
         ' returned. A non-numeric value fails the conversion and jumps to TypeErr.
-        Dim iNumSaved As Integer = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "SavedFolderCount", "0")
+        Dim iNumSaved As Integer = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "SavedFolderCount" & strSet, "0")
         Dim iFolder As Integer
         Dim myRDOFolder As CRDOFolder
         ' Loaded folders are added after whatever the list already holds. The list is not cleared
@@ -65,7 +65,7 @@ TypeErr:
         Dim iMax As Integer = m_rdoFolders.Count
         ' Entries numbered above iMax from an earlier, longer save stay in the settings. Loading
         ' stops at the saved count, so they are not read back.
-        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "SavedFolderCount", iMax)
+        SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "SavedFolderCount" & strSet, iMax)
         Dim iFolder As Integer
         Dim myRDOFolder As CRDOFolder
         For iFolder = 1 To iMax

@@ -624,7 +624,6 @@ ErrorHandler:
         Dim rawPattern As String
         Dim myFound As Boolean
         Dim foundAndOr As Boolean
-        Dim myCondition As CTimedRuleCondition
         Dim lastText As String
         Dim result As String
 
@@ -703,15 +702,11 @@ ErrorHandler:
             End If
         Next
 
-        ' When "and" or "or" occurred and this rule's Condition reports a Count above 1, the whole
-        ' expression is bracketed. This keeps an OR inside it from binding to the neighbouring AND
-        ' terms that FilterBy adds.
+        ' When "and" or "or" occurred, the whole expression is bracketed. This keeps an OR inside it
+        ' from binding to the neighbouring AND terms that FilterBy and Filter add (other parts,
+        ' date bounds, the exceptions' AND NOT).
         If foundAndOr Then
-            myCondition = Condition
-            If myCondition.Count() > 1 Then
-                rawPattern = "(" & rawPattern & ")"
-            End If
-            myCondition = Nothing
+            rawPattern = "(" & rawPattern & ")"
         End If
 
         Return rawPattern
@@ -1735,8 +1730,12 @@ ErrorHandler:
                 lastText = " AND "
             ElseIf temporaryString.Equals("not", StringComparison.CurrentCultureIgnoreCase) Then
                 ' A "not" at the very start adds nothing here, so the following negative lookahead
-                ' sits directly in the first group: "not draft" gives ^((?!.*?draft)).
-                If regexString <> "^(" Then
+                ' sits directly in the first group: "not draft" gives ^((?!.*?draft)). After a
+                ' term it closes that term's lookahead: "report not draft" gives
+                ' ^((?=.*?report)(?!.*?draft)).
+                If lastText <> "" And lastText <> " OR " And lastText <> " AND " And lastText <> " NOT " Then
+                    regexString = regexString + ")"
+                ElseIf regexString <> "^(" Then
                     regexString = regexString + ")("
                 End If
                 lastText = " NOT "
@@ -1814,12 +1813,14 @@ ErrorHandler:
             ' A quoted phrase must also appear in the text with exactly the same letter case.
             ' String.Contains compares ordinally, while the regex above ignores case. For the
             ' pattern "Quarterly Report", the text "quarterly report due" passes the regex but
-            ' fails here. Execute reports such mail as failing capitalization requirements.
+            ' fails here. Execute reports such mail as failing capitalization requirements. The
+            ' backslashes added above for the regex are taken out first, so "v1.2" is looked for
+            ' as typed.
             result = False
             'Part III, punchline:  Now look for what is in "" by themselves.
             '   If it should be present, the string compare done already will not find a match
             '   If it shoudl not be present, this needs to be caught
-            If findIn.Contains(rawPatternWoWildcards) Then
+            If findIn.Contains(Regex.Unescape(rawPatternWoWildcards)) Then
                 result = True
             End If
         End If
@@ -2505,14 +2506,15 @@ ErrorHandler:
                     reverseAddressWanted = True
                 End If
                 If reverseAddressWanted Then
-                    sqlStatement = "SELECT SentOn, Subject, EntryId FROM Folder WHERE "
+                    sqlStatement = "SELECT SentOn, Subject, EntryId FROM Folder"
                 Else
-                    sqlStatement = "SELECT ReceivedTime, SenderName, Subject, EntryId FROM Folder WHERE "
+                    sqlStatement = "SELECT ReceivedTime, SenderName, Subject, EntryId FROM Folder"
                 End If
                 ' Filter() is called with no dates, so only the rule's own age, modification and
                 ' flag terms limit the rows. It also sets m_postProcessingWanted, which the row
-                ' loop below reads.
-                sqlStatement = sqlStatement + Filter()
+                ' loop below reads. A rule that selects all mail has no WHERE clause.
+                Dim whereClause As String = Filter()
+                If whereClause <> "" Then sqlStatement = sqlStatement + " WHERE " + whereClause
                 If reverseAddressWanted Then
                     sqlStatement = sqlStatement + " ORDER BY SentOn"
                 Else

@@ -341,9 +341,9 @@ Public Class CTimedRuleAction
 
     ''' <summary>
     ''' Adds the rule's category to those already on the item, joined with "; ". For example,
-    ''' "Red; Blue" plus "Green" becomes "Red; Blue; Green". When the category is already
-    ''' present nothing changes and only a log line is written. On error, Exit Function leaves
-    ''' the result False.
+    ''' "Red; Blue" plus "Green" becomes "Red; Blue; Green". When one of the item's categories
+    ''' is the category itself nothing changes and only a log line is written. On error, Exit
+    ''' Function leaves the result False.
     ''' </summary>
     Public Function CategoryChangeTo(ByVal myRDOEmail As RDOMail) As Boolean
         On Error GoTo ErrHandler
@@ -351,7 +351,7 @@ Public Class CTimedRuleAction
         If myRDOEmail.Categories = "" Then
             myRDOEmail.Categories = m_actionCategoryName
         Else
-            If myRDOEmail.Categories.Contains(m_actionCategoryName) Then
+            If Array.IndexOf(Split(Replace(myRDOEmail.Categories, "; ", ";"), ";"), m_actionCategoryName) >= 0 Then
                 WriteToLog("Action.CategoryChangeTo", "Category " & m_actionCategoryName & " already present in " & myRDOEmail.Categories)
             Else
                 myRDOEmail.Categories = myRDOEmail.Categories & "; " & m_actionCategoryName
@@ -446,8 +446,8 @@ ErrHandler:
 
 
     ''' <summary>
-    ''' Moves the item to each folder in the move list. Returns True even when the list is
-    ''' empty. An error stops the loop and returns False.
+    ''' Puts the item in each folder in the move list: a copy in each but the last, which gets the
+    ''' item itself. Returns True even when the list is empty. An error stops the loop and returns False.
     ''' </summary>
     Public Function MoveEmail(ByVal myRDOSession As RDOSession, ByVal myRDOEmail As RDOMail) As Boolean
         On Error GoTo ErrHandler
@@ -464,7 +464,12 @@ ErrHandler:
         For i = 1 To currentFolders.Count
             myCurrentAction = currentFolders.Item(i)
             myRDOFolderToCopy = myCurrentAction.FetchRDOFolder(myRDOSession)
-            myRDOEmail.Move(myRDOFolderToCopy)
+            ' Every folder but the last gets a copy, as the item can be moved only once.
+            If i < currentFolders.Count Then
+                myRDOEmail.CopyTo(myRDOFolderToCopy)
+            Else
+                myRDOEmail.Move(myRDOFolderToCopy)
+            End If
             WriteToReport("    Move To Folder '" & myCurrentAction.FullPathName & "' succeeded", True)
             myRDOFolderToCopy = Nothing
             myCurrentAction = Nothing
@@ -773,6 +778,7 @@ ErrHandler:
         Dim mySFD As RDOSelectFoldersDialog
 
         mySFD = myRDOSession.GetSelectFoldersDialog
+        m_pickFoldersDialog = mySFD
 
         If singleFolderWanted Then
             mySFD.AllowMultipleSelection = False
@@ -1257,9 +1263,9 @@ ErrHandler:
     End Function
 
     ''' <summary>
-    ''' Only text-type user properties are checked, and the match is by prefix, not by exact
-    ''' name. A property named TEO:ForwardedEmailAsAttachment therefore also satisfies a lookup
-    ''' for TEO:ForwardedEmail. Returns False when nothing matches or when an error occurs.
+    ''' Only text-type user properties are checked, and the name must match exactly, so
+    ''' TEO:ForwardedEmailAsAttachment does not satisfy a lookup for TEO:ForwardedEmail. Returns
+    ''' False when nothing matches or when an error occurs.
     ''' </summary>
     Private Function UserPropertyExists(ByVal myRDOEmail As RDOMail, ByVal lookForName As String) As Boolean
         On Error GoTo ErrHandler
@@ -1276,7 +1282,7 @@ ErrHandler:
             myRDOUserProperty = myRDOUserProperties.Item(i)
             If myRDOUserProperty.Type = rdoUserPropertyType.olText Then
                 tmpName = myRDOUserProperty.Name
-                If tmpName.StartsWith(lookForName) Then
+                If tmpName = lookForName Then
                     'found
                     UserPropertyExists = True
                     myRDOUserProperty = Nothing
@@ -1646,6 +1652,7 @@ ErrHandler:
         'used to determine whether or not to "GO" to this rule.
         On Error GoTo ErrHandler
         Dim success As Boolean = False
+        Dim i As Integer
         Dim tmpCat As String
         Dim currentFlagStatus As CTimedRuleCondition.FlagStatusValue
         Dim currentImportance As rdoImportance
@@ -1654,10 +1661,10 @@ ErrHandler:
         Dim myCurrentLine As Integer = 2
 
         If CopyToFoldersWanted And Not success Then
-            'Enable only if none of the folders pass the test
-            If Not AlreadyExistsInAnyFolders(myRDOMail, CopyToFolders) Then
-                success = True
-            End If
+            'Enable if any of the folders still lacks the item
+            For i = 1 To CopyToFolders.Count
+                If Not AlreadyExistsInFolder(myRDOMail, CopyToFolders(i)) Then success = True
+            Next
         End If
 
         myCurrentLine = 4
@@ -1701,10 +1708,10 @@ ErrHandler:
 
             tmpCat = myRDOMail.Categories
             If Not tmpCat Is Nothing Then
-                ' A substring test with case kept, so a name that appears inside a longer
-                ' category name counts as already present. CategoryChangeTo uses the same
+                ' Each category is compared whole, with case kept, so a name that appears
+                ' inside a longer category name is not present. CategoryChangeTo uses the same
                 ' test.
-                If tmpCat.Contains(Me.CategoryName) Then
+                If Array.IndexOf(Split(Replace(tmpCat, "; ", ";"), ";"), Me.CategoryName) >= 0 Then
                     success = False
                 End If
             End If

@@ -1336,11 +1336,8 @@ hell:
             path = saveToPath
         End If
 
-        ' The result of WriteToXMLFile is not checked. Save returns True even when the write
-        ' failed, and the only sign of failure is the warning shown inside WriteToXMLFile.
-        WriteToXMLFile(xml, path)
-
-        Return True
+        ' Save returns False when the write failed, after the warning shown inside WriteToXMLFile.
+        Return WriteToXMLFile(xml, path)
 
 hell:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CTimedRules.Save")
@@ -1385,6 +1382,7 @@ hell:
 hell:
         YSUtil_MsgBox("Warning: Could not write to file '" & filePath & "'.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.WriteToXMLFile")
         Err.Clear()
+        If Not objWrite Is Nothing Then objWrite.Dispose()
         Return success
     End Function
 

@@ -5,6 +5,7 @@ Public Class PrecisionTimer
 
 	Private Declare Function timeGetTime Lib "winmm.dll" () As Int32
 	Private Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uperiod As Int32) As Int32
+	Private Declare Function timeEndPeriod Lib "winmm.dll" (ByVal uperiod As Int32) As Int32
 	Private Declare Function timeSetEvent Lib "winmm.dll" (ByVal uDelay As Int32, ByVal uResolution As Int32, ByVal lpFunction As TimeProc, ByVal dwUser As Int32, ByVal uFlags As Int32) As Int32
 	Private Declare Function timeKillEvent Lib "winmm.dll" (ByVal uID As Int32) As Int32
 
@@ -21,6 +22,7 @@ Public Class PrecisionTimer
 #Region "Private Variables"
 
 	Private m_hEvent As Int32
+	Private m_periodBegun As Int32
 	Private m_lpTimeProc As TimeProc
 
 #End Region
@@ -48,9 +50,11 @@ Public Class PrecisionTimer
 			If (m_hEvent <> 0) Then
 
 				timeKillEvent(m_hEvent)
+				timeEndPeriod(m_periodBegun)
 			End If
 
-			timeBeginPeriod(m_resolution)
+			m_periodBegun = m_resolution
+			timeBeginPeriod(m_periodBegun)
 
 			m_lpTimeProc = New TimeProc(AddressOf TimerProc)
 
@@ -61,6 +65,8 @@ Public Class PrecisionTimer
 			If (m_hEvent <> 0) Then
 
 				timeKillEvent(m_hEvent)
+				timeEndPeriod(m_periodBegun)
+				m_hEvent = 0
 			End If
 
 		End If

@@ -421,6 +421,8 @@ ErrorHandler:
                     nextPattern = System.Text.RegularExpressions.Regex.Escape(nextPattern)
                     nextPattern = nextPattern.Replace("~asterisk;", ".*")
                     nextPattern = nextPattern.Replace("~questionMark;", ".")
+                    ' Anchored, so the whole entry must match: "Bob*" is not found in "Jim Bobson".
+                    nextPattern = "^" & nextPattern & "$"
                 End If
                 WriteToLog("YSUtil_Compare", "Comparing " & compareTo & " and " & nextPattern)
                 Dim reg As New System.Text.RegularExpressions.Regex(nextPattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase)

@@ -70,8 +70,9 @@ Namespace Redemption
 					For Each c As RDOFolder In root.Folders : AddNodes(tree.Nodes, c) : Next
 				End If
 				tree.ExpandAll()
-				If SelectedFolder IsNot Nothing Then
-					tree.SelectedNode = AllNodes(tree.Nodes).FirstOrDefault(Function(n) DirectCast(n.Tag, RDOFolder).EntryID = SelectedFolder.EntryID)
+				Dim start = If(SelectedFolder, m_session.GetDefaultFolder(rdoDefaultFolders.olFolderInbox)) ' opens on the Inbox when no folder is given
+				If start IsNot Nothing Then
+					tree.SelectedNode = AllNodes(tree.Nodes).FirstOrDefault(Function(n) DirectCast(n.Tag, RDOFolder).EntryID = start.EntryID)
 				End If
 				Dim picked = tree.SelectedNode ' kept here: Mono clears SelectedNode when the form closes
 				AddHandler tree.AfterSelect, Sub(o, e)

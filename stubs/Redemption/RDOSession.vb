@@ -569,7 +569,7 @@ Namespace Redemption
 
 		Public Function ExecSQL(sql As String) As ADODB.Recordset
 			Dim m = Regex.Match(sql, "^\s*SELECT\s+.*?\s+FROM\s+\w+\s*(?:WHERE(?<w>.*?))?(?:ORDER\s+BY(?<o>.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-			If Not m.Success Then Throw New ArgumentException("Cannot read SQL: " & sql)
+			If Not m.Success OrElse (m.Groups("w").Success AndAlso m.Groups("w").Value.Trim() = "") Then Throw New ArgumentException("Cannot read SQL: " & sql)
 			Dim where = Regex.Replace(m.Groups("w").Value, """http://schemas\.microsoft\.com/mapi/proptag/0x([0-9A-Fa-f]+)""", AddressOf TagColumn)
 			where = Regex.Replace(where, "\b(" & String.Join("|", DateCols) & ")\s*(<=|>=|<>|=|<|>)\s*'([^']*)'",
 				Function(d) d.Groups(1).Value & " " & d.Groups(2).Value & " #" & ParseDate(d.Groups(3).Value.Replace("/", "-"), Date.MinValue).ToString("MM/dd/yyyy HH:mm:ss", Inv) & "#",

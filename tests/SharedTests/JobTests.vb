@@ -125,6 +125,14 @@ Public Class JobTests
             Assert.Contains(vbTab & "report line one", report)
             Assert.DoesNotContain("report line two", report)
             Assert.Contains("report line two", File.ReadAllText(s.AppFile("ElnetoSoftwareLog.txt")))
+            ' A write that fails (its folder is missing) leaves the log free for the next writer.
+            SaveSetting(s.Title, "ElnetoSoftware", "LogFilePathName", Path.Combine(s.Root, "missing", "log.txt"))
+            WriteToLog("J6", "lost line")
+            SaveSetting(s.Title, "ElnetoSoftware", "LogFilePathName", s.AppFile("ElnetoSoftwareLog.txt"))
+            Dim other As New Threading.Thread(Sub() WriteToLog("J6", "other writer")) With {.IsBackground = True}
+            other.Start()
+            Assert.True(other.Join(5000))
+            Assert.Contains("other writer", File.ReadAllText(s.AppFile("ElnetoSoftwareLog.txt")))
         End Using
     End Sub
 
@@ -143,7 +151,7 @@ Public Class JobTests
             SaveSetting(s.Title, "TimedEmailOrganizer", "RDOExchangeMailboxServerVersion", "15.0.1")
             SaveSetting(s.Title, "TimedEmailOrganizer", "ROHExchangeSMTPAddress", "me@example.com")
             SaveSetting(s.Title, "TimedEmailOrganizer", "ROHExchangeUserName", "me")
-            SaveSetting(s.Title, "TimedEmailOrganizer", "ROHExchangePassword", New CEncryption().Encrypt("s3cret"))
+            SaveSetting(s.Title, "TimedEmailOrganizer", "ROHExchangePassword", New CEncryption().EncryptBase64("s3cret"))
             Environment.SetEnvironmentVariable("TEO_MAILSTORE_PASSWORD", "s3cret")
             Try
                 Assert.True(StartRDOSession("J7").LoggedOn)

@@ -15,10 +15,14 @@ Public Class RuleTests
     <InlineData("subject", """Urgent""", "Subject: Urgent call", "Subject: urgent call")>
     <InlineData("subject", "plan ""Q1 Report""", "Subject: plan for Q1 Report", "Subject: plan for q1 report")>
     <InlineData("subject", "report not draft", "Subject: weekly report", "Subject: report draft")>
+    <InlineData("subject", """v1.2 Release""", "Subject: the v1.2 Release", "Subject: the v1.2 release")>
+    <InlineData("subjectexcept", "memo OR report", "Subject: weekly memo", "Subject: memo draft")>
     <InlineData("body", "pineapple", "Body: I like pineapple pie", "Body: I like apple pie")>
     <InlineData("body", """Project Alpha""", "Body: Hello team," & vbCrLf & "The Project Alpha kickoff", "Body: Hello team," & vbCrLf & "The Project Beta kickoff")>
+    <InlineData("body", """Project Alpha"" not draft", "Body: The Project Alpha kickoff", "Body: The Project Alpha draft")>
     <InlineData("from", "Boss", "From: Big Boss <boss@corp.com>", "From: Alice <alice@example.com>")>
     <InlineData("to", "Carol", "To: Carol <carol@x.com>", "To: Dave <dave@x.com>")>
+    <InlineData("to", "Carol*", "To: Carol Lee <carol@x.com>", "To: Ann Carolson <ann@x.com>")>
     <InlineData("toonly", "Carol", "To: Carol <carol@x.com>", "To: Dave <dave@x.com>|Cc: Carol <carol@x.com>")>
     <InlineData("toonly+exception", "Carol", "To: Carol <carol@x.com>", "To: Dave <dave@x.com>|Cc: Carol <carol@x.com>")>
     <InlineData("toonlyexception", "Carol", "To: Dave <dave@x.com>|Cc: Carol <carol@x.com>", "To: Carol <carol@x.com>")>
@@ -36,6 +40,7 @@ Public Class RuleTests
     <InlineData("dueover", "2", "X-Flag-Due-By: {d-3}", "X-Flag-Due-By: {d-1}")>
     <InlineData("dueunder", "3", "X-Flag-Due-By: {d+2}", "X-Flag-Due-By: {d+5}")>
     <InlineData("exceptiononly", "Miss", "", "")>
+    <InlineData("exceptiononly", """Miss""", "", "")>
     Public Sub J3_ConditionSelectsOnlyTheMatchingEmail(kind As String, value As String, hit As String, miss As String)
         Using s As New TestStore
             s.Mail("Inbox", "Hit", "X-Case: hit|" & hit)
@@ -45,6 +50,9 @@ Public Class RuleTests
             Select Case kind
                 Case "age" : c.AgeWanted = True : c.Age = CInt(value) : c.AgeUnits = DateInterval.Day
                 Case "subject" : c.SubjectWanted = True : c.Subject = value
+                Case "subjectexcept"
+                    c.SubjectWanted = True : c.Subject = value
+                    rule.Exception.SubjectWanted = True : rule.Exception.Subject = "draft"
                 Case "body" : c.BodyWanted = True : c.Body = value
                 Case "from" : c.EmailFromWanted = True : c.EmailFrom = TestStore.Recipients(value, "")
                 Case "to", "toonly", "toonly+exception", "cconly"
@@ -69,6 +77,7 @@ Public Class RuleTests
             Assert.True(rule.Execute(s.Session))
             Assert.Equal("Hit", TestStore.Value(s.Find("Inbox", "hit", "X-Case")(0), "X-Categories"))
             Assert.Null(TestStore.Value(s.Find("Inbox", "miss", "X-Case")(0), "X-Categories"))
+            Assert.Empty(s.Boxes)
         End Using
     End Sub
 
@@ -91,16 +100,24 @@ Public Class RuleTests
     <InlineData("flagdue")>
     Public Sub J4_ActionChangesTheMessage(kind As String)
         Using s As New TestStore
-            s.Mail("Inbox", "Task", "X-Categories: Blue|X-Unread: " & If(kind = "unread", "0", "1"))
+            s.Mail("Inbox", "Task", "X-Categories: Reddish|X-Unread: " & If(kind = "unread", "0", "1") &
+                   If(kind = "forward", "|X-User-Property: TEO:ForwardedEmailAsAttachment=", ""))
+            Dim okAfterRootClick As New List(Of Boolean)
             Dim rule = TestStore.NewRule()
             rule.Condition.SubjectWanted = True : rule.Condition.Subject = "Task"
             Dim a = rule.Action
             Select Case kind
                 Case "category" : a.CategoryChangeWanted = True : a.CategoryName = "Red"
                 Case "clear" : a.ClearAllCategoriesWanted = True
-                Case "move" : a.MoveToFoldersWanted = True : a.MoveToFolders = TestStore.Folder("Archive")
-                Case "copy" : a.CopyToFoldersWanted = True : a.CopyToFolders = TestStore.Folder("Archive")
-                Case "prompt" : a.PromptForFolderWanted = True : TestStore.AnswerFolderDialog("Projects")
+                Case "move"
+                    a.MoveToFoldersWanted = True : a.MoveToFolders = TestStore.Folder("Archive")
+                    a.MoveToFolders.Add(TestStore.Folder("Projects")(1))
+                Case "copy"
+                    ' Archive already holds the message; Projects still needs its copy.
+                    File.Copy(Directory.GetFiles(Path.Combine(s.StorePath, "Inbox"))(0), Path.Combine(s.StorePath, "Archive", "task.eml"))
+                    a.CopyToFoldersWanted = True : a.CopyToFolders = TestStore.Folder("Archive")
+                    a.CopyToFolders.Add(TestStore.Folder("Projects")(1))
+                Case "prompt" : a.PromptForFolderWanted = True : TestStore.AnswerFolderDialog("Projects", okAfterRootClick)
                 Case "delete" : a.DeleteWanted = True
                 Case "permanentdelete" : a.PermanentlyDeleteWanted = True
                 Case "forward" : a.ForwardWanted = True : a.ForwardTo = TestStore.Recipients("Dan", "dan@x.com")
@@ -117,11 +134,15 @@ Public Class RuleTests
             Assert.True(rule.Execute(s.Session))
             Dim inbox = s.Find("Inbox", "Task")
             Select Case kind
-                Case "category" : Assert.Equal("Blue; Red", inbox(0)("X-Categories"))
+                Case "category" : Assert.Equal("Reddish; Red", inbox(0)("X-Categories"))
                 Case "clear" : Assert.Equal("", If(TestStore.Value(inbox(0), "X-Categories"), ""))
-                Case "move" : Assert.Empty(inbox) : Assert.Single(s.Find("Archive", "Task"))
-                Case "copy" : Assert.Single(inbox) : Assert.Single(s.Find("Archive", "Task"))
-                Case "prompt" : Assert.Empty(inbox) : Assert.Single(s.Find("Projects", "Task"))
+                Case "move" : Assert.Empty(inbox) : Assert.Single(s.Find("Archive", "Task")) : Assert.Single(s.Find("Projects", "Task"))
+                Case "copy" : Assert.Single(inbox) : Assert.Single(s.Find("Archive", "Task")) : Assert.Single(s.Find("Projects", "Task"))
+                Case "prompt"
+                    Assert.Empty(inbox) : Assert.Single(s.Find("Projects", "Task"))
+                    ' The root folder was refused when clicked, and OK was disabled until another folder was chosen.
+                    Assert.Equal({False}, okAfterRootClick)
+                    Assert.StartsWith("Root mailbox folders cannot be selected", s.Boxes.Single())
                 Case "delete" : Assert.Empty(inbox) : Assert.Single(s.Find("Deleted Items", "Task"))
                 Case "permanentdelete" : Assert.Empty(inbox) : Assert.Empty(s.Find("Deleted Items", "Task"))
                 Case "forward" : Assert.Contains("dan@x.com", s.Find("Sent Items", "FW: Task").Single()("To"))
@@ -142,6 +163,25 @@ Public Class RuleTests
                     Dim due = Date.ParseExact(inbox(0)("X-Flag-Due-By"), "yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
                     Assert.InRange(due, Now.AddDays(2).AddMinutes(-5), Now.AddDays(2))
             End Select
+        End Using
+    End Sub
+
+    ''' <summary>Prompt For Folder keeps the last folders chosen for sent and for received mail apart.</summary>
+    <Fact>
+    Public Sub J4_PromptForFolderRemembersEachSetOfFolders()
+        Using s As New TestStore
+            Dim outgoing As New CRDOFolders, incoming As New CRDOFolders
+            For Each name In {"Archive", "Projects", "Inbox"}
+                Dim f As New CRDOFolder With {.EntryId = name, .StoreId = "S", .Name = name, .FullPathName = "\\TestProfile\" & name}
+                If name = "Inbox" Then incoming.Add(f) Else outgoing.Add(f)
+            Next
+            Assert.True(outgoing.SaveForNextTime(True))
+            Assert.True(incoming.SaveForNextTime(False))
+            Dim loadedOutgoing As New CRDOFolders, loadedIncoming As New CRDOFolders
+            Assert.True(loadedOutgoing.LoadFromLastTime(True))
+            Assert.True(loadedIncoming.LoadFromLastTime(False))
+            Assert.Equal("Archive; Projects", loadedOutgoing.AsAList())
+            Assert.Equal("Inbox", loadedIncoming.AsAList())
         End Using
     End Sub
 

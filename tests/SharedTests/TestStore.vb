@@ -17,6 +17,9 @@ Public Class TestStore
     Public ReadOnly StorePath As String = Path.Combine(Root, Profile)
     Public ReadOnly Title As String = "SharedTests " & Guid.NewGuid().ToString("N")
     Public ReadOnly Session As Redemption.RDOSession
+    ''' <summary>The text of each message box shown while the store is in use; each is closed at once.</summary>
+    Public ReadOnly Boxes As New List(Of String)
+    Private WithEvents m_boxCloser As New Timer With {.Interval = 100}
 
     Public Sub New()
         For Each f In {"Inbox", "Sent Items", "Deleted Items", "Drafts", "Outbox", "Archive", "Projects"}
@@ -28,6 +31,14 @@ Public Class TestStore
         YSUtil_SetAppTitle(Title)
         SaveSetting(Title, "TimedEmailOrganizer", "RDOChosenProfile", Profile)
         Session = StartRDOSession("SharedTests")
+        m_boxCloser.Start()
+    End Sub
+
+    Private Sub m_boxCloser_Tick(sender As Object, e As EventArgs) Handles m_boxCloser.Tick
+        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.GetType().Name = "MessageBoxForm").ToList()
+            Boxes.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(f)))
+            f.DialogResult = DialogResult.OK
+        Next
     End Sub
 
     ''' <summary>A file in the app data folder (Documents\Elneto Software under UserProfile).</summary>
@@ -105,14 +116,25 @@ Public Class TestStore
         Return rule
     End Function
 
-    ''' <summary>Answers the next folder dialog (Redemption's RDOSelectFoldersDialog) with this folder and OK.</summary>
-    Public Shared Sub AnswerFolderDialog(folderName As String)
+    ''' <summary>
+    ''' Answers the next folder dialog (Redemption's RDOSelectFoldersDialog) with this folder and OK.
+    ''' Given okAfterRootClick, the store's root folder is clicked first, as a user does, and whether
+    ''' the dialog's OK button is still enabled after that click is added to the list.
+    ''' </summary>
+    Public Shared Sub AnswerFolderDialog(folderName As String, Optional okAfterRootClick As List(Of Boolean) = Nothing)
         Dim t As New Timer With {.Interval = 100}
         AddHandler t.Tick, Sub()
                                Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Controls.OfType(Of TreeView)().Any())
-                               If f Is Nothing Then Return
+                               If f Is Nothing OrElse Not f.Visible Then Return
                                t.Stop()
                                Dim tree = f.Controls.OfType(Of TreeView)().First()
+                               If okAfterRootClick IsNot Nothing Then
+                                   Dim b = tree.Nodes(0).Bounds
+                                   For Each handler In {"OnMouseDown", "OnMouseUp"}
+                                       GetType(Control).GetMethod(handler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(tree, {New MouseEventArgs(MouseButtons.Left, 1, b.X + 5, b.Y + 5, 0)})
+                                   Next
+                                   okAfterRootClick.Add(DirectCast(f.AcceptButton, Button).Enabled)
+                               End If
                                Dim todo As New Stack(Of TreeNode)(tree.Nodes.Cast(Of TreeNode)())
                                While todo.Count > 0
                                    Dim n = todo.Pop()
@@ -125,6 +147,7 @@ Public Class TestStore
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        m_boxCloser.Stop()
         Try
             DeleteSetting(Title)
         Catch
