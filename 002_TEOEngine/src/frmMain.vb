@@ -63,6 +63,8 @@ eh:
             m_rdoSession = Nothing
         End If
 
+        ' A started timer stays rooted and keeps ticking until it is disposed.
+        If (Not (m_timer) Is Nothing) Then m_timer.Dispose()
         m_timer = Nothing
 
         ' The handlers are removed only if Load got far enough to add them. SystemEvents are
@@ -123,8 +125,9 @@ eh:
             If m_processingRules Then
                 WriteToLog("TEOEngine.Timer.Tick", "Timer ticked but still processing rules from last time")
             Else
-                ' The session is created lazily and reused once it is logged on. A failed attempt
-                ' is retried on the next tick.
+                ' The session is created lazily and reused while it stays logged on. A failed
+                ' attempt, or a session that has since dropped, is retried on the next tick.
+                If m_rdoSessionIsValid AndAlso Not m_rdoSession.LoggedOn Then m_rdoSessionIsValid = False
                 If (Not m_rdoSessionIsValid) Then
                     m_rdoSession = StartRDOSession("TEOEngine")
                     If Not (m_rdoSession Is Nothing) AndAlso m_rdoSession.LoggedOn Then
@@ -137,10 +140,9 @@ eh:
                     End If
                 End If
                 If m_rdoSessionIsValid Then
-                    ' Without ES_CONTINUOUS this call only resets the system idle timer once, so
-                    ' the machine stays awake while the rules run rather than for the rest of the
-                    ' session.
-                    SetThreadExecutionState(EXECUTION_STATE.ES_SYSTEM_REQUIRED)
+                    ' With ES_CONTINUOUS the machine stays awake for the whole run; the call below
+                    ' clears it once the rules are done.
+                    SetThreadExecutionState(EXECUTION_STATE.ES_CONTINUOUS Or EXECUTION_STATE.ES_SYSTEM_REQUIRED)
                     m_processingRules = True
 
                     If GetSetting("ElnetoSoftware", "ElnetoSoftware", "CurrentProfile", "") <> "" Then
@@ -184,11 +186,12 @@ eh:
             m_timer.Start()
         End If
         Exit Sub
-' The flag and the execution state are reset here so that an error does not block later ticks or
-' keep the machine awake.
+' The flags and the execution state are reset here so that an error does not block later ticks,
+' leave a failed session in use or keep the machine awake.
 eh:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TEOEngine.Timer_Tick")
         m_processingRules = False
+        m_rdoSessionIsValid = False
         SetThreadExecutionState(EXECUTION_STATE.ES_CONTINUOUS)
         lblProgressValue.Text = "Idle"
     End Sub

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports TEOShared
 Imports TEOShared.SharedGlobals
 
-''' <summary>J8: TEOEngine's window runs the profile's rules on each timer tick; Pause stops that.</summary>
+''' <summary>J8: TEOEngine's window runs the profile's rules on each timer tick, logging on again if the session drops; Pause stops that.</summary>
 Public Class EngineTests
 
     Private Shared Sub WriteMail(folder As String, name As String, subject As String)
@@ -15,7 +15,7 @@ Public Class EngineTests
     End Sub
 
     <Fact>
-    Public Sub TimerTickMovesMatchingMailAndPauseStopsIt()
+    Public Sub TimerTickMovesMatchingMailAgainAfterTheSessionDropsAndPauseStopsIt()
         Dim profile As String = "EngTest" & Guid.NewGuid.ToString("N").Substring(0, 8)
         Dim root As String = Path.Combine(Path.GetTempPath(), profile)
         Dim store As String = Path.Combine(root, profile)
@@ -55,12 +55,19 @@ Public Class EngineTests
             Assert.StartsWith("Finished executing rules at ", frm.lblProgressValue.Text)
             Assert.NotEqual("", GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "EngineLastRanAt", ""))
 
+            ' The mail session drops between ticks: the next tick logs on again and runs the rules.
+            CType(GetType(TEOEngine.frmMain).GetField("m_rdoSession", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), Redemption.RDOSession).Logoff()
+            WriteMail(inbox, "m2.eml", "Invoice 2")
+            Tick(frm)
+            Assert.False(File.Exists(Path.Combine(inbox, "m2.eml")))
+            Assert.Equal(2, Directory.GetFiles(archive, "*.eml").Length)
+
             CType(frm.Controls.Find("cmdPause", True)(0), Button).PerformClick()
             Assert.Equal("Paused", frm.lblStatusValue.Text)
             Assert.Equal("False", GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "TimerEnabled", ""))
-            WriteMail(inbox, "m2.eml", "Invoice 2")
+            WriteMail(inbox, "m3.eml", "Invoice 3")
             Tick(frm)
-            Assert.True(File.Exists(Path.Combine(inbox, "m2.eml")))
+            Assert.True(File.Exists(Path.Combine(inbox, "m3.eml")))
         Finally
             If frm IsNot Nothing Then frm.Close()
             If GetAllSettings(YSUtil_GetAppTitle, "TimedEmailOrganizer") IsNot Nothing Then DeleteSetting(YSUtil_GetAppTitle)
