@@ -97,9 +97,14 @@ AddInError:
         newLog = Nothing
 
         CloseTEO()
+        ' The embedded engine window is closed while the session it runs on is still held.
+        If Not m_myFrmTimer Is Nothing Then m_myFrmTimer.Close()
+        m_myFrmTimer = Nothing
 
-        ' The RDO session is released only after CloseTEO, and the engine reference last.
+        ' The RDO session is released only after CloseTEO, and the engine reference last. The
+        ' folder subscriptions go with the engine, so a later start subscribes again.
         m_rdoSession = Nothing
+        m_sentItemsFolderEntryId = Nothing
         m_engine = Nothing
 
         Exit Function
@@ -173,15 +178,20 @@ ErrorHandler:
         m_engine.YSAddButtonExplorer(Me, m_explorerButtonId, 160, "View or edit timed email rules", True, explorer, "TimedEmailOrganizer", "Timed Email Organizer")
 
         lineNo = 18
-        MapFolders(olNamespace)
+        ' MapFolders sets the Sent Items id once it has subscribed, so a later explorer in the same
+        ' session does not subscribe the folders again.
+        If m_sentItemsFolderEntryId Is Nothing Then MapFolders(olNamespace)
 
         ' GetSetting returns a string, which is converted to Boolean here. Text other than "True"
         ' or "False" raises an error and jumps to ErrorHandler.
         If GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "EmbeddedWanted", "False") Then
             lineNo = 24
-            m_myFrmTimer = New frmTimer
-            m_myFrmTimer.RDOSession = m_rdoSession
-            m_myFrmTimer.Show()
+            ' A later explorer keeps the engine window the first one started.
+            If m_myFrmTimer Is Nothing Then
+                m_myFrmTimer = New frmTimer
+                m_myFrmTimer.RDOSession = m_rdoSession
+                m_myFrmTimer.Show()
+            End If
         Else
             lineNo = 20
             Dim timerEXE As String = My.Application.Info.DirectoryPath & "\TEOEngine.exe"
@@ -421,6 +431,8 @@ ErrorHandler:
                         If Not CBool(GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "OutgoingCopyWanted", False)) Then
                             rdoItem.Delete()
                             WriteToLog("IModuleAPI_YSItemEvent", "Move wanted, so email deleted out of Sent Items")
+                            ' The item is gone, so no rule is run on it.
+                            Exit Function
                         Else
                             ' When a copy stays in Sent Items, it is marked read instead of
                             ' deleted.

@@ -128,9 +128,9 @@ ProcError:
 			If m_processingRules Then
 				Call WriteToLog("TEOEngine.TimerTick", "Timer ticked but still processing rules from last time")
 			Else
-				' Without ES_CONTINUOUS this call only resets the system idle timer once, so it
-				' does not hold the machine awake on its own for the whole run.
-				SetThreadExecutionState(EXECUTION_STATE.ES_SYSTEM_REQUIRED)
+				' With ES_CONTINUOUS the machine stays awake for the whole run; the call below
+				' clears it once the rules are done.
+				SetThreadExecutionState(EXECUTION_STATE.ES_CONTINUOUS Or EXECUTION_STATE.ES_SYSTEM_REQUIRED)
 				m_processingRules = True
 				CurProfile = GetSetting("ElnetoSoftware", "ElnetoSoftware", "CurrentProfile", "")
 				' With no current profile nothing runs, but the flag and state below are still
@@ -206,8 +206,8 @@ ProcError:
 		Call WriteToLog("TEOEngine.SystemEvents.SessionEngine", "User is logging off: " & e.Reason)
 	End Sub
 	Private Sub frmMain_VisibleChanged(sender As Object, e As EventArgs) Handles Me.VisibleChanged
-		' The ShowEngineWanted setting, default hidden, overrides any show request.
-		Me.Visible = CBool(GetSetting(SharedGlobals.YSUtil_GetAppTitle(), "TimedEmailOrganizer", "ShowEngineWanted", "False"))
+		' The ShowEngineWanted setting, default hidden, overrides any show request; a hide stays.
+		If Me.Visible Then Me.Visible = CBool(GetSetting(SharedGlobals.YSUtil_GetAppTitle(), "TimedEmailOrganizer", "ShowEngineWanted", "False"))
 		Call WriteToLog("TEOEngine", "Embedded TEOEngine visible: " & Me.Visible)
 	End Sub
 End Class

@@ -111,6 +111,16 @@ Public Class AddInTests
     End Sub
 
     <Fact>
+    Public Sub J22_SecondExplorerGetsItsButtonButNoSecondSubscription()
+        StartHost()
+
+        m_module.YSExplorerOpen(New Outlook.Explorer)
+
+        Assert.Equal({1, 1}, m_engine.ButtonIds)
+        Assert.Equal({RdoFolder("Sent Items").EntryID, RdoFolder("Inbox").EntryID}, m_engine.SubscribedEntryIds)
+    End Sub
+
+    <Fact>
     Public Sub J23_ExplorerButtonOpensRulesGrid()
         StartHost()
 
