@@ -27,9 +27,13 @@ Public Class frmActionForwardAsAttachmentOptions
     End Property
 
     Private Sub cmdSelectRecipients_Click(sender As Object, e As EventArgs) Handles cmdSelectRecipients.Click
-        m_rdoRecipients = GetRecipients()
-        ' Nothing means the names dialog was cancelled or failed, so OK keeps its current state.
-        If m_rdoRecipients IsNot Nothing Then cmdOk.Enabled = True
+        Dim rdoRecipients As CRDORecipients = GetRecipients()
+        ' Nothing means the names dialog was cancelled or failed, so an earlier confirmed selection
+        ' and OK keep their current state.
+        If rdoRecipients IsNot Nothing Then
+            m_rdoRecipients = rdoRecipients
+            cmdOk.Enabled = True
+        End If
     End Sub
 
     Private Sub txtSubject_TextChanged(sender As Object, e As EventArgs) Handles txtSubject.TextChanged
@@ -72,16 +76,13 @@ Public Class frmActionForwardAsAttachmentOptions
                 rdoRecip = Nothing
             Next iRecip
 
-            ' A recipient type with no picked entries keeps the rule's existing list for that type
-            ' rather than clearing it.
-            If rdoToRecips.Count > 0 Then _
-              m_timedRule.Action.ForwardAsAttachmentTo = rdoToRecips
+            ' The dialog returns the whole selection, so a recipient type with no picked entries
+            ' clears the rule's list for that type.
+            m_timedRule.Action.ForwardAsAttachmentTo = rdoToRecips
 
-            If rdoCCRecips.Count > 0 Then _
-              m_timedRule.Action.ForwardAsAttachmentCC = rdoCCRecips
+            m_timedRule.Action.ForwardAsAttachmentCC = rdoCCRecips
 
-            If rdoBCCRecips.Count > 0 Then _
-              m_timedRule.Action.ForwardAsAttachmentBCC = rdoBCCRecips
+            m_timedRule.Action.ForwardAsAttachmentBCC = rdoBCCRecips
 
         End If
         rdoToRecips = Nothing
@@ -348,11 +349,12 @@ ProcError:
                             .RecipAddressType = "EX"
                         End If
                         ' When an address entry exists its address and type replace the values
-                        ' chosen just above.
+                        ' chosen just above, and its ID is kept for the next prefill.
                         If rdoRecip.AddressEntry IsNot Nothing Then
                             rdoAddrEntry = rdoRecip.AddressEntry
                             .EmailAddress = rdoAddrEntry.Address
                             .RecipAddressType = rdoAddrEntry.Type
+                            .AddressEntryId = rdoAddrEntry.ID
                             rdoAddrEntry = Nothing
                         End If
                     End If

@@ -14,7 +14,7 @@ Public Class frmActionForwardOptions
     Private m_timedRule As TEOShared.CTimedRule
     ''' <summary>
     ''' Holds the latest address book selection. It stays Nothing until the user confirms a pick,
-    ''' and each new pick replaces it.
+    ''' and each new confirmed pick replaces it; a cancelled one leaves it as it was.
     ''' </summary>
     Private m_rdoRecipients As TEOShared.CRDORecipients
 
@@ -40,14 +40,16 @@ Public Class frmActionForwardOptions
     Private Sub cmdSelectRecipients_Click(sender As Object, e As EventArgs) Handles cmdSelectRecipients.Click
         On Error GoTo ErrorHandler
 
+        Dim rdoRecipients As TEOShared.CRDORecipients
         ' The address book is always prefilled from the saved rule, not from an earlier unsaved
         ' pick, so opening it twice starts from the rule's lists again.
-        m_rdoRecipients = GetRecipients()
+        rdoRecipients = GetRecipients()
 
-        ' Nothing means the user cancelled or an error occurred, so OK keeps its current enabled
-        ' state.
-        If m_rdoRecipients Is Nothing Then GoTo CleanUp
+        ' Nothing means the user cancelled or an error occurred, so an earlier confirmed pick and
+        ' OK keep their current state.
+        If rdoRecipients Is Nothing Then GoTo CleanUp
 
+        m_rdoRecipients = rdoRecipients
         cmdOk.Enabled = True
 
 CleanUp:
@@ -86,19 +88,13 @@ ErrorHandler:
                 rdoRecipient = Nothing
             Next i
 
-            ' Only a type with at least one pick replaces the rule's list. A type left empty in
-            ' the address book keeps its previous recipients.
-            If rdoRecipientsTo.Count > 0 Then
-                m_timedRule.Action.ForwardTo = rdoRecipientsTo
-            End If
+            ' The address book returns the whole selection, so a type left empty there clears
+            ' the rule's list for that type.
+            m_timedRule.Action.ForwardTo = rdoRecipientsTo
 
-            If rdoRecipientsCC.Count > 0 Then
-                m_timedRule.Action.ForwardCC = rdoRecipientsCC
-            End If
+            m_timedRule.Action.ForwardCC = rdoRecipientsCC
 
-            If rdoRecipientsBCC.Count > 0 Then
-                m_timedRule.Action.ForwardBCC = rdoRecipientsBCC
-            End If
+            m_timedRule.Action.ForwardBCC = rdoRecipientsBCC
         End If
 
         rdoRecipientsTo = Nothing
@@ -386,11 +382,12 @@ ErrorHandler:
                     End If
 
                     ' When an address entry exists, its address and type override the values set
-                    ' just above.
+                    ' just above, and its ID is kept for the next prefill.
                     If outlookRecipient.AddressEntry IsNot Nothing Then
                         rdoAddressEntry = outlookRecipient.AddressEntry
                         recipient.EmailAddress = rdoAddressEntry.Address
                         recipient.RecipAddressType = rdoAddressEntry.Type
+                        recipient.AddressEntryId = rdoAddressEntry.ID
                         rdoAddressEntry = Nothing
                     End If
                 End If

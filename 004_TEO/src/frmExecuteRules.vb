@@ -77,7 +77,9 @@ ErrHandler:
 ErrHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok,
                       "TimedEmailOrganizer.frmExecuteRules.cmdRun")
-        lblStatus.Text = "Status: Done"
+        lblStatus.Text = "Status: Stopped by an error"
+        cmdCancel.Enabled = False
+        cmdRun.Enabled = True
         Exit Sub
     End Sub
 

@@ -169,7 +169,8 @@ Error_Handler:
 
     ''' <summary>
     ''' Resume Next lets the close and the remaining settings writes go ahead even if one step
-    ''' fails. This includes the case where no session was ever created.
+    ''' raises an error. This includes the case where no session was ever created. Only a save
+    ''' asked for here that does not succeed keeps the form open.
     ''' </summary>
     Private Sub frmGridRules_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         On Error Resume Next
@@ -184,6 +185,11 @@ Error_Handler:
             End If
             If Response = MsgBoxResult.Yes Then
                 RibbonButtonSaveAllRules_Click(Me, New System.EventArgs)
+                ' A failed save leaves Save enabled, so the form stays open with the rules unsaved.
+                If RibbonButtonSaveAllRules.Enabled Then
+                    e.Cancel = True
+                    Exit Sub
+                End If
             End If
         End If
         If m_rdoSession.LoggedOn Then m_rdoSession.Logoff()
@@ -321,26 +327,27 @@ Error_Handler:
         Resume Exit_Handler
     End Sub
     ''' <summary>
-    ''' Always builds a new collection and loads it from the default store. If the load fails, only
-    ''' the header row remains. Returns True when it completes and the default False after an error.
+    ''' Builds a new collection and loads it from the default store, or with reloadWanted False
+    ''' shows the collection held in memory, still unsaved. If the load fails, only the header row
+    ''' remains. Returns True when it completes and the default False after an error.
     ''' </summary>
-    Private Function FillGrid() As Boolean
+    Private Function FillGrid(Optional ByVal reloadWanted As Boolean = True) As Boolean
         On Error GoTo Error_Handler
-        If m_timedRules IsNot Nothing Then
+        If reloadWanted Then
             m_timedRules = Nothing
+            m_timedRules = New CTimedRules
         End If
-        m_timedRules = New CTimedRules
-        If Not m_timedRules.Load Then
+        If reloadWanted AndAlso Not m_timedRules.Load Then
             MsgBox("Could not load the rules.", , "Timed Email Organizer")
         Else
             ' One row is added for the header, so grid row n holds Item(n - 1).
             grdRules.Rows.Count = m_timedRules.Count + 1
             Dim count As Integer
             Dim rule As CTimedRule
+            lblRuleCount.Text = "Rule Count: 0"
             For count = 1 To m_timedRules.Count
                 rule = m_timedRules.Item(count - 1)
-                ' Updated per row, so the label ends with the total. With zero rules it keeps its
-                ' earlier text.
+                ' Updated per row, so the label ends with the total. With zero rules it stays at 0.
                 lblRuleCount.Text = "Rule Count: " & count
                 grdRules.Item(count, m_colTimedRuleId) = rule.TimedRuleId
                 grdRules.Item(count, m_colOrder) = rule.ExecutionOrder
@@ -376,8 +383,9 @@ Error_Handler:
             RibbonButtonEdit.Enabled = False
             RibbonButtonDelete.Enabled = False
         End If
-        ' A freshly loaded grid matches the store, so there is nothing to save.
-        RibbonButtonSaveAllRules.Enabled = False
+        ' A freshly loaded grid matches the store, so there is nothing to save. Rules shown from
+        ' memory are not saved yet.
+        RibbonButtonSaveAllRules.Enabled = Not reloadWanted
 
         lblStatus.Text = "Status: Ready"
         Return True
@@ -389,17 +397,20 @@ Error_Handler:
     End Function
 
     ''' <summary>
-    ''' Grid row order is written to ExecutionOrder before saving. If the save fails, the grid keeps
-    ''' its unsaved state.
+    ''' Grid row order is written to ExecutionOrder before saving. If a row's rule is not found,
+    ''' nothing is saved and the grid keeps its order. If the save fails, the grid shows the rules
+    ''' as held in memory, renumbered by Save, still unsaved.
     ''' </summary>
     Private Sub SaveRules(ReloadGrid As Boolean)
         On Error GoTo Error_Handler
-        SortByOrder()
+        If Not SortByOrder() Then Exit Sub
         If m_timedRules.Save Then
             InitializeGrid()
             FillGrid()
         Else
             MsgBox("Error: Could not save the rules.", , "Timed Email Organizer")
+            InitializeGrid()
+            FillGrid(False)
         End If
 
 Exit_Handler:
@@ -483,11 +494,16 @@ Error_Handler:
 
         inStep = 4
         m_timedRule = New CTimedRule
-        ' The id and execution order are both derived from the current count, not from the
-        ' existing ids. With 5 rules, the new rule gets id 6, name "Rule 6" and order 6.
+        ' The id is derived from the current count: every save numbers the ids 1 to Count, so
+        ' with 5 rules the new rule gets id 6 and name "Rule 6". Its order is 6 too, or one past
+        ' the highest order when a delete has left orders above the count.
         m_timedRule.TimedRuleId = m_timedRules.Count + 1
         m_timedRule.Name = "Rule " & m_timedRule.TimedRuleId
         m_timedRule.ExecutionOrder = m_timedRules.Count + 1
+        Dim count As Integer
+        For count = 1 To m_timedRules.Count
+            If m_timedRules.Item(count - 1).ExecutionOrder >= m_timedRule.ExecutionOrder Then m_timedRule.ExecutionOrder = m_timedRules.Item(count - 1).ExecutionOrder + 1
+        Next
 
         m_timedRule.Enabled = True
         m_timedRule.DateCreated = Now
@@ -543,7 +559,8 @@ Error_Handler:
 
     ''' <summary>
     ''' Only an Ok result saves. A new rule joins the collection only when adding. Save writes the
-    ''' whole collection as it is in memory, and the grid is then reloaded from the store.
+    ''' whole collection as it is in memory, and the grid is then reloaded from the store, or, when
+    ''' the save fails, filled from memory with the rules left unsaved.
     ''' </summary>
     Private Sub m_frmEditTimedRule_AllDone(results As MsgBoxResult) Handles m_frmEditTimedRule.AllDone
         On Error GoTo Error_Handler
@@ -556,9 +573,10 @@ Error_Handler:
             If m_addingNewTimedRule Then
                 m_timedRules.Add(m_timedRule)
             End If
-            m_timedRules.Save()
+            Dim saved As Boolean = m_timedRules.Save()
+            If Not saved Then MsgBox("Error: Could not save the rules.", , "Timed Email Organizer")
             InitializeGrid()
-            FillGrid()
+            FillGrid(saved)
             ScrollEditedRowIntoView()
         End If
         m_preventInlineEditing = False
@@ -600,7 +618,8 @@ Error_Handler:
 
     ''' <summary>
     ''' Removal is by id from the collection. The grid is rebuilt from the store only after all
-    ''' removals are saved. No or Cancel leaves everything unchanged.
+    ''' removals are saved; when the save fails, it is rebuilt from memory with the removals left
+    ''' unsaved. No or Cancel leaves everything unchanged.
     ''' </summary>
     Private Sub RibbonButtonDelete_Click(sender As Object, e As EventArgs) Handles RibbonButtonDelete.Click
         On Error GoTo Error_Handler
@@ -620,9 +639,10 @@ Error_Handler:
                     WriteToLog("RibbonButtonDelete.Click", "Deleted rule " & RuleId & " successfully: " & result.ToString)
                 Next
                 WriteToLog("RibbonButtonDelete.Click", "Before Save: TimedRules.Count: " & m_timedRules.Count & "; Grid.Rows: " & grdRules.Rows.Count - 1)
-                m_timedRules.Save()
+                Dim saved As Boolean = m_timedRules.Save()
+                If Not saved Then MsgBox("Error: Could not save the rules.", , "Timed Email Organizer")
                 InitializeGrid()
-                FillGrid()
+                FillGrid(saved)
                 WriteToLog("RibbonButtonDelete.Click", "After Save: TimedRules.Count: " & m_timedRules.Count & "; Grid.Rows: " & grdRules.Rows.Count - 1)
                 If grdRules.Rows.Count = 1 Then
                     RibbonButtonEdit.Enabled = False
@@ -639,11 +659,11 @@ Error_Handler:
     End Sub
 
     ''' <summary>
-    ''' Disabling Save clears the unsaved-changes flag checked on close.
+    ''' The Save button is the unsaved-changes flag checked on close: the reload after a successful
+    ''' save disables it, and a failed save leaves it enabled.
     ''' </summary>
     Private Sub RibbonButtonSaveAllRules_Click(sender As Object, e As EventArgs) Handles RibbonButtonSaveAllRules.Click
         SaveRules(True) 'Save rules and reload the grid.
-        RibbonButtonSaveAllRules.Enabled = False
     End Sub
 
     Private Sub RibbonButtonClose_Click(sender As Object, e As EventArgs) Handles RibbonButtonClose.Click
@@ -763,7 +783,7 @@ Error_Handler:
         On Error GoTo Error_Handler
         SortByOrder()
         InitializeGrid()
-        FillGrid()
+        FillGrid(False)
         RibbonButtonSaveAllRules.Enabled = True
         RibbonButtonSetExecutionOrder.Enabled = False
         ' This ascending sort by Order is not stored as the user's sort preference.
@@ -783,9 +803,10 @@ Error_Handler:
     ''' <summary>
     ''' Makes each rule's ExecutionOrder equal to its grid row and rebuilds m_timedRules in that
     ''' order. For example, the rule shown in row 3 gets order 3. If an id is not found, the error
-    ''' handler runs before m_timedRules is replaced, so the collection keeps its old contents.
+    ''' handler runs before m_timedRules is replaced, so the collection keeps its old contents and
+    ''' False is returned.
     ''' </summary>
-    Private Sub SortByOrder()
+    Private Function SortByOrder() As Boolean
         On Error GoTo Error_Handler
         Dim count As Integer
         Dim row As Row
@@ -813,13 +834,14 @@ Error_Handler:
             m_timedRules.Add(rule)
             rule = Nothing
         Next
+        SortByOrder = True
 Exit_Handler:
-        Exit Sub
+        Exit Function
 
 Error_Handler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TEO.SortByOrder")
         Resume Exit_Handler
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Saves the user's sort so FillGrid can reapply it. With no sort column, the Order column is
@@ -854,15 +876,16 @@ Error_Handler:
     End Sub
 
     ''' <summary>
-    ''' ShellExecute opens the file with its default handler. Failures reported only in its return
-    ''' value do not reach Error_Handler.
+    ''' ShellExecute opens the file with its default handler in a normal window (show command 1).
+    ''' A return value of 32 or less is one of its failure codes, such as 2 for a missing file.
     ''' </summary>
     Private Sub ShowHelpFile(ByRef pathName As String)
         On Error GoTo Error_Handler
-        ShellExecute(Me.Handle.ToInt32, "OPEN", pathName, "", "", 0)
+        If ShellExecute(Me.Handle.ToInt32, "OPEN", pathName, "", "", 1) <= 32 Then GoTo Show_Help_Notice
         Exit Sub
 
-' Reached only through Resume from Error_Handler, after the detailed message.
+' Reached when ShellExecute returns a failure code, or through Resume from Error_Handler after the
+' detailed message.
 Show_Help_Notice:
         MsgBox("An error occurred trying to display the help file.  Please read the help file on the SelleVik.com web site.", MsgBoxStyle.OkOnly, "Timed Email Organizer")
         Exit Sub
@@ -954,6 +977,9 @@ Error_Handler:
         m_timedRules = rules
         If Not m_timedRules.Save Then
             MsgBox("Could not save the rules.", , "Timed Email Organizer")
+            ' The restored rules stay in memory unsaved, so the grid shows them.
+            InitializeGrid()
+            FillGrid(False)
             Exit Sub
         End If
         InitializeGrid()
@@ -1109,6 +1135,14 @@ Error_Handler:
     End Sub
 
     ''' <summary>
+    ''' A drag that leaves the grid or is cancelled gets no drop, so the drag flag is cleared here
+    ''' and BeforeEdit again allows only the Enabled column.
+    ''' </summary>
+    Private Sub grdRules_DragLeave(sender As Object, e As EventArgs) Handles grdRules.DragLeave
+        m_inDragDrop = False
+    End Sub
+
+    ''' <summary>
     ''' The checks run in order: a paste in progress cancels everything, then the header row is
     ''' never editable, then the drag rules apply. Outside a drag, only the Enabled checkbox may be
     ''' edited.
@@ -1186,7 +1220,7 @@ Error_Handler:
             If Control.ModifierKeys = Keys.Shift Then
                 ScrollCount = 10
             End If
-            newRow = grdRules.BottomRow + ScrollCount
+            newRow = Math.Min(grdRules.BottomRow + ScrollCount, grdRules.Rows.Count - 1)
             WriteToDebugLog("grdRules.DragOver", "BottomRow: " & grdRules.BottomRow & "; Total rows: " & grdRules.Rows.Count)
             ' Downward scrolling stops once the last row is already visible.
             If grdRules.BottomRow >= grdRules.Rows.Count - 1 Then
@@ -1203,7 +1237,7 @@ Error_Handler:
             End If
             WriteToDebugLog("grdRules.DragOver", "Scrolling Up: " & ScrollCount)
 
-            newRow = grdRules.TopRow - ScrollCount
+            newRow = Math.Max(grdRules.TopRow - ScrollCount, 0)
             grdRules.ShowCell(newRow, 1)
         End If
 Exit_Handler:

@@ -488,6 +488,9 @@ NextTimedRule:
 
 HandleError:
         YSUtil_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmTestSelectedRules.Run")
+        ' The run has stopped, so the test can be run again.
+        cmdCancel.Enabled = False
+        cmdRun.Enabled = True
 
     End Sub
 

@@ -5,7 +5,7 @@ Imports TEOShared
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>One test per dialog job (J17, J18, J20), each through the form's own buttons.</summary>
+''' <summary>The dialog jobs' tests (J17, J18, J20), each through the form's own buttons.</summary>
 Public Class DialogTests
     Implements IDisposable
 
@@ -136,5 +136,47 @@ Public Class DialogTests
         Dim sent = Directory.GetFiles(Path.Combine(Store, "Sent Items")).Select(Function(p) File.ReadAllText(p)).ToList()
         Assert.Equal(2, sent.Count)
         Assert.All(sent, Sub(m) Assert.Contains("To: ""Alice"" <alice@example.com>, ""Bob"" <bob@example.com>", m))
+    End Sub
+
+    ''' <summary>
+    ''' Select Names confirmed with the only Cc removed, then opened again and cancelled: OK keeps
+    ''' the confirmed pick, so the rule's To list stays and its Cc list is emptied.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub J20_ACcListEmptiedInSelectNamesStaysEmptyAfterACancelledReopen(asAttachment As Boolean)
+        Dim rule As New CTimedRule
+        rule.Action.ForwardWanted = Not asAttachment
+        rule.Action.ForwardAsAttachmentWanted = asAttachment
+        Dim toList = If(asAttachment, rule.Action.ForwardAsAttachmentTo, rule.Action.ForwardTo)
+        Dim ccList = If(asAttachment, rule.Action.ForwardAsAttachmentCC, rule.Action.ForwardCC)
+        toList.Add(New CRDORecipient With {.DisplayName = "Alice", .EmailAddress = "alice@example.com", .RecipAddressType = "SMTP", .AddressEntryId = "", .RecipType = Redemption.rdoMailRecipientType.olTo})
+        ccList.Add(New CRDORecipient With {.DisplayName = "Bob", .EmailAddress = "bob@example.com", .RecipAddressType = "SMTP", .AddressEntryId = "", .RecipType = Redemption.rdoMailRecipientType.olCC})
+        Dim f As Form
+        If asAttachment Then
+            f = New frmActionForwardAsAttachmentOptions With {.RDOSession = Session, .TimedRule = rule}
+        Else
+            f = New frmActionForwardOptions With {.RDOSession = Session, .TimedRule = rule}
+        End If
+        Using f
+            f.Show()
+            AnswerNextDialog(Sub(d)
+                                 Dim chosen = d.Controls.OfType(Of ListBox)().First(Function(l) l.Dock = DockStyle.Fill)
+                                 chosen.SelectedIndex = chosen.FindString("Cc:")
+                                 d.Controls.OfType(Of FlowLayoutPanel)().SelectMany(Function(p) p.Controls.OfType(Of Button)()).First(Function(b) b.Text = "Remove").PerformClick()
+                                 d.AcceptButton.PerformClick()
+                             End Sub)
+            Click(f, "cmdSelectRecipients")
+            Assert.Equal("", Ctl(Of TextBox)(f, "txtActionForwardEmailCC").Text)
+            AnswerNextDialog(Sub(d) d.CancelButton.PerformClick())
+            Click(f, "cmdSelectRecipients")
+            Click(f, "cmdOk")
+        End Using
+        toList = If(asAttachment, rule.Action.ForwardAsAttachmentTo, rule.Action.ForwardTo)
+        ccList = If(asAttachment, rule.Action.ForwardAsAttachmentCC, rule.Action.ForwardCC)
+        Assert.Equal(1, toList.Count)
+        Assert.Equal("alice@example.com", toList.Item(1).EmailAddress)
+        Assert.Equal(0, ccList.Count)
     End Sub
 End Class

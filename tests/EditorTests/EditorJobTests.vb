@@ -1,7 +1,7 @@
 Imports C1.Win.C1FlexGrid
 Imports TEOShared
 
-''' <summary>One test per rules-editor job (J9-J16, J19, J21), each through the forms' own handlers.</summary>
+''' <summary>The rules-editor jobs' tests (J9-J16, J19, J21), each through the forms' own handlers.</summary>
 Public Class EditorJobTests
     Implements IDisposable
 
@@ -68,6 +68,26 @@ Public Class EditorJobTests
     End Sub
 
     <Fact>
+    Public Sub J10_ARuleAddedAfterADeleteRunsAfterEveryOtherRule()
+        h.SeedRules("A", "B", "C")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          SelectRow(1)
+                          h.AnswerClick("Yes")
+                          Harness.Invoke(h.Grid, "RibbonButtonDelete_Click")
+                          h.AnswerClick("Incoming")
+                          Dim edit = OpenEditForm("RibbonButtonAdd_Click")
+                          Harness.Ctl(edit, "chkConditionSubjectWanted").Checked = True
+                          Harness.Ctl(edit, "txtConditionSubject").Text = "Invoice"
+                          Harness.Ctl(edit, "chkActionMarkAsUnreadWanted").Checked = True
+                          Harness.Invoke(edit, "cmdOk_Click")
+                      End Sub)
+        Dim orders = Text.RegularExpressions.Regex.Matches(h.RulesXml(), "<Name>(.*)</Name>\s*<Enabled>.*</Enabled>\s*<ExecutionOrder>(\d+)<").Cast(Of Text.RegularExpressions.Match).ToDictionary(Function(m) m.Groups(1).Value, Function(m) CInt(m.Groups(2).Value))
+        Assert.Equal({"B", "C", "Rule 3"}, orders.Keys.OrderBy(Function(k) k))
+        Assert.True(orders("Rule 3") > orders("C"))
+    End Sub
+
+    <Fact>
     Public Sub J11_EditRuleByDoubleClickChangesItsFields()
         h.SeedRules("Alpha")
         Harness.RunUI(Sub()
@@ -117,6 +137,57 @@ Public Class EditorJobTests
         Assert.Contains("<Name>Gamma</Name>", xml)
         Assert.Contains("<Tag>Work</Tag>", xml)
         Assert.Contains("<Enabled>False</Enabled>", xml)
+    End Sub
+
+    ''' <summary>
+    ''' With the rules file unwritable, an edit, a delete, Save All after a move and the save on
+    ''' closing each say so and leave the rules unsaved in the grid, where later edits still reach
+    ''' the right rule; the next Save All that can write keeps them all.
+    ''' </summary>
+    <Fact>
+    Public Sub J13_ChangesThatCannotBeSavedStayUnsavedUntilASaveSucceeds()
+        Dim seen As New List(Of String)
+        h.SeedRules("A", "B", "C")
+        Harness.RunUI(Sub()
+                          h.OpenGrid()
+                          Dim saveAll = Harness.Ctl(h.Grid, "RibbonButtonSaveAllRules")
+                          Dim names = Function() Enumerable.Range(1, Grid.Rows.Count - 1).Select(Function(r) CStr(Grid()(r, 3))).ToArray()
+                          File.Delete(h.RulesFile)
+                          Directory.CreateDirectory(h.RulesFile)
+                          SelectRow(2)
+                          Dim edit = OpenEditForm("RibbonButtonEdit_Click")
+                          Harness.Ctl(edit, "txtName").Text = "Bee"
+                          h.AnswerClick("OK", seen)
+                          Harness.Invoke(edit, "cmdOk_Click")
+                          Assert.Equal({"A", "Bee", "C"}, names())
+                          SelectRow(1)
+                          h.AnswerClick("Yes")
+                          h.AnswerClick("OK", seen)
+                          Harness.Invoke(h.Grid, "RibbonButtonDelete_Click")
+                          Assert.Equal({"Bee", "C"}, names())
+                          SelectRow(2)
+                          Harness.Invoke(h.Grid, "RibbonButtonMoveUp_Click")
+                          h.AnswerClick("OK", seen)
+                          Harness.Invoke(h.Grid, "RibbonButtonSaveAllRules_Click")
+                          Assert.True(saveAll.Enabled)
+                          Assert.Equal({"C", "Bee"}, names())
+                          Harness.Invoke(h.Grid, "grdRules_ValidateEdit", Grid(), New ValidateEditEventArgs(1, 2, CheckEnum.Unchecked))
+                          Dim closing As New FormClosingEventArgs(CloseReason.UserClosing, False)
+                          h.AnswerClick("Yes")
+                          h.AnswerClick("OK", seen)
+                          Harness.Invoke(h.Grid, "frmGridRules_FormClosing", h.Grid, closing)
+                          Assert.True(closing.Cancel)
+                          Directory.Delete(h.RulesFile)
+                          Harness.Invoke(h.Grid, "RibbonButtonSaveAllRules_Click")
+                          Assert.False(saveAll.Enabled)
+                      End Sub)
+        Assert.Equal(4, seen.Count)
+        Assert.All(seen, Sub(m) Assert.Contains("Could not save the rules", m))
+        Dim xml = h.RulesXml()
+        Assert.DoesNotContain("<Name>A</Name>", xml)
+        Assert.True(xml.IndexOf("<Name>C</Name>") < xml.IndexOf("<Name>Bee</Name>"))
+        Assert.Contains("<Name>Bee</Name>" & vbNewLine & vbTab & "<Enabled>True</Enabled>", xml)
+        Assert.Contains("<Name>C</Name>" & vbNewLine & vbTab & "<Enabled>False</Enabled>", xml)
     End Sub
 
     <Fact>
