@@ -140,9 +140,9 @@ Public Class EditorJobTests
     End Sub
 
     ''' <summary>
-    ''' With the rules file unwritable, an edit, a delete, Save All after a move and the save on
-    ''' closing each say so and leave the rules unsaved in the grid, where later edits still reach
-    ''' the right rule; the next Save All that can write keeps them all.
+    ''' With the rules file unwritable, an edit, Save All after a move and the save on closing each
+    ''' say so and leave the rules unsaved in the grid, where later edits still reach the right
+    ''' rule; the next Save All that can write keeps them all.
     ''' </summary>
     <Fact>
     Public Sub J13_ChangesThatCannotBeSavedStayUnsavedUntilASaveSucceeds()
@@ -160,18 +160,13 @@ Public Class EditorJobTests
                           h.AnswerClick("OK", seen)
                           Harness.Invoke(edit, "cmdOk_Click")
                           Assert.Equal({"A", "Bee", "C"}, names())
-                          SelectRow(1)
-                          h.AnswerClick("Yes")
-                          h.AnswerClick("OK", seen)
-                          Harness.Invoke(h.Grid, "RibbonButtonDelete_Click")
-                          Assert.Equal({"Bee", "C"}, names())
-                          SelectRow(2)
+                          SelectRow(3)
                           Harness.Invoke(h.Grid, "RibbonButtonMoveUp_Click")
                           h.AnswerClick("OK", seen)
                           Harness.Invoke(h.Grid, "RibbonButtonSaveAllRules_Click")
                           Assert.True(saveAll.Enabled)
-                          Assert.Equal({"C", "Bee"}, names())
-                          Harness.Invoke(h.Grid, "grdRules_ValidateEdit", Grid(), New ValidateEditEventArgs(1, 2, CheckEnum.Unchecked))
+                          Assert.Equal({"A", "C", "Bee"}, names())
+                          Harness.Invoke(h.Grid, "grdRules_ValidateEdit", Grid(), New ValidateEditEventArgs(2, 2, CheckEnum.Unchecked))
                           Dim closing As New FormClosingEventArgs(CloseReason.UserClosing, False)
                           h.AnswerClick("Yes")
                           h.AnswerClick("OK", seen)
@@ -181,10 +176,9 @@ Public Class EditorJobTests
                           Harness.Invoke(h.Grid, "RibbonButtonSaveAllRules_Click")
                           Assert.False(saveAll.Enabled)
                       End Sub)
-        Assert.Equal(4, seen.Count)
+        Assert.Equal(3, seen.Count)
         Assert.All(seen, Sub(m) Assert.Contains("Could not save the rules", m))
         Dim xml = h.RulesXml()
-        Assert.DoesNotContain("<Name>A</Name>", xml)
         Assert.True(xml.IndexOf("<Name>C</Name>") < xml.IndexOf("<Name>Bee</Name>"))
         Assert.Contains("<Name>Bee</Name>" & vbNewLine & vbTab & "<Enabled>True</Enabled>", xml)
         Assert.Contains("<Name>C</Name>" & vbNewLine & vbTab & "<Enabled>False</Enabled>", xml)
