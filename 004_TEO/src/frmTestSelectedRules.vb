@@ -316,6 +316,8 @@ HandleError:
                         ' alone limits the records. The picker values are ignored.
                         lookupFilter = lookupFilter & theTimedRule.Filter(Nothing, Nothing)
                     End If
+                    ' A rule that selects all mail has no WHERE clause.
+                    If lookupFilter.EndsWith(" WHERE ") Then lookupFilter = lookupFilter.Substring(0, lookupFilter.Length - " WHERE ".Length)
 
                     '---sort 
                     If bAppointments = True Then

@@ -65,7 +65,7 @@ Public Class DialogTests
     End Sub
 
     ''' <summary>Answers the next modal window (message box or names dialog) with act.</summary>
-    Private Shared Sub AnswerNextDialog(act As Action(Of Form))
+    Private Shared Function AnswerNextDialog(act As Action(Of Form)) As Timer
         Dim t As New Timer With {.Interval = 200}
         AddHandler t.Tick, Sub()
                                Dim d = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Modal)
@@ -74,7 +74,8 @@ Public Class DialogTests
                                act(d)
                            End Sub
         t.Start()
-    End Sub
+        Return t
+    End Function
 
     <Fact>
     Public Sub J17_TestListsMatchesAndExecutesActionsOnEveryListedRow()
@@ -93,6 +94,16 @@ Public Class DialogTests
             Assert.Null(Categories("Hello"))
             ' the rerun after the actions lists no email still to do
             Assert.Equal(1, grid.Rows.Count)
+
+            ' a rule with no condition lists every email
+            Dim allEmails = SelectedRules()
+            allEmails(0).Condition.SubjectWanted = False
+            allEmails(0).Action.CategoryName = "Seen"
+            f.TimedRules = allEmails
+            Dim errorBox = AnswerNextDialog(Sub(d) d.Close())
+            Click(f, "cmdRun")
+            errorBox.Stop()
+            Assert.Equal(4, grid.Rows.Count)
         End Using
     End Sub
 
