@@ -351,7 +351,7 @@ Public Class CTimedRuleAction
         If myRDOEmail.Categories = "" Then
             myRDOEmail.Categories = m_actionCategoryName
         Else
-            If Array.IndexOf(Split(Replace(myRDOEmail.Categories, "; ", ";"), ";"), m_actionCategoryName) >= 0 Then
+            If CategoryPresent(myRDOEmail.Categories) Then
                 WriteToLog("Action.CategoryChangeTo", "Category " & m_actionCategoryName & " already present in " & myRDOEmail.Categories)
             Else
                 myRDOEmail.Categories = myRDOEmail.Categories & "; " & m_actionCategoryName
@@ -1708,10 +1708,8 @@ ErrHandler:
 
             tmpCat = myRDOMail.Categories
             If Not tmpCat Is Nothing Then
-                ' Each category is compared whole, with case kept, so a name that appears
-                ' inside a longer category name is not present. CategoryChangeTo uses the same
-                ' test.
-                If Array.IndexOf(Split(Replace(tmpCat, "; ", ";"), ";"), Me.CategoryName) >= 0 Then
+                ' CategoryChangeTo uses the same test.
+                If CategoryPresent(tmpCat) Then
                     success = False
                 End If
             End If
@@ -1771,33 +1769,12 @@ ErrHandler:
     End Function
 
     ''' <summary>
-    ''' True when at least one destination already holds a matching item. An empty list, or an
-    ''' error, gives False.
+    ''' True when one of the "; "-joined categories is the rule's category itself, with case kept,
+    ''' so a name that only appears inside a longer category name is not present.
     ''' </summary>
-    Private Function AlreadyExistsInAnyFolders(ByVal myRDOMail As RDOMail, ByVal copyToFolders As CRDOFolders) As Boolean
-        On Error GoTo ErrHandler
-        Dim success As Boolean = False
-        Dim tmpFolder As CRDOFolder
-        Dim result As Boolean = False
-        Dim idx As Integer
-
-        For idx = 1 To copyToFolders.Count
-            tmpFolder = copyToFolders(idx)
-            result = AlreadyExistsInFolder(myRDOMail, tmpFolder)
-            If result Then
-                tmpFolder = Nothing
-                Exit For
-            End If
-        Next
-        Return result
-
-
-ErrHandler:
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, _
-                      "TimedEmailOrganizer.CTimedRuleAction.AlreadyExistsInAnyFolders")
-        Return success
+    Private Function CategoryPresent(ByVal categories As String) As Boolean
+        Return Array.IndexOf(Split(Replace(categories, "; ", ";"), ";"), m_actionCategoryName) >= 0
     End Function
-
 
     ''' <summary>
     ''' Treats the item as already in the destination when that folder holds an item with the
