@@ -404,20 +404,24 @@ Error_Handler:
     Private Sub SaveRules(ReloadGrid As Boolean)
         On Error GoTo Error_Handler
         If Not SortByOrder() Then Exit Sub
-        If m_timedRules.Save Then
-            InitializeGrid()
-            FillGrid()
-        Else
-            MsgBox("Error: Could not save the rules.", , "Timed Email Organizer")
-            InitializeGrid()
-            FillGrid(False)
-        End If
+        SaveAndFillGrid()
 
 Exit_Handler:
         Exit Sub
 Error_Handler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TEO.SaveRules")
         Resume Exit_Handler
+    End Sub
+
+    ''' <summary>
+    ''' Saves the rules, then refills the grid: from the store when the save succeeds, or from
+    ''' memory, still unsaved, after saying that the save failed.
+    ''' </summary>
+    Private Sub SaveAndFillGrid()
+        Dim saved As Boolean = m_timedRules.Save()
+        If Not saved Then MsgBox("Error: Could not save the rules.", , "Timed Email Organizer")
+        InitializeGrid()
+        FillGrid(saved)
     End Sub
     Private Sub m_ruleEditForm_RuleFinished(SaveWanted As Boolean)
         If SaveWanted Then
@@ -573,10 +577,7 @@ Error_Handler:
             If m_addingNewTimedRule Then
                 m_timedRules.Add(m_timedRule)
             End If
-            Dim saved As Boolean = m_timedRules.Save()
-            If Not saved Then MsgBox("Error: Could not save the rules.", , "Timed Email Organizer")
-            InitializeGrid()
-            FillGrid(saved)
+            SaveAndFillGrid()
             ScrollEditedRowIntoView()
         End If
         m_preventInlineEditing = False
@@ -639,10 +640,7 @@ Error_Handler:
                     WriteToLog("RibbonButtonDelete.Click", "Deleted rule " & RuleId & " successfully: " & result.ToString)
                 Next
                 WriteToLog("RibbonButtonDelete.Click", "Before Save: TimedRules.Count: " & m_timedRules.Count & "; Grid.Rows: " & grdRules.Rows.Count - 1)
-                Dim saved As Boolean = m_timedRules.Save()
-                If Not saved Then MsgBox("Error: Could not save the rules.", , "Timed Email Organizer")
-                InitializeGrid()
-                FillGrid(saved)
+                SaveAndFillGrid()
                 WriteToLog("RibbonButtonDelete.Click", "After Save: TimedRules.Count: " & m_timedRules.Count & "; Grid.Rows: " & grdRules.Rows.Count - 1)
                 If grdRules.Rows.Count = 1 Then
                     RibbonButtonEdit.Enabled = False

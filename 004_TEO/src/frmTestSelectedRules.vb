@@ -213,6 +213,7 @@ HandleError:
         Dim tmpFromDate As Date
         Dim tmpToDate As Date
         Dim lookupFilter As String
+        Dim whereClause As String
         ' This is declared Object, so RecordCount, Fields and the Move calls on it are late-bound.
         Dim rdoRecords As Object
         Dim bAppointments As Boolean
@@ -300,9 +301,9 @@ HandleError:
                         bAppointments = True
                         ' The rule's Filter text is appended right after WHERE, so it must be a
                         ' complete condition.
-                        lookupFilter = "SELECT SentOn, Subject, EntryId FROM Folder" & " WHERE "
+                        lookupFilter = "SELECT SentOn, Subject, EntryId FROM Folder"
                     Else
-                        lookupFilter = "SELECT ReceivedTime, SenderName, Subject, EntryId FROM Folder" & " WHERE "
+                        lookupFilter = "SELECT ReceivedTime, SenderName, Subject, EntryId FROM Folder"
                     End If
 
                     '---build the query
@@ -310,14 +311,14 @@ HandleError:
                     If chkOperateOnDates.Checked = True Then
                         tmpFromDate = dtpFrom.Value
                         tmpToDate = dtpTo.Value
-                        lookupFilter = lookupFilter & theTimedRule.Filter(tmpFromDate, tmpToDate)
+                        whereClause = theTimedRule.Filter(tmpFromDate, tmpToDate)
                     Else
                         ' With the checkbox off, no date range is passed and the rule's filter
                         ' alone limits the records. The picker values are ignored.
-                        lookupFilter = lookupFilter & theTimedRule.Filter(Nothing, Nothing)
+                        whereClause = theTimedRule.Filter(Nothing, Nothing)
                     End If
-                    ' A rule that selects all mail has no WHERE clause.
-                    If lookupFilter.EndsWith(" WHERE ") Then lookupFilter = lookupFilter.Substring(0, lookupFilter.Length - " WHERE ".Length)
+                    ' A rule that selects all mail has no WHERE clause, as in CTimedRule.Execute.
+                    If whereClause <> "" Then lookupFilter = lookupFilter & " WHERE " & whereClause
 
                     '---sort 
                     If bAppointments = True Then
