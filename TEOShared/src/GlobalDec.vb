@@ -1,6 +1,5 @@
 Imports System.Runtime.CompilerServices
 Imports Microsoft
-Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop
 Imports System.Net.Mail
 Imports System.IO.Stream
