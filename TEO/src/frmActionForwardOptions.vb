@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports TEOShared.SharedGlobals
-Imports TEOShared.SharedRedemptionUtilities
 Imports Redemption
 
 ''' <summary>

@@ -1,13 +1,9 @@
 Option Explicit On
 
 Imports C1.Win.C1Input
-Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
-Imports TEO.Interface
-Imports TEOShared.Events
-Imports TEOShared.Interface
 Imports TEOShared.TEOSharedModule
 Imports C1.Win.C1List
 Imports System.IO
