@@ -6,9 +6,7 @@ Imports System.Windows.Forms
 Imports System.ComponentModel
 Imports ElnetoInterfaceEngine
 Imports ElnetoInterfaceEngine.EventSelectors
-Imports ElnetoShared
 Imports TEOShared
-Imports TEOEmbedded
 
 Partial Public Class CTimedEmailOrganizer
     Implements IModuleAPI
