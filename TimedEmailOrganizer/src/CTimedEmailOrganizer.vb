@@ -44,7 +44,7 @@ Partial Public Class CTimedEmailOrganizer
     ''' </summary>
     ReadOnly Property Key As String Implements IModuleAPI.Key
         Get
-            Return 55
+            Return SharedGlobals.m_addInId
         End Get
     End Property
     ReadOnly Property RegistryName As String Implements IModuleAPI.RegistryName
@@ -78,7 +78,7 @@ Partial Public Class CTimedEmailOrganizer
             m_engine = Engine
         End If
 
-        SaveSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "AddInId", 55)
+        SaveSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "AddInId", SharedGlobals.m_addInId)
 
         Exit Function
 
