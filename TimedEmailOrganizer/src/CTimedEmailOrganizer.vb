@@ -212,9 +212,9 @@ ErrorHandler:
     Private Sub MapFolders(olNamespace As Outlook.NameSpace)
         On Error GoTo ErrorHandler:
 
-        Dim rule As New CTimedRules
-        If rule.Load("") Then
-            Dim monitoredFolders As CRDOFolders = rule.Folders
+        Dim timedRules As New CTimedRules
+        If timedRules.Load("") Then
+            Dim monitoredFolders As CRDOFolders = timedRules.Folders
             Dim iCount As Integer
             Dim rtnLong As Integer
             Dim monitoredFolder As CRDOFolder
@@ -251,7 +251,7 @@ ErrorHandler:
             sentFolder = Nothing
             monitoredFolders = Nothing
         End If
-        rule = Nothing
+        timedRules = Nothing
 
         Exit Sub
 ErrorHandler:
@@ -395,7 +395,7 @@ ErrorHandler:
                     Dim userProperties As RDOUserProperties = rdoItem.UserProperties
                     Dim userProperty As RDOUserProperty
                     Dim propertyCount As Integer = userProperties.Count
-                    Dim iVals As Integer
+                    Dim iProperty As Integer
                     Dim propertyName As String
                     Dim propertyValue As String
 
@@ -404,8 +404,8 @@ ErrorHandler:
                     ' The loop runs from the highest index down to 1. Every text property whose
                     ' name starts with "TEO:Folder" and whose path resolves to a folder adds one
                     ' copy, so an item with several such properties is copied once per folder.
-                    For iVals = userProperties.Count To 1 Step -1
-                        userProperty = userProperties.Item(iVals)
+                    For iProperty = userProperties.Count To 1 Step -1
+                        userProperty = userProperties.Item(iProperty)
                         If userProperty.Type = rdoUserPropertyType.olText Then
                             propertyName = userProperty.Name
                             WriteToLog("IModuleAPI_YSItemEvent", "userProperty.Name: " & propertyName)
@@ -420,7 +420,7 @@ ErrorHandler:
                                 End If
                             End If
                         End If
-                    Next iVals
+                    Next iProperty
 
                     ' The item is removed from Sent Items only when at least one copy was made and
                     ' OutgoingCopyWanted is false. If no path resolved, the item stays and is only
