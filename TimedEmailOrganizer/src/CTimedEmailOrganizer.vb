@@ -266,7 +266,7 @@ ErrorHandler:
 
     Function YSExplorerDeactivate(explorer As Microsoft.Office.Interop.Outlook.Explorer) As Integer Implements IModuleAPI.YSExplorerDeactivate
     End Function
-    Private Function YSInspectorDeactivate(ByVal inspector As Outlook.Inspector) As Integer
+    Function YSInspectorDeactivate(ByVal inspector As Outlook.Inspector) As Integer Implements IModuleAPI.YSInspectorDeactivate
     End Function
 
     Function YSInspectorOpen(ByVal inspector As Outlook.Inspector) As Integer Implements IModuleAPI.YSInspectorOpen
@@ -285,9 +285,6 @@ ErrorHandler:
 
     Function YSInspectorActivate(ByVal inspector As Outlook.Inspector) As Integer Implements IModuleAPI.YSInspectorActivate
 
-    End Function
-
-    Public Function YSInspectorDeactivate1(inspector As Inspector) As Integer Implements IModuleAPI.YSInspectorDeactivate
     End Function
 
     Function YSButtonAction(ByRef buttonId As Integer, ByRef CancelDefault As Boolean) As Integer Implements IModuleAPI.YSButtonAction
