@@ -42,7 +42,7 @@ Partial Public Class CTimedEmailOrganizer
     ''' </summary>
     ReadOnly Property Key As String Implements IModuleAPI.Key
         Get
-            Return 55
+            Return SharedGlobals.m_addInId
         End Get
     End Property
     ReadOnly Property RegistryName As String Implements IModuleAPI.RegistryName
@@ -76,7 +76,7 @@ Partial Public Class CTimedEmailOrganizer
             m_engine = Engine
         End If
 
-        SaveSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "AddInId", 55)
+        SaveSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "AddInId", SharedGlobals.m_addInId)
 
         Exit Function
 
@@ -210,9 +210,9 @@ ErrorHandler:
     Private Sub MapFolders(olNamespace As Outlook.NameSpace)
         On Error GoTo ErrorHandler:
 
-        Dim rule As New CTimedRules
-        If rule.Load("") Then
-            Dim monitoredFolders As CRDOFolders = rule.Folders
+        Dim timedRules As New CTimedRules
+        If timedRules.Load("") Then
+            Dim monitoredFolders As CRDOFolders = timedRules.Folders
             Dim iCount As Integer
             Dim rtnLong As Integer
             Dim monitoredFolder As CRDOFolder
@@ -249,7 +249,7 @@ ErrorHandler:
             sentFolder = Nothing
             monitoredFolders = Nothing
         End If
-        rule = Nothing
+        timedRules = Nothing
 
         Exit Sub
 ErrorHandler:
@@ -264,7 +264,7 @@ ErrorHandler:
 
     Function YSExplorerDeactivate(explorer As Microsoft.Office.Interop.Outlook.Explorer) As Integer Implements IModuleAPI.YSExplorerDeactivate
     End Function
-    Private Function YSInspectorDeactivate(ByVal inspector As Outlook.Inspector) As Integer
+    Function YSInspectorDeactivate(ByVal inspector As Outlook.Inspector) As Integer Implements IModuleAPI.YSInspectorDeactivate
     End Function
 
     Function YSInspectorOpen(ByVal inspector As Outlook.Inspector) As Integer Implements IModuleAPI.YSInspectorOpen
@@ -283,9 +283,6 @@ ErrorHandler:
 
     Function YSInspectorActivate(ByVal inspector As Outlook.Inspector) As Integer Implements IModuleAPI.YSInspectorActivate
 
-    End Function
-
-    Public Function YSInspectorDeactivate1(inspector As Inspector) As Integer Implements IModuleAPI.YSInspectorDeactivate
     End Function
 
     Function YSButtonAction(ByRef buttonId As Integer, ByRef CancelDefault As Boolean) As Integer Implements IModuleAPI.YSButtonAction
@@ -393,7 +390,7 @@ ErrorHandler:
                     Dim userProperties As RDOUserProperties = rdoItem.UserProperties
                     Dim userProperty As RDOUserProperty
                     Dim propertyCount As Integer = userProperties.Count
-                    Dim iVals As Integer
+                    Dim iProperty As Integer
                     Dim propertyName As String
                     Dim propertyValue As String
 
@@ -402,8 +399,8 @@ ErrorHandler:
                     ' The loop runs from the highest index down to 1. Every text property whose
                     ' name starts with "TEO:Folder" and whose path resolves to a folder adds one
                     ' copy, so an item with several such properties is copied once per folder.
-                    For iVals = userProperties.Count To 1 Step -1
-                        userProperty = userProperties.Item(iVals)
+                    For iProperty = userProperties.Count To 1 Step -1
+                        userProperty = userProperties.Item(iProperty)
                         If userProperty.Type = rdoUserPropertyType.olText Then
                             propertyName = userProperty.Name
                             WriteToLog("IModuleAPI_YSItemEvent", "userProperty.Name: " & propertyName)
@@ -418,7 +415,7 @@ ErrorHandler:
                                 End If
                             End If
                         End If
-                    Next iVals
+                    Next iProperty
 
                     ' The item is removed from Sent Items only when at least one copy was made and
                     ' OutgoingCopyWanted is false. If no path resolved, the item stays and is only
