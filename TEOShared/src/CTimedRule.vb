@@ -3,7 +3,6 @@ Option Strict Off
 
 Imports Outlook = Microsoft.Office.Interop.Outlook
 Imports Redemption
-Imports State = TEOShared.SharedGlobals
 Imports System.Text.RegularExpressions
 
 ''' <summary>
@@ -288,7 +287,7 @@ ErrorHandler:
             End If
         End If
 
-        State.WriteToDebugLog("Filter", "Filter: " & Filter)
+        WriteToDebugLog("Filter", "Filter: " & Filter)
         Exit Function
 
 ErrorHandler:
@@ -324,7 +323,7 @@ ErrorHandler:
             ' never select the same message twice.
             If fromDate <> Nothing Then
                 lineNumber = 6
-                State.WriteToLog("Filter", "FromDate: " & fromDate.ToString())
+                WriteToLog("Filter", "FromDate: " & fromDate.ToString())
                 If conditionString <> "" Then
                     conditionString &= " AND "
                 End If
@@ -334,7 +333,7 @@ ErrorHandler:
 
             If toDate <> Nothing Then
                 lineNumber = 8
-                State.WriteToLog("Filter", "ToDate: " & toDate.ToString())
+                WriteToLog("Filter", "ToDate: " & toDate.ToString())
                 If conditionString <> "" Then
                     conditionString &= " AND "
                 End If
@@ -348,7 +347,7 @@ ErrorHandler:
                 ' always tests ReceivedTime, while MatchAge falls back to SentOn for items with no
                 ' ReceivedByEntryID.
                 tempDate = DateAdd(myCondition.AgeUnits, -myCondition.Age, Now())
-                State.WriteToDebugLog("Filter", "AgeFromTime: " & tempDate.ToString())
+                WriteToDebugLog("Filter", "AgeFromTime: " & tempDate.ToString())
                 If conditionString <> "" Then
                     conditionString = conditionString & " AND "
                 End If
@@ -824,95 +823,95 @@ ErrorHandler:
         ' Matched mail returns here. The per-part log below is written only for mail that failed
         ' the conditions.
         If criteriaMatched Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " & myReturnValue)
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " & myReturnValue)
             Return myReturnValue
         End If
 
         If Not matchedAge Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedAge: " & matchedAge.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedAge: " & matchedAge.ToString())
         End If
         If Not matchedSubject Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedSubject: " & matchedSubject.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedSubject: " & matchedSubject.ToString())
         End If
         If Not matchedBody Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedBody: " & matchedBody.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedBody: " & matchedBody.ToString())
         End If
         If Not matchedFrom Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedFrom: " & matchedFrom.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedFrom: " & matchedFrom.ToString())
         End If
         If Not matchedToOrCC Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedToOrCC: " & matchedToOrCC.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedToOrCC: " & matchedToOrCC.ToString())
         End If
         If Not matchedSentOnBehalfOf Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedSentOnBehalfOf: " & matchedSentOnBehalfOf.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedSentOnBehalfOf: " & matchedSentOnBehalfOf.ToString())
         End If
         If Not matchedAttachmentNameContains Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedAttachmentNameContains: " & matchedAttachmentNameContains.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedAttachmentNameContains: " & matchedAttachmentNameContains.ToString())
         End If
         If Not matchedHasAttachments Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedHasAttachments: " & matchedHasAttachments.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedHasAttachments: " & matchedHasAttachments.ToString())
         End If
         If Not matchedUnread Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedUnread: " & matchedUnread.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedUnread: " & matchedUnread.ToString())
         End If
         If Not matchedRepliedTo Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedRepliedTo: " & matchedRepliedTo.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedRepliedTo: " & matchedRepliedTo.ToString())
         End If
         If Not matchedLastModificationTime Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedLastModificationTime: " & matchedLastModificationTime.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedLastModificationTime: " & matchedLastModificationTime.ToString())
         End If
         If Not matchedFlagStatus Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedFlagStatus: " & matchedFlagStatus.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedFlagStatus: " & matchedFlagStatus.ToString())
         End If
         If Not matchedFlagDueDateOver Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedFlagDueDateOver: " & matchedFlagDueDateOver.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedFlagDueDateOver: " & matchedFlagDueDateOver.ToString())
         End If
         If Not matchedFlagDueDateUnder Then
-            State.WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedFlagDueDateUnder: " & matchedFlagDueDateUnder.ToString())
+            WriteToDebugLog("MeetsConditions", "MeetsConditions: " + myReturnValue.ToString() + "; " + "matchedFlagDueDateUnder: " & matchedFlagDueDateUnder.ToString())
         End If
 
         If (m_exception.AsText() <> "") Then
             If Not matchedAge Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionAge: " & matchedExceptionAge.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionAge: " & matchedExceptionAge.ToString())
             End If
             If Not matchedSubject Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionSubject: " & matchedExceptionSubject.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionSubject: " & matchedExceptionSubject.ToString())
             End If
             If Not matchedBody Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionBody: " & matchedExceptionBody.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionBody: " & matchedExceptionBody.ToString())
             End If
             If Not matchedFrom Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionFrom: " & matchedExceptionFrom.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionFrom: " & matchedExceptionFrom.ToString())
             End If
             If Not matchedToOrCC Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionToOrCC: " & matchedExceptionToOrCC.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionToOrCC: " & matchedExceptionToOrCC.ToString())
             End If
             If Not matchedSentOnBehalfOf Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionSentOnBehalfOf: " & matchedExceptionSentOnBehalfOf.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionSentOnBehalfOf: " & matchedExceptionSentOnBehalfOf.ToString())
             End If
             If Not matchedAttachmentNameContains Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionAttachmentNameContains: " & matchedExceptionAttachmentNameContains.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionAttachmentNameContains: " & matchedExceptionAttachmentNameContains.ToString())
             End If
             If Not matchedHasAttachments Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionHasAttachments: " & matchedExceptionHasAttachments.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionHasAttachments: " & matchedExceptionHasAttachments.ToString())
             End If
             If Not matchedUnread Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionUnread: " & matchedExceptionUnread.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionUnread: " & matchedExceptionUnread.ToString())
             End If
             If Not matchedRepliedTo Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionRepliedTo: " & matchedExceptionRepliedTo.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionRepliedTo: " & matchedExceptionRepliedTo.ToString())
             End If
             If Not matchedLastModificationTime Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionLastModificationTime: " & matchedExceptionLastModificationTime.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionLastModificationTime: " & matchedExceptionLastModificationTime.ToString())
             End If
             If Not matchedFlagStatus Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionFlagStatus: " & matchedExceptionFlagStatus.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionFlagStatus: " & matchedExceptionFlagStatus.ToString())
             End If
             If Not matchedFlagDueDateOver Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionFlagDueDateOver: " & matchedExceptionFlagDueDateOver.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionFlagDueDateOver: " & matchedExceptionFlagDueDateOver.ToString())
             End If
             If Not matchedFlagDueDateUnder Then
-                State.WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionFlagDueDateUnder: " & matchedExceptionFlagDueDateUnder.ToString())
+                WriteToDebugLog("MeetsConditions", "MeetsExceptionConditions " + exceptionCriteriaMatched.ToString() + "; " + "matchedExceptionFlagDueDateUnder: " & matchedExceptionFlagDueDateUnder.ToString())
             End If
         End If
 
@@ -1069,7 +1068,7 @@ ErrorHandler:
                 tempString = anRDORecipient.DisplayName
 
                 tempAddress = myRDOMail.SenderName()
-                State.WriteToLog("MatchFrom", "A) Now examining " & tempAddress & " vs " & tempString)
+                WriteToLog("MatchFrom", "A) Now examining " & tempAddress & " vs " & tempString)
 
                 stringCompareResult = YSUtil_Compare(tempAddress, tempString)
                 ' A nonzero YSUtil_Compare result is treated as a match throughout this class.
@@ -1079,7 +1078,7 @@ ErrorHandler:
                 End If
 
                 tempAddress = myRDOMail.SenderEmailAddress()
-                State.WriteToLog("MatchFrom", "B) Now examining " & tempAddress & " vs " & tempString)
+                WriteToLog("MatchFrom", "B) Now examining " & tempAddress & " vs " & tempString)
                 result = Match(tempAddress, tempString)
                 stringCompareResult = YSUtil_Compare(tempAddress, tempString)
                 If stringCompareResult <> 0 Then
@@ -1092,7 +1091,7 @@ ErrorHandler:
                     Dim myAddressEntry As RDOAddressEntry
                     myAddressEntry = myRDOMail.Sender
                     tempAddress = myAddressEntry.SMTPAddress
-                    State.WriteToLog("MatchFrom", "C) Now examining " & tempAddress & " vs " & tempString)
+                    WriteToLog("MatchFrom", "C) Now examining " & tempAddress & " vs " & tempString)
                     result = Match(tempAddress, tempString)
                     stringCompareResult = YSUtil_Compare(tempAddress, tempString)
                     If stringCompareResult <> 0 Then
@@ -1105,7 +1104,7 @@ ErrorHandler:
                 If anRDORecipient.EmailAddress <> "" Then
                     tempString = anRDORecipient.EmailAddress
                     tempAddress = myRDOMail.SenderEmailAddress()
-                    State.WriteToLog("MatchFrom", "D) Now examining " & tempAddress & " vs " & tempString)
+                    WriteToLog("MatchFrom", "D) Now examining " & tempAddress & " vs " & tempString)
                     result = Match(tempAddress, tempString)
                     stringCompareResult = YSUtil_Compare(tempAddress, tempString)
                     If stringCompareResult <> 0 Then
@@ -1117,7 +1116,7 @@ ErrorHandler:
                         Dim myAddressEntry As RDOAddressEntry
                         myAddressEntry = myRDOMail.Sender
                         tempAddress = myAddressEntry.SMTPAddress
-                        State.WriteToLog("MatchFrom", "E) Now examining " & tempAddress & " vs " & tempString)
+                        WriteToLog("MatchFrom", "E) Now examining " & tempAddress & " vs " & tempString)
                         result = Match(tempAddress, tempString)
                         stringCompareResult = YSUtil_Compare(tempAddress, tempString)
                         If stringCompareResult <> 0 Then
@@ -1193,7 +1192,7 @@ ErrorHandler:
                     myRDORecipient = myRDORecipients.Item(counter)
 
                     recipientToCheck = myRDORecipient.Name
-                    State.WriteToLog("MatchToOrCC", "Email Recipient: " & recipientToCheck & "; ; Type: " & myRDORecipient.Type)
+                    WriteToLog("MatchToOrCC", "Email Recipient: " & recipientToCheck & "; ; Type: " & myRDORecipient.Type)
 
                     'See if this email recipeint matches this element of the rule; on a match
                     '   check if the kind type we are examining issupposed to match
@@ -1223,7 +1222,7 @@ CHECK_ADDRESS:
                     'Pick up the smtp email address for this recipient
                     recipientToCheck = GetRecipientSMTPAddress(myRDORecipient)
 
-                    State.WriteToLog("MatchToOrCC", "Email Address: " & recipientToCheck & "; Rule Address: " & storedRecipientAddress)
+                    WriteToLog("MatchToOrCC", "Email Address: " & recipientToCheck & "; Rule Address: " & storedRecipientAddress)
                     'See if this email recipeint matches this element of the rule; on a match
                     '   check if the kind type we are examining issupposed to match
                     '   and exit this program if appropriate
@@ -1634,7 +1633,7 @@ ErrorHandler:
         Match = False
         myRegexOptions = RegexOptions.IgnoreCase
 
-        State.WriteToLog("Match", "FindIn: " & findIn & vbNewLine & "Pattern: " & pattern)
+        WriteToLog("Match", "FindIn: " & findIn & vbNewLine & "Pattern: " & pattern)
 
         ' Empty text never matches, whatever the pattern, even one made only of a "not" term.
         If findIn = "" Then
@@ -1782,12 +1781,12 @@ ErrorHandler:
         Next
         regexString = regexString + "))"
 
-        State.WriteToLog("Match", "FindIn: " & findIn & vbNewLine & "Pattern: " & pattern & vbNewLine & "Regex: " & regexString)
+        WriteToLog("Match", "FindIn: " & findIn & vbNewLine & "Pattern: " & pattern & vbNewLine & "Regex: " & regexString)
         myRegex = New Regex(regexString, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         result = myRegex.IsMatch(findIn)
         myRegex = Nothing
-        State.WriteToDebugLog("Match", "FindIn: " & findIn & vbNewLine & "Pattern: " & pattern & vbNewLine & "Regex: " & regexString & vbNewLine & "Found: " & result)
+        WriteToDebugLog("Match", "FindIn: " & findIn & vbNewLine & "Pattern: " & pattern & vbNewLine & "Regex: " & regexString & vbNewLine & "Found: " & result)
 
         'If we do not find it, try doing a straight up comparison between the string and the rule
         '   unless quoted phrases, ANDs, ORs or NOTs are involved
@@ -1804,7 +1803,7 @@ ErrorHandler:
                 If findInLower.Contains(patternLower) Then
                     result = True
                 End If
-                State.WriteToLog("Match", "Straight line compare matched: " + result.ToString())
+                WriteToLog("Match", "Straight line compare matched: " + result.ToString())
             End If
         End If
 
@@ -2025,22 +2024,22 @@ ErrorHandler:
 
         actionApplied = False
         lineNumber = 4
-        State.WriteToReport("  Result of actions taken for rule " & m_name & " on email:", True)
-        State.WriteToReport("  From: " & myRDOEmail.SenderName, True)
-        State.WriteToReport("  To: " & myRDOEmail.To, True)
+        WriteToReport("  Result of actions taken for rule " & m_name & " on email:", True)
+        WriteToReport("  From: " & myRDOEmail.SenderName, True)
+        WriteToReport("  To: " & myRDOEmail.To, True)
         If myRDOEmail.CC <> "" Then
-            State.WriteToReport("  CC: " & myRDOEmail.CC, True)
+            WriteToReport("  CC: " & myRDOEmail.CC, True)
         End If
         If myRDOEmail.BCC <> "" Then
-            State.WriteToReport("  BCC: " & myRDOEmail.BCC, True)
+            WriteToReport("  BCC: " & myRDOEmail.BCC, True)
         End If
         ' Items with no ReceivedByEntryID are reported by sent time, others by received time.
         If myRDOEmail.ReceivedByEntryID = "" Then
-            State.WriteToReport("  Sent: " & myRDOEmail.SentOn, True)
+            WriteToReport("  Sent: " & myRDOEmail.SentOn, True)
         Else
-            State.WriteToReport("  Received: " & myRDOEmail.ReceivedTime, True)
+            WriteToReport("  Received: " & myRDOEmail.ReceivedTime, True)
         End If
-        State.WriteToReport("  Subject: " & myRDOEmail.Subject, True)
+        WriteToReport("  Subject: " & myRDOEmail.Subject, True)
 
         lineNumber = 6
         If m_action.ClearAllCategoriesWanted Then
@@ -2139,7 +2138,7 @@ ErrorHandler:
             Dim monitoredFolder As CRDOFolder = m_monitoredFolderList(1)
             Dim monitoredFolderEntryId As String = monitoredFolder.EntryId
             If myRDOSession.CompareEntryIDs(defaultSentMailEntryId, monitoredFolderEntryId) Then
-                State.WriteToLog("PerformActions", "Prompting user for folder ***")
+                WriteToLog("PerformActions", "Prompting user for folder ***")
                 result = m_action.PromptForFolder(myRDOSession, myRDOEmail, True, False)
                 ' From Sent Items, further rules stop only if the prompt returned True. From any
                 ' other folder they stop whatever the prompt returned.
@@ -2194,19 +2193,19 @@ ErrorHandler:
         result = "<TimedRule>" + vbNewLine
 
         result = result + vbTab + "<TimedRuleId>" + m_timedRuleId.ToString() + "</TimedRuleId>" + vbNewLine
-        result = result + vbTab + "<Name>" + State.XMLEncode(m_name) + "</Name>" + vbNewLine
+        result = result + vbTab + "<Name>" + XMLEncode(m_name) + "</Name>" + vbNewLine
         result = result + vbTab + "<Enabled>" + m_enabled.ToString() + "</Enabled>" + vbNewLine
         result = result + vbTab + "<ExecutionOrder>" + m_executionOrder.ToString() + "</ExecutionOrder>" + vbNewLine
-        result = result + vbTab + "<Tag>" + State.XMLEncode(m_tag) + "</Tag>" + vbNewLine
+        result = result + vbTab + "<Tag>" + XMLEncode(m_tag) + "</Tag>" + vbNewLine
         ' Dates are written with DateTime.ToString() in the current culture, so the text must be
         ' parsed back under the same culture.
-        result = result + vbTab + "<DateCreated>" + State.XMLEncode(m_dateCreated.ToString()) + "</DateCreated>" + vbNewLine
-        result = result + vbTab + "<DateModified>" + State.XMLEncode(m_dateModified.ToString()) + "</DateModified>" + vbNewLine
-        result = result + vbTab + "<DateLastUsed>" + State.XMLEncode(m_dateLastUsed.ToString()) + "</DateLastUsed>" + vbNewLine
+        result = result + vbTab + "<DateCreated>" + XMLEncode(m_dateCreated.ToString()) + "</DateCreated>" + vbNewLine
+        result = result + vbTab + "<DateModified>" + XMLEncode(m_dateModified.ToString()) + "</DateModified>" + vbNewLine
+        result = result + vbTab + "<DateLastUsed>" + XMLEncode(m_dateLastUsed.ToString()) + "</DateLastUsed>" + vbNewLine
         result = result + vbTab + "<MonitoredFolders>" + vbNewLine
         For I = 1 To m_monitoredFolderList.Count()
             anRDOFolder = m_monitoredFolderList(I)
-            result = result + vbTab + vbTab + "<MonitoredFolder" + I.ToString() + " entryId=""" + anRDOFolder.EntryId + """ storeId=""" + anRDOFolder.StoreId + """>" + State.XMLEncode(anRDOFolder.FullPathName) + "</MonitoredFolder" + I.ToString() + ">" + vbNewLine
+            result = result + vbTab + vbTab + "<MonitoredFolder" + I.ToString() + " entryId=""" + anRDOFolder.EntryId + """ storeId=""" + anRDOFolder.StoreId + """>" + XMLEncode(anRDOFolder.FullPathName) + "</MonitoredFolder" + I.ToString() + ">" + vbNewLine
         Next
         result = result + vbTab + "</MonitoredFolders>" + vbNewLine
 
@@ -2215,16 +2214,16 @@ ErrorHandler:
         result = result + vbTab + vbTab + "<ConditionAge>" + m_condition.Age.ToString() + "</ConditionAge>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionAgeUnits>" + m_condition.AgeUnits.ToString() + "</ConditionAgeUnits>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionSubjectWanted>" + m_condition.SubjectWanted.ToString() + "</ConditionSubjectWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ConditionSubject>" + State.XMLEncode(m_condition.Subject) + "</ConditionSubject>" + vbNewLine
+        result = result + vbTab + vbTab + "<ConditionSubject>" + XMLEncode(m_condition.Subject) + "</ConditionSubject>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionBodyWanted>" + m_condition.BodyWanted.ToString() + "</ConditionBodyWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ConditionBody>" + State.XMLEncode(m_condition.Body) + "</ConditionBody>" + vbNewLine
+        result = result + vbTab + vbTab + "<ConditionBody>" + XMLEncode(m_condition.Body) + "</ConditionBody>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionEmailFromWanted>" + m_condition.EmailFromWanted.ToString() + "</ConditionEmailFromWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionEmailFrom>" + vbNewLine
         anRDORecipients = m_condition.EmailFrom
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ConditionEmailFromData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ConditionEmailFromData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ConditionEmailFromData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ConditionEmailFromData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
         End If
@@ -2237,7 +2236,7 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ConditionEmailToOrCCData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ConditionEmailToOrCCData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ConditionEmailToOrCCData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ConditionEmailToOrCCData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
         End If
@@ -2249,14 +2248,14 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ConditionEmailSentOnBehalfOfData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ConditionEmailSentOnBehalfOfData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ConditionEmailSentOnBehalfOfData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ConditionEmailSentOnBehalfOfData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
         End If
         anRDORecipients = Nothing
         result = result + vbTab + vbTab + "</ConditionEmailSentOnBehalfOf>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionAttachmentNameWanted>" + m_condition.AttachmentNameWanted.ToString() + "</ConditionAttachmentNameWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ConditionAttachmentName>" + State.XMLEncode(m_condition.AttachmentName) + "</ConditionAttachmentName>" + vbNewLine
+        result = result + vbTab + vbTab + "<ConditionAttachmentName>" + XMLEncode(m_condition.AttachmentName) + "</ConditionAttachmentName>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionHasAttachmentsWanted>" + m_condition.HasAttachmentsWanted.ToString() + "</ConditionHasAttachmentsWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionUnreadWanted>" + m_condition.UnreadWanted.ToString() + "</ConditionUnreadWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ConditionUnread>" + m_condition.Unread.ToString() + "</ConditionUnread>" + vbNewLine
@@ -2275,14 +2274,14 @@ ErrorHandler:
 
         result = result + vbTab + "<Actions>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionCategoryChangeWanted>" + m_action.CategoryChangeWanted.ToString() + "</ActionCategoryChangeWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ActionCategory>" + State.XMLEncode(m_action.CategoryName) + "</ActionCategory>" + vbNewLine
+        result = result + vbTab + vbTab + "<ActionCategory>" + XMLEncode(m_action.CategoryName) + "</ActionCategory>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionClearAllCategoriesWanted>" + m_action.ClearAllCategoriesWanted.ToString() + "</ActionClearAllCategoriesWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionCopyToFoldersWanted>" + m_action.CopyToFoldersWanted.ToString() + "</ActionCopyToFoldersWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionCopyToFolders>" + vbNewLine
         anRDOFolders = m_action.CopyToFolders
         For I = 1 To anRDOFolders.Count()
             anRDOFolder = anRDOFolders(I)
-            result = result + vbTab + vbTab + vbTab + "<ActionCopyToFolderLocation" + I.ToString() + " entryId=""" + anRDOFolder.EntryId + """ storeId=""" + anRDOFolder.StoreId + """>" + State.XMLEncode(anRDOFolder.FullPathName) + "</ActionCopyToFolderLocation" + I.ToString() + ">" + vbNewLine
+            result = result + vbTab + vbTab + vbTab + "<ActionCopyToFolderLocation" + I.ToString() + " entryId=""" + anRDOFolder.EntryId + """ storeId=""" + anRDOFolder.StoreId + """>" + XMLEncode(anRDOFolder.FullPathName) + "</ActionCopyToFolderLocation" + I.ToString() + ">" + vbNewLine
         Next
         result = result + vbTab + vbTab + "</ActionCopyToFolders>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionMoveToFoldersWanted>" + m_action.MoveToFoldersWanted.ToString() + "</ActionMoveToFoldersWanted>" + vbNewLine
@@ -2290,7 +2289,7 @@ ErrorHandler:
         anRDOFolders = m_action.MoveToFolders
         For I = 1 To anRDOFolders.Count()
             anRDOFolder = anRDOFolders(I)
-            result = result + vbTab + vbTab + vbTab + "<ActionMoveToFolderLocation" + I.ToString() + " entryId=""" + anRDOFolder.EntryId + """ storeId=""" + anRDOFolder.StoreId + """>" + State.XMLEncode(anRDOFolder.FullPathName) + "</ActionMoveToFolderLocation" + I.ToString() + ">" + vbNewLine
+            result = result + vbTab + vbTab + vbTab + "<ActionMoveToFolderLocation" + I.ToString() + " entryId=""" + anRDOFolder.EntryId + """ storeId=""" + anRDOFolder.StoreId + """>" + XMLEncode(anRDOFolder.FullPathName) + "</ActionMoveToFolderLocation" + I.ToString() + ">" + vbNewLine
         Next
         result = result + vbTab + vbTab + "</ActionMoveToFolders>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionPromptForFolderWanted>" + m_action.PromptForFolderWanted.ToString() + "</ActionPromptForFolderWanted>" + vbNewLine
@@ -2302,7 +2301,7 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ActionForwardToData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardToData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ActionForwardToData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardToData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
             anRDORecipients = Nothing
@@ -2313,7 +2312,7 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ActionForwardCCData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardCCData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ActionForwardCCData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardCCData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
             anRDORecipients = Nothing
@@ -2324,7 +2323,7 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ActionForwardBCCData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardBCCData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ActionForwardBCCData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardBCCData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
             anRDORecipients = Nothing
@@ -2336,7 +2335,7 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ActionForwardAsAttachmentToData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardAsAttachmentToData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ActionForwardAsAttachmentToData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardAsAttachmentToData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
             anRDORecipients = Nothing
@@ -2347,7 +2346,7 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ActionForwardAsAttachmentCCData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardAsAttachmentCCData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ActionForwardAsAttachmentCCData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardAsAttachmentCCData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
             anRDORecipients = Nothing
@@ -2358,17 +2357,17 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ActionForwardAsAttachmentBCCData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardAsAttachmentBCCData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ActionForwardAsAttachmentBCCData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ActionForwardAsAttachmentBCCData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
             anRDORecipients = Nothing
         End If
         result = result + "</ActionForwardAsAttachmentBCC>" + vbNewLine
-        result = result + vbTab + vbTab + "<ActionForwardAsAttachmentSubject>" + State.XMLEncode(m_action.ForwardAsAttachmentSubject) + "</ActionForwardAsAttachmentSubject>" + vbNewLine
-        result = result + vbTab + vbTab + "<ActionForwardAsAttachmentBody>" + State.XMLEncode(m_action.ForwardAsAttachmentBody) + "</ActionForwardAsAttachmentBody>" + vbNewLine
+        result = result + vbTab + vbTab + "<ActionForwardAsAttachmentSubject>" + XMLEncode(m_action.ForwardAsAttachmentSubject) + "</ActionForwardAsAttachmentSubject>" + vbNewLine
+        result = result + vbTab + vbTab + "<ActionForwardAsAttachmentBody>" + XMLEncode(m_action.ForwardAsAttachmentBody) + "</ActionForwardAsAttachmentBody>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionReplyWanted>" + m_action.ReplyWanted.ToString() + "</ActionReplyWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ActionReplyCustomSubject>" + State.XMLEncode(m_action.ReplyCustomSubject) + "</ActionReplyCustomSubject>" + vbNewLine
-        result = result + vbTab + vbTab + "<ActionReplyBody>" + State.XMLEncode(m_action.ReplyBody) + "</ActionReplyBody>" + vbNewLine
+        result = result + vbTab + vbTab + "<ActionReplyCustomSubject>" + XMLEncode(m_action.ReplyCustomSubject) + "</ActionReplyCustomSubject>" + vbNewLine
+        result = result + vbTab + vbTab + "<ActionReplyBody>" + XMLEncode(m_action.ReplyBody) + "</ActionReplyBody>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionMarkAsReadWanted>" + m_action.MarkAsUnreadWanted.ToString() + "</ActionMarkAsReadWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionMarkAsRead>" + m_action.MarkAsUnreadValue.ToString() + "</ActionMarkAsRead>" + vbNewLine
         result = result + vbTab + vbTab + "<ActionSetImportanceWanted>" + m_action.SetImportanceWanted.ToString() + "</ActionSetImportanceWanted>" + vbNewLine
@@ -2386,16 +2385,16 @@ ErrorHandler:
         result = result + vbTab + vbTab + "<ExceptionAge>" + m_exception.Age.ToString() + "</ExceptionAge>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionAgeUnits>" + m_exception.AgeUnits.ToString() + "</ExceptionAgeUnits>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionSubjectWanted>" + m_exception.SubjectWanted.ToString() + "</ExceptionSubjectWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ExceptionSubject>" + State.XMLEncode(m_exception.Subject) + "</ExceptionSubject>" + vbNewLine
+        result = result + vbTab + vbTab + "<ExceptionSubject>" + XMLEncode(m_exception.Subject) + "</ExceptionSubject>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionBodyWanted>" + m_exception.BodyWanted.ToString() + "</ExceptionBodyWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ExceptionBody>" + State.XMLEncode(m_exception.Body) + "</ExceptionBody>" + vbNewLine
+        result = result + vbTab + vbTab + "<ExceptionBody>" + XMLEncode(m_exception.Body) + "</ExceptionBody>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionEmailFromWanted>" + m_exception.EmailFromWanted.ToString() + "</ExceptionEmailFromWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionEmailFrom>" + vbNewLine
         anRDORecipients = m_exception.EmailFrom
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ExceptionEmailFromData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ExceptionEmailFromData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ExceptionEmailFromData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ExceptionEmailFromData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
         End If
@@ -2408,7 +2407,7 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ExceptionEmailToOrCCData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ExceptionEmailToOrCCData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ExceptionEmailToOrCCData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ExceptionEmailToOrCCData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
         End If
@@ -2420,14 +2419,14 @@ ErrorHandler:
         If (Not (anRDORecipients Is Nothing)) Then
             For I = 1 To anRDORecipients.Count()
                 anRDORecipient = anRDORecipients(I)
-                result = result + vbTab + vbTab + vbTab + "<ExceptionEmailSentOnBehalfOfData" + I.ToString() + " emailAddress=""" + State.XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + State.XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + State.XMLEncode(anRDORecipient.DisplayName) + "</ExceptionEmailSentOnBehalfOfData" + I.ToString() + ">" + vbNewLine
+                result = result + vbTab + vbTab + vbTab + "<ExceptionEmailSentOnBehalfOfData" + I.ToString() + " emailAddress=""" + XMLEncode(anRDORecipient.EmailAddress) + """ recipType=""" + XMLEncode(anRDORecipient.RecipAddressType) + """ addressEntryId=""" + anRDORecipient.AddressEntryId + """>" + XMLEncode(anRDORecipient.DisplayName) + "</ExceptionEmailSentOnBehalfOfData" + I.ToString() + ">" + vbNewLine
                 anRDORecipient = Nothing
             Next
         End If
         anRDORecipients = Nothing
         result = result + vbTab + vbTab + "</ExceptionEmailSentOnBehalfOf>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionAttachmentNameWanted>" + m_exception.AttachmentNameWanted.ToString() + "</ExceptionAttachmentNameWanted>" + vbNewLine
-        result = result + vbTab + vbTab + "<ExceptionAttachmentName>" + State.XMLEncode(m_exception.AttachmentName) + "</ExceptionAttachmentName>" + vbNewLine
+        result = result + vbTab + vbTab + "<ExceptionAttachmentName>" + XMLEncode(m_exception.AttachmentName) + "</ExceptionAttachmentName>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionHasAttachmentsWanted>" + m_exception.HasAttachmentsWanted.ToString() + "</ExceptionHasAttachmentsWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionUnreadWanted>" + m_exception.UnreadWanted.ToString() + "</ExceptionUnreadWanted>" + vbNewLine
         result = result + vbTab + vbTab + "<ExceptionUnread>" + m_exception.Unread.ToString() + "</ExceptionUnread>" + vbNewLine
@@ -2521,7 +2520,7 @@ ErrorHandler:
                     sqlStatement = sqlStatement + " ORDER BY ReceivedTime"
                 End If
                 lineNumber = 14
-                State.WriteToDebugLog("Execute", "Folder: " & anRDOFolder.FullPathName + "; Filter: " & sqlStatement)
+                WriteToDebugLog("Execute", "Folder: " & anRDOFolder.FullPathName + "; Filter: " & sqlStatement)
                 myRecordset = myMAPITable.ExecSQL(sqlStatement)
 
                 ' When ExecSQL returns Nothing, the query is shown to the user and this folder's
@@ -2529,11 +2528,11 @@ ErrorHandler:
                 If myRecordset Is Nothing Then
                     YSUtil_MsgBox("Error occurred. The recordset is nothing for query: " & sqlStatement, MsgBoxResult.Ok, "Execute")
                 ElseIf myRecordset.RecordCount = 0 Then
-                    State.WriteToDebugLog("Execute", "Folder: " & anRDOFolder.FullPathName + "; Filter: " & sqlStatement)
-                    State.WriteToDebugLog("Execute", "Rule '" + m_name + "' found " + myRecordset.RecordCount.ToString() + " emails in folder " + anRDOFolder.FullPathName)
+                    WriteToDebugLog("Execute", "Folder: " & anRDOFolder.FullPathName + "; Filter: " & sqlStatement)
+                    WriteToDebugLog("Execute", "Rule '" + m_name + "' found " + myRecordset.RecordCount.ToString() + " emails in folder " + anRDOFolder.FullPathName)
                 Else
-                    State.WriteToLog("Execute", "Folder: " & anRDOFolder.FullPathName + "; Filter: " & sqlStatement)
-                    State.WriteToLog("Execute", "Rule '" + m_name + "' found " + myRecordset.RecordCount.ToString() + " emails in folder " + anRDOFolder.FullPathName)
+                    WriteToLog("Execute", "Folder: " & anRDOFolder.FullPathName + "; Filter: " & sqlStatement)
+                    WriteToLog("Execute", "Rule '" + m_name + "' found " + myRecordset.RecordCount.ToString() + " emails in folder " + anRDOFolder.FullPathName)
 
 
                     myCounter = myRecordset.RecordCount
@@ -2552,16 +2551,16 @@ ErrorHandler:
                         For J = 1 To myRecordset.RecordCount
 
                             lineNumber = 30
-                            State.WriteToLog("Execute", "In folder " & anRDOFolder.FullPathName + ", considering email with:")
+                            WriteToLog("Execute", "In folder " & anRDOFolder.FullPathName + ", considering email with:")
                             lineNumber = 32
-                            State.WriteToLog("Execute", "Subject: " & myRecordset.Fields("Subject").Value)
+                            WriteToLog("Execute", "Subject: " & myRecordset.Fields("Subject").Value)
                             lineNumber = 34
                             If reverseAddressWanted Then
-                                State.WriteToLog("Execute", "Sent On: " & myRecordset.Fields("SentOn").Value)
+                                WriteToLog("Execute", "Sent On: " & myRecordset.Fields("SentOn").Value)
                             Else
-                                State.WriteToLog("Execute", "ReceivedTime: " & myRecordset.Fields("ReceivedTime").Value)
+                                WriteToLog("Execute", "ReceivedTime: " & myRecordset.Fields("ReceivedTime").Value)
                                 lineNumber = 36
-                                State.WriteToLog("Execute", "Sender: " & myRecordset.Fields("SenderName").Value)
+                                WriteToLog("Execute", "Sender: " & myRecordset.Fields("SenderName").Value)
                             End If
 
                             'Acquire the email object
@@ -2572,7 +2571,7 @@ ErrorHandler:
                             ' A row whose item cannot be fetched is skipped without stopping the
                             ' folder.
                             If myRDOMail Is Nothing Then
-                                State.WriteToLog("Execute", "Error fetching RDOMail...skipping over it")
+                                WriteToLog("Execute", "Error fetching RDOMail...skipping over it")
                                 matched = False
                             End If
 
@@ -2605,8 +2604,8 @@ ErrorHandler:
                                 lineNumber = 48
                                 PerformActions(myRDOSession, myRDOMail)
                             ElseIf myRDOMail IsNot Nothing Then
-                                State.WriteToLog("Execute", "Email '" + myRDOMail.Subject + "' failed to meet capitalization requirements in folder " + anRDOFolder.FullPathName)
-                                State.WriteToReport("Email '" + myRDOMail.Subject + "' failed to meet capitalization requirements in folder " + anRDOFolder.FullPathName, True)
+                                WriteToLog("Execute", "Email '" + myRDOMail.Subject + "' failed to meet capitalization requirements in folder " + anRDOFolder.FullPathName)
+                                WriteToReport("Email '" + myRDOMail.Subject + "' failed to meet capitalization requirements in folder " + anRDOFolder.FullPathName, True)
                             End If
 
                             lineNumber = 64
