@@ -69,10 +69,8 @@ Public Class CRDOFolder
 		' Retrieve a Folder object from its EntryID.
 		Dim lineNumber As Integer
 		Dim rdoFolderFromID As Redemption.RDOFolder
-		Dim myFolder As Redemption.RDOFolder
 		Dim rdoFolder2 As Redemption.RDOFolder2
 		lineNumber = 2
-		myFolder = Nothing
 		'Try GetFolderFromID
 		rdoFolderFromID = Nothing
 		If m_entryId <> "" Then
@@ -116,9 +114,8 @@ Public Class CRDOFolder
 			End If
 		End If
 		lineNumber = 18
-		myFolder = rdoFolderFromID
 		' If you've got the pointer to the folder, return it back to the calling program.
-		FetchRDOFolder = myFolder
+		FetchRDOFolder = rdoFolderFromID
 	End Function
 
 #End Region

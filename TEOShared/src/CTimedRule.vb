@@ -568,7 +568,6 @@ ErrorHandler:
                 If conditionString <> "" Then
                     conditionString = conditionString & " AND "
                 End If
-                Dim now1 = Now()
                 ' Overdue by more than N units means due before now minus N. With 2 days, a flag
                 ' due 3 days ago passes and one due yesterday does not.
                 tempDate = DateAdd(myCondition.FlagDueDateOverAgeUnits, -myCondition.FlagDueDateOverAge, Now())

@@ -1849,14 +1849,10 @@ ErrHandler:
     ''' </summary>
     Private Function MakeSQLSafe(ByVal mySQLText As String) As String
         'Remove * and double up single quotes
-        Dim temp As String
-
         Dim TmpText As String
 
         TmpText = mySQLText.Replace("*", "")
-        temp = TmpText.Replace("'", "''")
-
-        Return temp
+        Return TmpText.Replace("'", "''")
 
     End Function
 

@@ -106,7 +106,6 @@ Public Module SharedGlobals
         myStartInfo.FileName = exeFile
         myStartInfo.UseShellExecute = True
         myStartInfo.WorkingDirectory = My.Application.Info.DirectoryPath
-        newProcess = New Process()
         newProcess = Process.Start(myStartInfo)
 
         ' Process.Start returns Nothing when no new process was started, for example when an
@@ -596,7 +595,6 @@ ErrorHandler:
     ''' </summary>
     Public Function FetchRDOMail(ByVal myRDOSession As Redemption.RDOSession, ByVal myEntryId As String) As Redemption.RDOMail
         On Error Resume Next
-        Dim retval As Redemption.RDOMail = Nothing
 
         Dim msg As Redemption.RDOMail = myRDOSession.GetMessageFromID(myEntryId)
         If msg Is Nothing Then
@@ -610,7 +608,6 @@ ErrorHandler:
             End If
         End If
         Err.Clear()
-        retval = msg
-        Return retval
+        Return msg
     End Function
 End Module
