@@ -1216,7 +1216,7 @@ ErrHandler:
         End If
 
         WriteToLog("ReplyToTheEmail", "Replying to email with subject " & myRDOEmail.Subject)
-        replyItem = CType(myRDOEmail.Reply, RDOMail)
+        replyItem = myRDOEmail.Reply
         oldSubject = myRDOEmail.Subject
         With replyItem
             ' The text [Original Subject] inside the custom subject is replaced with the
