@@ -1587,11 +1587,11 @@ ErrHandler:
             If separate Then
                 myText = myText & " and "
             End If
-            If FlagStatus = 0 Then
+            If FlagStatus = CTimedRuleCondition.FlagStatusValue.statusNoFlag Then
                 myText = myText & "clear the email status flag"
-            ElseIf FlagStatus = 1 Then
+            ElseIf FlagStatus = CTimedRuleCondition.FlagStatusValue.statusFlagComplete Then
                 myText = myText & "mark the email flag as complete"
-            ElseIf FlagStatus = 2 Then
+            ElseIf FlagStatus = CTimedRuleCondition.FlagStatusValue.statusFlagMarked Then
                 myText = myText & "mark the email flag"
             End If
             separate = True

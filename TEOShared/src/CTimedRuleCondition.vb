@@ -494,11 +494,11 @@ ProcError:
             End If
             ' EmailToOrCCType 0 means To or CC, 1 means To only and 2 means CC only. Any other
             ' value writes no heading, so the names follow the " and " directly.
-            If m_conditionEmailToOrCCType = 0 Then
+            If m_conditionEmailToOrCCType = EmailToCCConditionType.All Then
                 sTotalConditions = sTotalConditions & "email To (or CC) contains "
-            ElseIf m_conditionEmailToOrCCType = 1 Then
+            ElseIf m_conditionEmailToOrCCType = EmailToCCConditionType.ToOnly Then
                 sTotalConditions = sTotalConditions & "email To contains "
-            ElseIf m_conditionEmailToOrCCType = 2 Then
+            ElseIf m_conditionEmailToOrCCType = EmailToCCConditionType.CCOnly Then
                 sTotalConditions = sTotalConditions & "email CC contains "
             End If
             oRecipients = Me.EmailToOrCC
