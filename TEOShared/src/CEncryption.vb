@@ -122,7 +122,7 @@ ErrorHandler:
         EncryptTripleDES = "D3S" & Ret
         Exit Function
 ErrorHandler:
-        YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, 1, m_section & ".E3DES")
+        YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, m_section & ".E3DES")
         Err.Clear()
         EncryptTripleDES = ""
     End Function
@@ -137,7 +137,7 @@ ErrorHandler:
         EncryptBase64 = "X64" & mystring
         Exit Function
 ErrorHandler:
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 1, m_section & ".EX64")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, m_section & ".EX64")
     End Function
 
     Public Function Decrypt(ByVal key As String) As String
@@ -181,7 +181,7 @@ ErrorHandler:
         End If
         Exit Function
 ErrorHandler:
-        YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, 1, m_section & ".D")
+        YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, m_section & ".D")
         Err.Clear()
         WriteToLog(m_section & ".D", "Trying D3S")
         Return DecryptTripleDES(actualKey)
@@ -236,7 +236,7 @@ ErrorHandler:
         DecryptTripleDES = decReader.ReadString()
         Exit Function
 ErrorHandler:
-        YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, 1, m_section & ".D3DES")
+        YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, m_section & ".D3DES")
         Err.Clear()
         WriteToLog(m_section & ".D3DES", "Trying X64")
         DecryptTripleDES = DecryptBase64(actualKey)
@@ -255,7 +255,7 @@ ErrorHandler:
         DecryptBase64 = System.Text.Encoding.UTF8.GetString(utf8bytes)
         Exit Function
 ErrorHandler:
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 1, m_section & ".DX64")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, m_section & ".DX64")
     End Function
 
     Private Sub WriteToLog(ByVal functionName As String, ByVal msg As String)
