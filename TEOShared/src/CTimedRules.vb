@@ -1274,11 +1274,11 @@ hell:
         Next i
 
         line = 5000
-        Dim slideSorter As CTimedRules.CSortComparer = New CTimedRules.CSortComparer
+        Dim ruleSorter As CTimedRules.CSortComparer = New CTimedRules.CSortComparer
         ' ArrayList.Sort is not stable. Rules with the same ExecutionOrder may end up in any order
         ' relative to each other, and they then run in that order.
-        m_timedRules.Sort(slideSorter)
-        slideSorter = Nothing
+        m_timedRules.Sort(ruleSorter)
+        ruleSorter = Nothing
 
         timedRuleNodes = Nothing
         timedRulesTagNode = Nothing
