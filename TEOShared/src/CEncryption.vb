@@ -16,7 +16,7 @@ Public Class CEncryption
 
     Public Function Encrypt(ByVal rawKey As String) As String
         'Create byte arrays to hold the salt and the encrypted data.
-        Dim dataToEncrypt() As Byte = New Byte(7) {}
+        Dim salt() As Byte = New Byte(7) {}
         Dim encryptedData() As Byte
         Dim Ret As String
         Dim lineNumber As Integer
@@ -28,12 +28,12 @@ Public Class CEncryption
         'Create the passwordDeriveBytes, key, and IV.
         Dim random As New RNGCryptoServiceProvider
         lineNumber = 4
-        random.GetBytes(dataToEncrypt)
+        random.GetBytes(salt)
 
         lineNumber = 6
-        Dim pdb As New PasswordDeriveBytes(sparkle, dataToEncrypt)
+        Dim pdb As New PasswordDeriveBytes(sparkle, salt)
         lineNumber = 8
-        Dim key() As Byte = pdb.CryptDeriveKey("RC2", "SHA", 128, dataToEncrypt)
+        Dim key() As Byte = pdb.CryptDeriveKey("RC2", "SHA", 128, salt)
 
         Dim rijn As New RijndaelManaged()
         rijn.Key = key
@@ -71,10 +71,10 @@ ErrorHandler:
     End Function
 
     Function EncryptTripleDES(ByVal rawkey As String) As String
-        Dim RC2 As TripleDESCryptoServiceProvider
+        Dim tripleDes As TripleDESCryptoServiceProvider
 
         'Create byte arrays to hold the salt and the encrypted data.
-        Dim dataToEncrypt() As Byte = New Byte(7) {}
+        Dim salt() As Byte = New Byte(7) {}
         Dim encryptedData() As Byte
         Dim Ret As String
         Dim lineNumber As Integer
@@ -88,20 +88,20 @@ ErrorHandler:
         'Create the passwordDeriveBytes, key, and IV.
         Dim random As New RNGCryptoServiceProvider
         lineNumber = 4
-        random.GetBytes(dataToEncrypt)
+        random.GetBytes(salt)
 
         lineNumber = 6
-        Dim pdb As New PasswordDeriveBytes(sparkle, dataToEncrypt)
+        Dim pdb As New PasswordDeriveBytes(sparkle, salt)
         lineNumber = 8
-        Dim key() As Byte = pdb.CryptDeriveKey("RC2", "SHA", 128, dataToEncrypt)
+        Dim key() As Byte = pdb.CryptDeriveKey("RC2", "SHA", 128, salt)
 
         lineNumber = 10
-        RC2 = New TripleDESCryptoServiceProvider()
-        RC2.Key = key
-        RC2.IV = ivBytes
+        tripleDes = New TripleDESCryptoServiceProvider()
+        tripleDes.Key = key
+        tripleDes.IV = ivBytes
 
         lineNumber = 12
-        Dim encStream As New CryptoStream(byteStream, RC2.CreateEncryptor(), CryptoStreamMode.Write)
+        Dim encStream As New CryptoStream(byteStream, tripleDes.CreateEncryptor(), CryptoStreamMode.Write)
 
         lineNumber = 14
         Dim encWriter As New BinaryWriter(encStream)
@@ -145,7 +145,7 @@ ErrorHandler:
         Dim encryptedData() As Byte
         Dim actualKey As String
         Dim lineNumber As Integer
-        Dim dataToEncrypt() As Byte = New Byte(7) {}
+        Dim salt() As Byte = New Byte(7) {}
         On Error GoTo ErrorHandler
         If key.Length >= 3 Then
             sPrefix = key.Substring(0, 3)
@@ -167,10 +167,10 @@ ErrorHandler:
 
             'Create the passwordDeriveBytes, key, and IV.
             Dim random As New RNGCryptoServiceProvider
-            random.GetBytes(dataToEncrypt)
+            random.GetBytes(salt)
 
-            Dim pdb As New PasswordDeriveBytes(sparkle, dataToEncrypt)
-            Dim key1() As Byte = pdb.CryptDeriveKey("RC2", "SHA", 128, dataToEncrypt)
+            Dim pdb As New PasswordDeriveBytes(sparkle, salt)
+            Dim key1() As Byte = pdb.CryptDeriveKey("RC2", "SHA", 128, salt)
 
             Dim rijn As New RijndaelManaged()
             rijn.Key = key1
@@ -188,15 +188,15 @@ ErrorHandler:
     End Function
 
     Public Function DecryptTripleDES(ByVal key As String) As String
-        Dim RC2 As TripleDESCryptoServiceProvider
+        Dim tripleDes As TripleDESCryptoServiceProvider
         Const sIV As String = "IVHOLDER"
-        Dim dataToEncrypt() As Byte
+        Dim ivBytes() As Byte
 
-        dataToEncrypt = System.Text.Encoding.ASCII.GetBytes(sIV)
+        ivBytes = System.Text.Encoding.ASCII.GetBytes(sIV)
         Dim encryptedData() As Byte
         Dim lineNumber As Integer
         Dim actualKey As String = key
-        Dim dataToEncrypt2() As Byte = New Byte(7) {}
+        Dim salt() As Byte = New Byte(7) {}
         On Error GoTo ErrorHandler
         If key.StartsWith("X64") Then
             Return DecryptBase64(key)
@@ -215,20 +215,20 @@ ErrorHandler:
         'Create the passwordDeriveBytes, key, and IV.
         Dim random As New RNGCryptoServiceProvider
         lineNumber = 6
-        random.GetBytes(dataToEncrypt2)
+        random.GetBytes(salt)
 
         lineNumber = 8
-        Dim pdb As New PasswordDeriveBytes(sparkle, dataToEncrypt2)
+        Dim pdb As New PasswordDeriveBytes(sparkle, salt)
         lineNumber = 10
-        Dim key1() As Byte = pdb.CryptDeriveKey("RC2", "SHA", 128, dataToEncrypt2)
+        Dim key1() As Byte = pdb.CryptDeriveKey("RC2", "SHA", 128, salt)
 
         lineNumber = 12
-        RC2 = New TripleDESCryptoServiceProvider()
-        RC2.Key = key1
-        RC2.IV = dataToEncrypt
+        tripleDes = New TripleDESCryptoServiceProvider()
+        tripleDes.Key = key1
+        tripleDes.IV = ivBytes
 
         lineNumber = 14
-        Dim decStream As New CryptoStream(byteStream, RC2.CreateDecryptor(), CryptoStreamMode.Read)
+        Dim decStream As New CryptoStream(byteStream, tripleDes.CreateDecryptor(), CryptoStreamMode.Read)
 
         lineNumber = 16
         Dim decReader As New BinaryReader(decStream)
