@@ -1216,7 +1216,7 @@ ErrHandler:
         End If
 
         WriteToLog("ReplyToTheEmail", "Replying to email with subject " & myRDOEmail.Subject)
-        replyItem = CType(myRDOEmail.Reply, RDOMail)
+        replyItem = myRDOEmail.Reply
         oldSubject = myRDOEmail.Subject
         With replyItem
             ' The text [Original Subject] inside the custom subject is replaced with the
@@ -1587,11 +1587,11 @@ ErrHandler:
             If separate Then
                 myText = myText & " and "
             End If
-            If FlagStatus = 0 Then
+            If FlagStatus = CTimedRuleCondition.FlagStatusValue.statusNoFlag Then
                 myText = myText & "clear the email status flag"
-            ElseIf FlagStatus = 1 Then
+            ElseIf FlagStatus = CTimedRuleCondition.FlagStatusValue.statusFlagComplete Then
                 myText = myText & "mark the email flag as complete"
-            ElseIf FlagStatus = 2 Then
+            ElseIf FlagStatus = CTimedRuleCondition.FlagStatusValue.statusFlagMarked Then
                 myText = myText & "mark the email flag"
             End If
             separate = True
@@ -1849,14 +1849,10 @@ ErrHandler:
     ''' </summary>
     Private Function MakeSQLSafe(ByVal mySQLText As String) As String
         'Remove * and double up single quotes
-        Dim temp As String
-
         Dim TmpText As String
 
         TmpText = mySQLText.Replace("*", "")
-        temp = TmpText.Replace("'", "''")
-
-        Return temp
+        Return TmpText.Replace("'", "''")
 
     End Function
 
