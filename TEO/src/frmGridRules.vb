@@ -369,8 +369,8 @@ Error_Handler:
         Dim SortFlag As SortFlags
         ' These are read in the same form AfterSort writes them: a column index and the integer
         ' value of SortFlags. Column 1 is Order.
-        SortColumn = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesSortColumn", 1)
-        SortFlag = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesSortFlags", 1)
+        SortColumn = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesSortColumn", m_colOrder)
+        SortFlag = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesSortFlags", SortFlags.Ascending)
         grdRules.Sort(SortFlag, SortColumn)
 
         m_saveSortWanted = True 'Allow the After Sort event to save sort order
@@ -786,7 +786,7 @@ Error_Handler:
         RibbonButtonSetExecutionOrder.Enabled = False
         ' This ascending sort by Order is not stored as the user's sort preference.
         m_saveSortWanted = False
-        grdRules.Sort(SortFlags.Ascending, 1)
+        grdRules.Sort(SortFlags.Ascending, m_colOrder)
         m_saveSortWanted = True
 
 Exit_Handler:
@@ -1122,7 +1122,7 @@ Error_Handler:
         Dim count As Integer
         ' All columns, 0 to m_colLast, stay editable until InitializeGrid runs again. In the
         ' meantime, BeforeEdit is what limits edits.
-        For count = 0 To 8
+        For count = m_colFirst To m_colLast
             grdRules.Cols(count).AllowEditing = True
         Next
 Exit_Handler:
@@ -1224,7 +1224,7 @@ Error_Handler:
             If grdRules.BottomRow >= grdRules.Rows.Count - 1 Then
                 Exit Sub
             End If
-            grdRules.ShowCell(newRow, 1)
+            grdRules.ShowCell(newRow, m_colOrder)
             WriteToDebugLog("grdRules.DragOver", "Scrolling Down: " & ScrollCount)
         ElseIf m_scrollDirection = ScrollEventType.SmallIncrement Then
             Dim ScrollCount As Integer
@@ -1236,7 +1236,7 @@ Error_Handler:
             WriteToDebugLog("grdRules.DragOver", "Scrolling Up: " & ScrollCount)
 
             newRow = Math.Max(grdRules.TopRow - ScrollCount, 0)
-            grdRules.ShowCell(newRow, 1)
+            grdRules.ShowCell(newRow, m_colOrder)
         End If
 Exit_Handler:
         Exit Sub
