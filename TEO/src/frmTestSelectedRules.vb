@@ -216,7 +216,7 @@ HandleError:
         Dim whereClause As String
         ' This is declared Object, so RecordCount, Fields and the Move calls on it are late-bound.
         Dim rdoRecords As Object
-        Dim bAppointments As Boolean
+        Dim bSentItems As Boolean
         Dim iRecord As Integer
         Dim theRDOMail As Redemption.RDOMail
         Dim theRow As String
@@ -228,10 +228,10 @@ HandleError:
         Dim theActions As String
 
         Dim iLast As Integer
-        Dim iTimedRuleCount As Integer
+        Dim iFolderCount As Integer
         ' This step marker is local and is reported as the "line" by the handler, so its values
         ' only locate progress within this method.
-        Dim m_iStep As Integer
+        Dim iStep As Integer
 
         On Error GoTo HandleError
 
@@ -272,8 +272,8 @@ HandleError:
             theRDOFolders = theTimedRule.MonitoredFolderList
 
             '---next, let's loop through all of the folders being monitored by this timed rule
-            iTimedRuleCount = theRDOFolders.Count()
-            For iFolder = 1 To iTimedRuleCount
+            iFolderCount = theRDOFolders.Count()
+            For iFolder = 1 To iFolderCount
 
                 '---examine this folder
                 theRDOFolder = theRDOFolders.Item(iFolder)
@@ -290,15 +290,15 @@ HandleError:
                     '---next, open the table of records in that folder
                     rdoItems = rdoFolder.Items
                     rdoTable = rdoItems.MAPITable
-                    m_iStep = 12
+                    iStep = 12
                     '---we need to select the correct field based on whether we are in the Sent Items folder or not
-                    bAppointments = False
+                    bSentItems = False
 
                     ' Folders whose path contains "Sent Items" are queried by SentOn and without
                     ' SenderName. Their From/To column then shows recipients instead of the
                     ' sender.
                     If theRDOFolder.FullPathName.Contains("Sent Items") = True Then
-                        bAppointments = True
+                        bSentItems = True
                         ' The rule's Filter text is appended right after WHERE, so it must be a
                         ' complete condition.
                         lookupFilter = "SELECT SentOn, Subject, EntryId FROM Folder"
@@ -321,7 +321,7 @@ HandleError:
                     If whereClause <> "" Then lookupFilter = lookupFilter & " WHERE " & whereClause
 
                     '---sort 
-                    If bAppointments = True Then
+                    If bSentItems = True Then
                         lookupFilter = lookupFilter & " ORDER BY SentOn"
                     Else
                         lookupFilter = lookupFilter & " ORDER BY ReceivedTime"
@@ -344,9 +344,9 @@ HandleError:
                     WriteToLog("frmTestSelectedRules.Run", "Rule " & theTimedRule.Name & " found " & rdoRecords.RecordCount & " emails in folder " & theRDOFolder.FullPathName)
                     lblStatus.Text = "Rule " & theTimedRule.Name & " found " & rdoRecords.RecordCount & " emails in folder " & theRDOFolder.Name
 
-                    m_iStep = 26
+                    iStep = 26
                     If rdoRecords.RecordCount() > 0 Then
-                        m_iStep = 28
+                        iStep = 28
                         ' The query sorts oldest first, so the loop starts at the last record and
                         ' steps back with MovePrevious. Emails are therefore listed newest first,
                         ' and RecordCount bounds the number of steps.
@@ -354,17 +354,17 @@ HandleError:
 
                         '---loop through every email in this folder
                         For iRecord = 1 To rdoRecords.RecordCount
-                            m_iStep = 30
+                            iStep = 30
                             WriteToLog("frmTestSelectedRules.Run", "In folder " & theRDOFolder.FullPathName & ", considering email with:")
-                            m_iStep = 32
+                            iStep = 32
                             WriteToLog("frmTestSelectedRules.Run", "Subject: " & rdoRecords.Fields("Subject").Value)
 
-                            m_iStep = 34
-                            If bAppointments = True Then
+                            iStep = 34
+                            If bSentItems = True Then
                                 WriteToLog("frmTestSelectedRules.Run", "Sent On: " & rdoRecords.Fields("SentOn").Value)
                             Else
                                 WriteToLog("frmTestSelectedRules.Run", "ReceivedTime: " & rdoRecords.Fields("ReceivedTime").Value)
-                                m_iStep = 36
+                                iStep = 36
                                 WriteToLog("frmTestSelectedRules.Run", "Sender: " & rdoRecords.Fields("SenderName").Value)
                             End If
 
@@ -410,7 +410,7 @@ HandleError:
 
                                 '---add a new row in the table on screen
                                 theRow = theTimedRule.TimedRuleId & vbTab & rdoRecords.Fields("EntryId").Value & vbTab & theTimedRule.Name & vbTab & theRDOFolder.Name & vbTab
-                                If bAppointments = True Then
+                                If bSentItems = True Then
                                     ' For sent mail the column joins To, CC and BCC with "; ", and
                                     ' empty CC or BCC are left out.
                                     fromList = theRDOMail.To
@@ -440,14 +440,14 @@ HandleError:
                             ' between emails. Run is disabled while the loop runs so this handler
                             ' cannot start again.
                             Application.DoEvents()
-                            m_iStep = 62
+                            iStep = 62
                             ' Exit For leaves this folder's record loop; the folder and rule
                             ' loops below stop on the same flag.
                             If m_cancelWanted = True Then
                                 Exit For
                             End If
 
-                            m_iStep = 64
+                            iStep = 64
                             rdoRecords.MovePrevious()
                             ' The reference is dropped for each email so items are not kept across
                             ' the loop.
@@ -490,7 +490,7 @@ NextTimedRule:
         Exit Sub
 
 HandleError:
-        YSUtil_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmTestSelectedRules.Run")
+        YSUtil_MsgBox("Error occurred at line " & iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmTestSelectedRules.Run")
         ' The run has stopped, so the test can be run again.
         cmdCancel.Enabled = False
         cmdRun.Enabled = True
@@ -572,7 +572,7 @@ HandleError:
         Dim i As Integer
         Dim j As Integer
         Dim k As Integer
-        Dim m_iStep As Integer = 200
+        Dim iStep As Integer = 200
         Dim timedRuleAction As CTimedRuleAction
         Dim bMayContainForwards As Boolean = False
         Dim confMsg As MsgBoxResult
@@ -603,7 +603,7 @@ HandleError:
             End If
         End If
 
-        m_iStep = 2
+        iStep = 2
 
         j = 0
         k = 0
@@ -615,13 +615,13 @@ HandleError:
             lblStatus.Text = "Working on email " & i & " of " & grdEmails.Rows.Count - 1
             lblStatus.Refresh()
 
-            m_iStep = 4
+            iStep = 4
             timedRuleId = grdEmails(i, m_colTimedRuleId)
             ' The hidden TimedRuleId column links each row back to the rule that listed it.
             theTimedRule = m_timedRules.Find(timedRuleId)
             WriteToReport("Executing actions on " & i & " of " & grdEmails.Rows.Count - 1 & " emails", True)
 
-            m_iStep = 6
+            iStep = 6
             theEntryId = grdEmails(i, m_colEntryId)
             theRDOMail = FetchRDOMail(m_rdoSession, theEntryId)
             '---did we have a problem fetching the fetch?
@@ -630,7 +630,7 @@ HandleError:
                 WriteToLog("ExecuteActions", "More information => Email in row " & i & ": " & grdEmails(i, m_colSubject))
             End If
 
-            m_iStep = 8
+            iStep = 8
             If theRDOMail Is Nothing = False Then
                 ' k counts only emails whose actions report success, while j counts every row,
                 ' including ones that could not be fetched.
@@ -640,7 +640,7 @@ HandleError:
             End If
             j = j + 1
 
-            m_iStep = 10
+            iStep = 10
 
             theRDOMail = Nothing
             theTimedRule = Nothing
@@ -648,12 +648,12 @@ HandleError:
 
         Next
 
-        m_iStep = 12
+        iStep = 12
         MsgBox("Successfully processed " & k & " out of " & j & " emails", , "Timed Email Organizer")
         WriteToReport("Successfully processed " & k & " out of " & j & " emails", True)
 
         '---refresh the grid
-        m_iStep = 14
+        iStep = 14
         ' Running the test again rebuilds the grid, and emails with no actions left no longer
         ' appear.
         cmdRun_Click(Me, New System.EventArgs)
@@ -664,7 +664,7 @@ HandleError:
         Exit Sub
 
 HandleError:
-        YSUtil_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.ExecuteActions")
+        YSUtil_MsgBox("Error occurred at line " & iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.ExecuteActions")
 
     End Sub
 
@@ -678,23 +678,23 @@ HandleError:
         Dim i As Integer
         Dim j As Integer
         Dim k As Integer
-        Dim m_iStep As Integer
+        Dim iStep As Integer
 
         On Error GoTo HandleError
 
-        m_iStep = 2
+        iStep = 2
         j = 0
         k = 0
         WriteToReport("Begin executing actions after testing selected rules", True)
 
         For i = 1 To grdEmails.Rows.Count() - 1
 
-            m_iStep = 4
+            iStep = 4
             timedRuleId = grdEmails(i, m_colTimedRuleId)
             theTimedRule = m_timedRules.Find(timedRuleId)
             WriteToReport("Executing actions on " & i & " of " & grdEmails.Rows.Count - 1 & " emails", True)
 
-            m_iStep = 6
+            iStep = 6
             theEntryId = grdEmails(i, m_colEntryId)
             theRDOMail = FetchRDOMail(m_rdoSession, theEntryId)
             '---did we have a problem fetching the fetch?
@@ -703,7 +703,7 @@ HandleError:
                 WriteToLog("MeetsConditions", "More information => Email in row " & i & ": " & grdEmails(i, m_colSubject))
             End If
 
-            m_iStep = 8
+            iStep = 8
             If theRDOMail Is Nothing = False Then
                 ' Each email that fails shows its own message box, so a long list means many
                 ' prompts.
@@ -720,19 +720,19 @@ HandleError:
             End If
             j = j + 1
 
-            m_iStep = 10
+            iStep = 10
 
             theRDOMail = Nothing
             theTimedRule = Nothing
 
         Next
 
-        m_iStep = 12
+        iStep = 12
         MsgBox("Successfully processed " & k & " out of " & j & " emails", , "Timed Email Organizer")
         WriteToReport("Successfully processed " & k & " out of " & j & " emails", True)
 
         '---refresh the grid
-        m_iStep = 14
+        iStep = 14
         ' The grid is rebuilt from the rules after the check, in the same way as after Execute
         ' Actions.
         cmdRun_Click(Me, New System.EventArgs)
@@ -743,7 +743,7 @@ HandleError:
         Exit Sub
 
 HandleError:
-        YSUtil_MsgBox("Error occurred at line " & m_iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.MeetsConditions")
+        YSUtil_MsgBox("Error occurred at line " & iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.grdEmails.MeetsConditions")
 
     End Sub
 
