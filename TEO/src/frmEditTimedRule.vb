@@ -1525,9 +1525,6 @@ ERH:
 
         On Error GoTo ERH
 
-        Dim newCondition As String
-        newCondition = rawCondition
-
         Dim strArr() As String
         Dim a As String
         Dim b As String = ""
@@ -1614,9 +1611,6 @@ ERH:
         Dim seperators As String() = {" "}
 
         On Error GoTo ERH
-
-        Dim newCondition As String
-        newCondition = rawCondition
 
         Dim strArr() As String
         Dim a As String

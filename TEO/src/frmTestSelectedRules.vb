@@ -210,8 +210,6 @@ HandleError:
 
         Dim rdoItems As Redemption.IRDOItems
         Dim rdoTable As Redemption.MAPITable
-        Dim tmpFromDate As Date
-        Dim tmpToDate As Date
         Dim lookupFilter As String
         Dim whereClause As String
         ' This is declared Object, so RecordCount, Fields and the Move calls on it are late-bound.
@@ -309,9 +307,7 @@ HandleError:
                     '---build the query
                     '---should we operate on records bewteen two dates?
                     If chkOperateOnDates.Checked = True Then
-                        tmpFromDate = dtpFrom.Value
-                        tmpToDate = dtpTo.Value
-                        whereClause = theTimedRule.Filter(tmpFromDate, tmpToDate)
+                        whereClause = theTimedRule.Filter(dtpFrom.Value, dtpTo.Value)
                     Else
                         ' With the checkbox off, no date range is passed and the rule's filter
                         ' alone limits the records. The picker values are ignored.
