@@ -218,7 +218,7 @@ Partial Public Class frmEditTimedRule
         Dim i As Int32, intMax As Int32
 
         Dim teoShared_rdoFolder As CRDOFolder
-        Dim teoShared_EntryIdsToMonitor As Redemption.Strings
+        Dim entryIdsToMonitor As Redemption.Strings
         Dim strEntryId As String
         Dim rdoFolder As Redemption.RDOFolder
 
@@ -248,10 +248,10 @@ Partial Public Class frmEditTimedRule
             m_timedRuleMonitoredFoldersList = Nothing
             m_timedRuleMonitoredFoldersList = New TEOShared.CRDOFolders
 
-            teoShared_EntryIdsToMonitor = rdoSelectFolderDialog.SelectedEntryIds
+            entryIdsToMonitor = rdoSelectFolderDialog.SelectedEntryIds
 
-            For i = 1 To teoShared_EntryIdsToMonitor.Count
-                strEntryId = teoShared_EntryIdsToMonitor.Item(i)
+            For i = 1 To entryIdsToMonitor.Count
+                strEntryId = entryIdsToMonitor.Item(i)
                 lngLineNumber = 10
                 ' Errors from GetFolderFromID are swallowed so that an entry ID the session cannot
                 ' open directly can still be resolved below. Err.Clear and the restored handler
@@ -289,7 +289,7 @@ Partial Public Class frmEditTimedRule
                 ' FetchNonDefaultStoreRDOFolder.
                 rdoFolder = Nothing
             Next i
-            teoShared_EntryIdsToMonitor = Nothing
+            entryIdsToMonitor = Nothing
 
             lngLineNumber = 12
             ' The list is refilled in collection order, so row n shows the FullPathName of item n
@@ -307,7 +307,7 @@ Partial Public Class frmEditTimedRule
         rdoSelectFolderDialog = Nothing
         teoShared_rdoFolder = Nothing
         rdoFolder = Nothing
-        teoShared_EntryIdsToMonitor = Nothing
+        entryIdsToMonitor = Nothing
         Exit Sub
 
 ErrHandler:
@@ -738,7 +738,7 @@ ErrHandler:
     ''' This handler is attached to chkActionMarkAsUnreadWanted, and cboActionReadUnread is usable
     ''' only while that box is checked.
     ''' </summary>
-    Private Sub chkActionMarkAsReadWanted_CheckedChanged(sender As Object, e As EventArgs) Handles chkActionMarkAsUnreadWanted.CheckedChanged
+    Private Sub chkActionMarkAsUnreadWanted_CheckedChanged(sender As Object, e As EventArgs) Handles chkActionMarkAsUnreadWanted.CheckedChanged
         SetDirty()
         If chkActionMarkAsUnreadWanted.Checked Then
             cboActionReadUnread.Enabled = True
@@ -857,18 +857,18 @@ ErrHandler:
 
         On Error GoTo ErrorHandler
 
-        Dim rdoSess As Redemption.RDOSelectFoldersDialog
+        Dim rdoSelectFolderDialog As Redemption.RDOSelectFoldersDialog
         Dim recFolder As CRDOFolder
         Dim rdoFolder As Redemption.RDOFolder
         Dim theStrings As Redemption.Strings
         Dim entryID As String
-        Dim parentRdoFolder As Redemption.RDOFolder2
+        Dim rdoFolder2 As Redemption.RDOFolder2
         Dim i As Integer
 
 
-        rdoSess = m_rdoSession.GetSelectFoldersDialog()
+        rdoSelectFolderDialog = m_rdoSession.GetSelectFoldersDialog()
 
-        With rdoSess
+        With rdoSelectFolderDialog
             .AllowMultipleSelection = True
             .AllowSizing = True
             .Caption = "Select the folders to copy the email to:"
@@ -913,9 +913,9 @@ ErrHandler:
                     recFolder.Name = rdoFolder.Name
                     ' FolderPath is read through the RDOFolder2-typed variable, the same type Load
                     ' uses to read it.
-                    parentRdoFolder = rdoFolder
-                    recFolder.FullPathName = parentRdoFolder.FolderPath
-                    parentRdoFolder = Nothing
+                    rdoFolder2 = rdoFolder
+                    recFolder.FullPathName = rdoFolder2.FolderPath
+                    rdoFolder2 = Nothing
                     m_timedRuleCopyToFolders.Add(recFolder)
                     recFolder = Nothing
                 End If
@@ -943,16 +943,16 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
 
-        Dim rdoSess As Redemption.RDOSelectFoldersDialog
+        Dim rdoSelectFolderDialog As Redemption.RDOSelectFoldersDialog
         Dim recFolder As CRDOFolder
         Dim rdoFolder As Redemption.RDOFolder
-        Dim parentRdoFolder As Redemption.RDOFolder2
+        Dim rdoFolder2 As Redemption.RDOFolder2
         Dim newName As String
         newName = ""
 
-        rdoSess = m_rdoSession.GetSelectFoldersDialog()
+        rdoSelectFolderDialog = m_rdoSession.GetSelectFoldersDialog()
 
-        With rdoSess
+        With rdoSelectFolderDialog
             .AllowMultipleSelection = False
             .AllowSizing = True
             .Caption = "Select the folders to move the email to:"
@@ -991,10 +991,10 @@ ErrorHandler:
                 recFolder.EntryId = rdoFolder.EntryID
                 recFolder.StoreId = rdoFolder.StoreID
                 recFolder.Name = rdoFolder.Name
-                parentRdoFolder = rdoFolder
-                recFolder.FullPathName = parentRdoFolder.FolderPath
+                rdoFolder2 = rdoFolder
+                recFolder.FullPathName = rdoFolder2.FolderPath
                 newName = recFolder.FullPathName
-                parentRdoFolder = Nothing
+                rdoFolder2 = Nothing
                 m_timedRuleMoveToFolders.Add(recFolder)
                 recFolder = Nothing
             Else
@@ -1526,73 +1526,73 @@ ERH:
         On Error GoTo ERH
 
         Dim strArr() As String
-        Dim a As String
-        Dim b As String = ""
+        Dim word As String
+        Dim result As String = ""
         Dim previous As String = ""
         Dim inQuotes As Boolean = False
 
         ' Only the space character separates words. A tab or line break stays inside a word, so an
         ' "or" next to one is not recognized.
         strArr = rawCondition.Split(seperators, StringSplitOptions.RemoveEmptyEntries)
-        For Each a In strArr
+        For Each word In strArr
             ' Quote state flips once per word that holds any quote, not once per quote mark. A
             ' word such as "x", with quotes on both ends, therefore opens a quoted run that lasts
             ' until the next word holding a quote.
-            If a.Contains(ControlChars.Quote) Then
+            If word.Contains(ControlChars.Quote) Then
                 If inQuotes = True Then
                     inQuotes = False
                 Else
                     inQuotes = True
                 End If
                 If inQuotes = False Then
-                    If a.Equals("or", StringComparison.CurrentCultureIgnoreCase) Then
-                        a = "OR"
+                    If word.Equals("or", StringComparison.CurrentCultureIgnoreCase) Then
+                        word = "OR"
                         previous = "OR"
-                    ElseIf a.Equals("and", StringComparison.CurrentCultureIgnoreCase) Then
-                        a = "AND"
+                    ElseIf word.Equals("and", StringComparison.CurrentCultureIgnoreCase) Then
+                        word = "AND"
                         previous = "AND"
-                    ElseIf a.Equals("not", StringComparison.CurrentCultureIgnoreCase) Then
-                        a = "NOT"
+                    ElseIf word.Equals("not", StringComparison.CurrentCultureIgnoreCase) Then
+                        word = "NOT"
                         previous = "NOT"
                     End If
                 End If
             Else
                 ' Outside quotes, or/and/not in any letter case become upper case. Inside quotes
                 ' they are left as typed. Matching ignores case under the current culture.
-                If a.Equals("or", StringComparison.CurrentCultureIgnoreCase) Then
+                If word.Equals("or", StringComparison.CurrentCultureIgnoreCase) Then
                     If inQuotes = False Then
-                        a = "OR"
+                        word = "OR"
                         previous = "OR"
                     End If
-                ElseIf a.Equals("and", StringComparison.CurrentCultureIgnoreCase) Then
+                ElseIf word.Equals("and", StringComparison.CurrentCultureIgnoreCase) Then
                     If inQuotes = False Then
-                        a = "AND"
+                        word = "AND"
                         previous = "AND"
                     End If
-                ElseIf a.Equals("not", StringComparison.CurrentCultureIgnoreCase) Then
+                ElseIf word.Equals("not", StringComparison.CurrentCultureIgnoreCase) Then
                     If inQuotes = False Then
-                        a = "NOT"
+                        word = "NOT"
                         ' A NOT that directly follows an ordinary word gets an implied AND. For
                         ' example, apple not pear becomes apple AND NOT pear, while apple or not
                         ' pear becomes apple OR NOT pear. A leading not stays NOT.
                         If previous <> "AND" And previous <> "OR" And previous <> "" Then
-                            a = "AND NOT"
+                            word = "AND NOT"
                         End If
                     End If
                 Else
                     ' Every plain word, quoted or not, becomes previous. A NOT does not, and words
                     ' holding a quote leave previous as it was.
-                    previous = a
+                    previous = word
                 End If
             End If
-            If b = "" Then
-                b = a
+            If result = "" Then
+                result = word
             Else
-                b = b & " " & a
+                result = result & " " & word
             End If
         Next
 
-        Return b
+        Return result
 
 ERH:
 
@@ -1613,39 +1613,39 @@ ERH:
         On Error GoTo ERH
 
         Dim strArr() As String
-        Dim a As String
+        Dim word As String
         Dim i As Integer
-        Dim b As String = ""
+        Dim result As String = ""
         Dim wordNotPermitted As Boolean = True
 
         strArr = rawCondition.Split(seperators, StringSplitOptions.RemoveEmptyEntries)
         For i = strArr.GetLowerBound(0) To strArr.GetUpperBound(0)
-            a = strArr(i)
+            word = strArr(i)
             ' The quote test runs first, so a quoted "OR" is kept as the word OR rather than
             ' turned into a separator.
-            If a.Contains(ControlChars.Quote) Then
-                a = a.Replace(ControlChars.Quote, "")
+            If word.Contains(ControlChars.Quote) Then
+                word = word.Replace(ControlChars.Quote, "")
                 wordNotPermitted = False
-            ElseIf a.Equals("OR") Then
-                a = a.Replace("OR", ";")
+            ElseIf word.Equals("OR") Then
+                word = word.Replace("OR", ";")
                 wordNotPermitted = False
-            ElseIf a.Equals("AND") Then
-                a = a.Replace("AND", ";")
+            ElseIf word.Equals("AND") Then
+                word = word.Replace("AND", ";")
                 wordNotPermitted = False
-            ElseIf a.Equals("NOT") Then
-                a = a.Replace("NOT", ";")
+            ElseIf word.Equals("NOT") Then
+                word = word.Replace("NOT", ";")
                 wordNotPermitted = False
             End If
-            If b = "" Then
-                b = a
+            If result = "" Then
+                result = word
             Else
                 ' A separator is glued to the text so far as "; ", and the next word still adds
                 ' its own space. For example, bob OR sue becomes "bob;  sue" with two spaces. A
                 ' leading OR yields a result starting with ";".
-                If a = ";" Then
-                    b = b & "; "
+                If word = ";" Then
+                    result = result & "; "
                 Else
-                    b = b & " " & a
+                    result = result & " " & word
                 End If
             End If
         Next
@@ -1657,7 +1657,7 @@ ERH:
                     "However, you can use semicolons (';') to act like ORs.", vbOKOnly, "TimedEmailOrganizer")
         End If
 
-        Return b
+        Return result
 
 ERH:
 
