@@ -117,14 +117,14 @@ ErrorHandler:
         Dim i As Integer
         Dim recipients As TEOShared.CRDORecipients
         Dim rdoRecipient As TEOShared.CRDORecipient
-        Dim reply As String
+        Dim displayNames As String
         Dim action As TEOShared.CTimedRuleAction
         ' Progress marker for the error message, not a source line. Each loop adds 10 per
         ' recipient, so a failure on the third To recipient reports 2 + 30 = 32.
         Dim lineNumber As Integer = 2
 
         action = m_timedRule.Action
-        reply = ""
+        displayNames = ""
 
         '** Retrieve ForwardTo addresses
         recipients = action.ForwardTo
@@ -133,41 +133,41 @@ ErrorHandler:
         For i = 1 To recipients.Count
             lineNumber += 10
             rdoRecipient = recipients.Item(i)
-            If i > 1 Then reply = reply & "; "
-            reply = reply & rdoRecipient.DisplayName
+            If i > 1 Then displayNames = displayNames & "; "
+            displayNames = displayNames & rdoRecipient.DisplayName
             rdoRecipient = Nothing
         Next i
-        txtActionForwardEmailTo.Text = reply
+        txtActionForwardEmailTo.Text = displayNames
 
         recipients = Nothing
 
         '** Retrieve ForwardCC addresses
         lineNumber = 4
-        reply = ""
+        displayNames = ""
         recipients = action.ForwardCC
         For i = 1 To recipients.Count
             lineNumber += 10
             rdoRecipient = recipients.Item(i)
-            If i > 1 Then reply = reply & "; "
-            reply = reply & rdoRecipient.DisplayName
+            If i > 1 Then displayNames = displayNames & "; "
+            displayNames = displayNames & rdoRecipient.DisplayName
             rdoRecipient = Nothing
         Next i
-        txtActionForwardEmailCC.Text = reply
+        txtActionForwardEmailCC.Text = displayNames
 
         recipients = Nothing
 
         '** Retrieve ForwardBCC addresses
         lineNumber = 6
-        reply = ""
+        displayNames = ""
         recipients = action.ForwardBCC
         For i = 1 To recipients.Count
             lineNumber += 10
             rdoRecipient = recipients.Item(i)
-            If i > 1 Then reply = reply & "; "
-            reply = reply & rdoRecipient.DisplayName
+            If i > 1 Then displayNames = displayNames & "; "
+            displayNames = displayNames & rdoRecipient.DisplayName
             rdoRecipient = Nothing
         Next i
-        txtActionForwardEmailBCC.Text = reply
+        txtActionForwardEmailBCC.Text = displayNames
 
         recipients = Nothing
 

@@ -83,15 +83,15 @@ Public Class frmGridRules
     End Property
     Private Sub frmGridRules_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         On Error GoTo Error_Handler
-        Dim WidthWindow As Integer
+        Dim WindowSize As Integer
         ' A stored value of 0 means no size was saved, so the designer size stays.
-        WidthWindow = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesWindowWidth", 0)
-        If WidthWindow <> 0 Then
-            Me.Width = WidthWindow
+        WindowSize = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesWindowWidth", 0)
+        If WindowSize <> 0 Then
+            Me.Width = WindowSize
         End If
-        WidthWindow = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesWindowHeight", 0)
-        If WidthWindow <> 0 Then
-            Me.Height = WidthWindow
+        WindowSize = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesWindowHeight", 0)
+        If WindowSize <> 0 Then
+            Me.Height = WindowSize
         End If
         ' The grid fills the space between the ribbon and the status bar.
         grdRules.Top = C1Ribbon1.Bottom
@@ -1051,10 +1051,10 @@ Error_Handler:
                 End If
             Next
         End With
-        Dim testAll As New frmTestSelectedRules
-        testAll.RDOSession = m_rdoSession
-        testAll.TimedRules = TestTimedRules
-        testAll.Show()
+        Dim testWindow As New frmTestSelectedRules
+        testWindow.RDOSession = m_rdoSession
+        testWindow.TimedRules = TestTimedRules
+        testWindow.Show()
 Exit_Handler:
         Exit Sub
 Error_Handler:
@@ -1086,8 +1086,8 @@ Error_Handler:
     ''' </summary>
     Private Sub RibbonButtonExecuteSelectedRules_Click(sender As Object, e As EventArgs) Handles RibbonButtonExecuteSelectedRules.Click
         On Error GoTo Error_Handler
-        Dim TestTimedRules As CTimedRules
-        TestTimedRules = New CTimedRules
+        Dim SelectedTimedRules As CTimedRules
+        SelectedTimedRules = New CTimedRules
         Dim count As Integer
         For count = 1 To grdRules.Rows.Count
             If grdRules.Rows(count - 1).Selected Then
@@ -1095,12 +1095,12 @@ Error_Handler:
                 RuleId = grdRules.Item(count - 1, m_colTimedRuleId)
                 Dim rule As CTimedRule
                 rule = m_timedRules.Find(RuleId)
-                TestTimedRules.Add(rule)
+                SelectedTimedRules.Add(rule)
             End If
         Next
         Dim runWindow As frmExecuteRules = New frmExecuteRules
         runWindow.RDOSession = m_rdoSession
-        runWindow.TimedRules = TestTimedRules
+        runWindow.TimedRules = SelectedTimedRules
         runWindow.ShowDialog()
 Exit_Handler:
         Exit Sub
