@@ -105,11 +105,11 @@ ProcError:
 
     Private Sub frmActionForwardAsAttachmentOptions_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         On Error GoTo ProcError
-        Dim ps As Integer = 2
+        Dim lineNumber As Integer = 2
         Dim recipients As CRDORecipients
         Dim oRecip As CRDORecipient
         Dim iRecip As Integer
-        Dim s As String
+        Dim displayNames As String
         Dim action As CTimedRuleAction
 
         ' Setting Text below fires TextChanged, so this flag keeps the load itself from enabling
@@ -119,52 +119,52 @@ ProcError:
         action = m_timedRule.Action
 
         ' get the ForwardAsAttachmentTo recipients
-        s = ""
+        displayNames = ""
         recipients = action.ForwardAsAttachmentTo
         For iRecip = 1 To recipients.Count
-            ' ps marks how far Load got for the error message: 2, 4 or 6 for the To, CC or BCC
+            ' lineNumber marks how far Load got for the error message: 2, 4 or 6 for the To, CC or BCC
             ' list plus 10 per recipient read, so failing on the third To recipient reports 32.
-            ps = ps + 10
+            lineNumber = lineNumber + 10
             oRecip = recipients(iRecip)
-            If iRecip > 1 Then s = s & "; "
-            s = s & oRecip.DisplayName
+            If iRecip > 1 Then displayNames = displayNames & "; "
+            displayNames = displayNames & oRecip.DisplayName
             oRecip = Nothing
         Next iRecip
 
-        Me.txtActionForwardEmailTo.Text = s
+        Me.txtActionForwardEmailTo.Text = displayNames
 
         recipients = Nothing
 
         ' get the ForwardAsAttachmentCC recipients
-        ps = 4
-        s = ""
+        lineNumber = 4
+        displayNames = ""
 
         recipients = action.ForwardAsAttachmentCC
         For iRecip = 1 To recipients.Count
-            ps = ps + 10
+            lineNumber = lineNumber + 10
             oRecip = recipients(iRecip)
-            If iRecip > 1 Then s = s & "; "
-            s = s & oRecip.DisplayName
+            If iRecip > 1 Then displayNames = displayNames & "; "
+            displayNames = displayNames & oRecip.DisplayName
             oRecip = Nothing
         Next iRecip
 
-        Me.txtActionForwardEmailCC.Text = s
+        Me.txtActionForwardEmailCC.Text = displayNames
 
         recipients = Nothing
 
         ' get the ForwardAsAttachmentBCC recipients
-        ps = 6
-        s = ""
+        lineNumber = 6
+        displayNames = ""
         recipients = action.ForwardAsAttachmentBCC
         For iRecip = 1 To recipients.Count
-            ps = ps + 10
+            lineNumber = lineNumber + 10
             oRecip = recipients(iRecip)
-            If iRecip > 1 Then s = s & "; "
-            s = s & oRecip.DisplayName
+            If iRecip > 1 Then displayNames = displayNames & "; "
+            displayNames = displayNames & oRecip.DisplayName
             oRecip = Nothing
         Next iRecip
 
-        Me.txtActionForwardEmailBCC.Text = s
+        Me.txtActionForwardEmailBCC.Text = displayNames
 
         recipients = Nothing
 
@@ -181,7 +181,7 @@ ProcError:
         Exit Sub
 
 ProcError:
-        SharedGlobals.YSUtil_MsgBox("Error occurred at line " & ps & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmActionForwardAsAttachmentOptions.Load")
+        SharedGlobals.YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.frmActionForwardAsAttachmentOptions.Load")
         Exit Sub
     End Sub
 
