@@ -83,15 +83,15 @@ Public Class frmGridRules
     End Property
     Private Sub frmGridRules_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         On Error GoTo Error_Handler
-        Dim WidthWindow As Integer
+        Dim WindowSize As Integer
         ' A stored value of 0 means no size was saved, so the designer size stays.
-        WidthWindow = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesWindowWidth", 0)
-        If WidthWindow <> 0 Then
-            Me.Width = WidthWindow
+        WindowSize = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesWindowWidth", 0)
+        If WindowSize <> 0 Then
+            Me.Width = WindowSize
         End If
-        WidthWindow = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesWindowHeight", 0)
-        If WidthWindow <> 0 Then
-            Me.Height = WidthWindow
+        WindowSize = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesWindowHeight", 0)
+        If WindowSize <> 0 Then
+            Me.Height = WindowSize
         End If
         ' The grid fills the space between the ribbon and the status bar.
         grdRules.Top = C1Ribbon1.Bottom
@@ -369,8 +369,8 @@ Error_Handler:
         Dim SortFlag As SortFlags
         ' These are read in the same form AfterSort writes them: a column index and the integer
         ' value of SortFlags. Column 1 is Order.
-        SortColumn = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesSortColumn", 1)
-        SortFlag = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesSortFlags", 1)
+        SortColumn = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesSortColumn", m_colOrder)
+        SortFlag = GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "GridRulesSortFlags", SortFlags.Ascending)
         grdRules.Sort(SortFlag, SortColumn)
 
         m_saveSortWanted = True 'Allow the After Sort event to save sort order
@@ -786,7 +786,7 @@ Error_Handler:
         RibbonButtonSetExecutionOrder.Enabled = False
         ' This ascending sort by Order is not stored as the user's sort preference.
         m_saveSortWanted = False
-        grdRules.Sort(SortFlags.Ascending, 1)
+        grdRules.Sort(SortFlags.Ascending, m_colOrder)
         m_saveSortWanted = True
 
 Exit_Handler:
@@ -1051,10 +1051,10 @@ Error_Handler:
                 End If
             Next
         End With
-        Dim testAll As New frmTestSelectedRules
-        testAll.RDOSession = m_rdoSession
-        testAll.TimedRules = TestTimedRules
-        testAll.Show()
+        Dim testWindow As New frmTestSelectedRules
+        testWindow.RDOSession = m_rdoSession
+        testWindow.TimedRules = TestTimedRules
+        testWindow.Show()
 Exit_Handler:
         Exit Sub
 Error_Handler:
@@ -1086,8 +1086,8 @@ Error_Handler:
     ''' </summary>
     Private Sub RibbonButtonExecuteSelectedRules_Click(sender As Object, e As EventArgs) Handles RibbonButtonExecuteSelectedRules.Click
         On Error GoTo Error_Handler
-        Dim TestTimedRules As CTimedRules
-        TestTimedRules = New CTimedRules
+        Dim SelectedTimedRules As CTimedRules
+        SelectedTimedRules = New CTimedRules
         Dim count As Integer
         For count = 1 To grdRules.Rows.Count
             If grdRules.Rows(count - 1).Selected Then
@@ -1095,12 +1095,12 @@ Error_Handler:
                 RuleId = grdRules.Item(count - 1, m_colTimedRuleId)
                 Dim rule As CTimedRule
                 rule = m_timedRules.Find(RuleId)
-                TestTimedRules.Add(rule)
+                SelectedTimedRules.Add(rule)
             End If
         Next
         Dim runWindow As frmExecuteRules = New frmExecuteRules
         runWindow.RDOSession = m_rdoSession
-        runWindow.TimedRules = TestTimedRules
+        runWindow.TimedRules = SelectedTimedRules
         runWindow.ShowDialog()
 Exit_Handler:
         Exit Sub
@@ -1122,7 +1122,7 @@ Error_Handler:
         Dim count As Integer
         ' All columns, 0 to m_colLast, stay editable until InitializeGrid runs again. In the
         ' meantime, BeforeEdit is what limits edits.
-        For count = 0 To 8
+        For count = m_colFirst To m_colLast
             grdRules.Cols(count).AllowEditing = True
         Next
 Exit_Handler:
@@ -1224,7 +1224,7 @@ Error_Handler:
             If grdRules.BottomRow >= grdRules.Rows.Count - 1 Then
                 Exit Sub
             End If
-            grdRules.ShowCell(newRow, 1)
+            grdRules.ShowCell(newRow, m_colOrder)
             WriteToDebugLog("grdRules.DragOver", "Scrolling Down: " & ScrollCount)
         ElseIf m_scrollDirection = ScrollEventType.SmallIncrement Then
             Dim ScrollCount As Integer
@@ -1236,7 +1236,7 @@ Error_Handler:
             WriteToDebugLog("grdRules.DragOver", "Scrolling Up: " & ScrollCount)
 
             newRow = Math.Max(grdRules.TopRow - ScrollCount, 0)
-            grdRules.ShowCell(newRow, 1)
+            grdRules.ShowCell(newRow, m_colOrder)
         End If
 Exit_Handler:
         Exit Sub
